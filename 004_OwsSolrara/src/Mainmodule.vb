@@ -14,7 +14,7 @@ Public Module MainModule
     Dim objdata As New Data.Db_Class
     Dim objsql As New Data.sqltxt
     Private ObjUtil As New Utils_vb.Utiles.Utils
-    Private objws As New Rest_ws.Rest_ws.Ws
+    Private objws As New Rest_ws.Rest_ws.RestClient
     Private objfis As New Rest_ws.Rest_ws.Fiskaly
     Private sRegbaseDatos As String = "SOFTWARE\Bralario Software\PS Acceso a datos\1.0\Configuracion\Datos"
     Private sRegbaseWs As String = "SOFTWARE\Bralario Software\Global\Configuracion\Sesion\Ws"
@@ -281,7 +281,7 @@ Public Module MainModule
 
                         dbConnection = objws.GetResponse_POST_String(sRutaWS_coment, dbConnection)
                     Case "send_transportistas"
-                        dbConnection = JsonConvert.SerializeObject(objdata.Db_Transportistas)
+                        dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Transportistas())
                         dbConnection = objws.GetResponse_POST_String(sRutaWS_transportistas, dbConnection)
                     Case "get_nuevos_clientes" 'Acepta bien
                         dbConnection = ImportJson_Nuevos_Clientes(objws.GetResponse_GET(sRutaWS_client_new, dic), sDir)
@@ -290,22 +290,22 @@ Public Module MainModule
 
                         dbConnection = objws.GetResponse_POST_String(sRutaWS_client_accept, dbConnection)
                     Case "send_clientes"
-                        dbConnection = JsonConvert.SerializeObject(objdata.Db_Clientes)
+                        dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Clientes())
                         dbConnection = objws.GetResponse_POST_String(sRutaWS_clientes, dbConnection)
                     Case "send_cliente"
                         dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Cliente(sId))
                         dbConnection = objws.GetResponse_POST_String(sRutaWS_clientes, dbConnection)
                     Case "send_clientes_colaboradores"
-                        dbConnection = JsonConvert.SerializeObject(objdata.Db_Clientes_Colaboradores)
+                        dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Clientes_Colaboradores())
                         dbConnection = objws.GetResponse_POST_String(sRutaWS_client_dir, dbConnection)
                     Case "send_direcciones"
-                        dbConnection = JsonConvert.SerializeObject(objdata.Db_Clientes_direcciones)
+                        dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Clientes_direcciones())
                         dbConnection = objws.GetResponse_POST_String(sRutaWS_clientes, dbConnection)
                     Case "send_ordenes"
-                        dbConnection = JsonConvert.SerializeObject(objdata.Db_Ordenes_ws)
+                        dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Ordenes_ws())
                         dbConnection = objws.GetResponse_POST_String(sRutaWS_clientes, dbConnection)
                     Case "send_ordenes_estado" 'Desarrollada apde envio Ordenes
-                        dbConnection = JsonConvert.SerializeObject(objdata.Db_Estado_Ordenes)
+                        dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Estado_Ordenes())
                         dbConnection = objws.GetResponse_POST_String(sRutaWS_ord_estados, dbConnection)
                     Case "albarandaltarel"
                         dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Alb_lag_ws(sId, sExport))

@@ -1,7 +1,6 @@
 Imports System.Net.Http
 Imports System.Net.Http.Headers
 Imports Newtonsoft.Json
-Imports System.Web
 Imports System.Text.RegularExpressions
 Imports Newtonsoft.Json.Linq
 Imports System.Xml.Linq

@@ -315,7 +315,7 @@ Public Class toPdf
                 ' Only the description header is left-aligned; the numeric headers sit
                 ' right-aligned over their figures.
                 tblDetalle.AddCell(New PdfPCell(New Phrase(titulo, headingFont)) With {
-                        .BackgroundColor = BaseColor.LIGHT_GRAY,
+                        .BackgroundColor = BaseColor.LightGray,
                         .HorizontalAlignment = If(titulo = "Descripción", Element.ALIGN_LEFT, Element.ALIGN_RIGHT)
                     })
             Next
@@ -359,9 +359,9 @@ Public Class toPdf
             ' The widths are relative, so the three columns split the table equally.
             tblResumenIva.SetWidths({25, 25, 25})
 
-            tblResumenIva.AddCell(New PdfPCell(New Phrase("% IVA", headingFont)) With {.BackgroundColor = BaseColor.LIGHT_GRAY})
-            tblResumenIva.AddCell(New PdfPCell(New Phrase("Base Imponible", headingFont)) With {.BackgroundColor = BaseColor.LIGHT_GRAY, .HorizontalAlignment = Element.ALIGN_RIGHT})
-            tblResumenIva.AddCell(New PdfPCell(New Phrase("Cuota IVA", headingFont)) With {.BackgroundColor = BaseColor.LIGHT_GRAY, .HorizontalAlignment = Element.ALIGN_RIGHT})
+            tblResumenIva.AddCell(New PdfPCell(New Phrase("% IVA", headingFont)) With {.BackgroundColor = BaseColor.LightGray})
+            tblResumenIva.AddCell(New PdfPCell(New Phrase("Base Imponible", headingFont)) With {.BackgroundColor = BaseColor.LightGray, .HorizontalAlignment = Element.ALIGN_RIGHT})
+            tblResumenIva.AddCell(New PdfPCell(New Phrase("Cuota IVA", headingFont)) With {.BackgroundColor = BaseColor.LightGray, .HorizontalAlignment = Element.ALIGN_RIGHT})
 
             ' Hasta X% rellenas tantas líneas como claves en dictIvaGrupo
             If dictIvaGrupo.Count > 0 Then
@@ -652,7 +652,7 @@ Public Class toPdf
                                       {"Descripción", "Cantidad", "Precio", "Dto. (%)", "Importe"})
             For Each titulo In header
                 tblDetalle.AddCell(New PdfPCell(New Phrase(titulo, headingFont)) With {
-                        .BackgroundColor = BaseColor.LIGHT_GRAY,
+                        .BackgroundColor = BaseColor.LightGray,
                         .HorizontalAlignment = If(titulo = "Descripción", Element.ALIGN_LEFT, Element.ALIGN_RIGHT)
                     })
             Next
@@ -689,9 +689,9 @@ Public Class toPdf
             tblResumenIva.HorizontalAlignment = Element.ALIGN_RIGHT
             tblResumenIva.SetWidths({25, 25, 25})
 
-            tblResumenIva.AddCell(New PdfPCell(New Phrase("% IVA", headingFont)) With {.BackgroundColor = BaseColor.LIGHT_GRAY})
-            tblResumenIva.AddCell(New PdfPCell(New Phrase("Base Imponible", headingFont)) With {.BackgroundColor = BaseColor.LIGHT_GRAY, .HorizontalAlignment = Element.ALIGN_RIGHT})
-            tblResumenIva.AddCell(New PdfPCell(New Phrase("Cuota IVA", headingFont)) With {.BackgroundColor = BaseColor.LIGHT_GRAY, .HorizontalAlignment = Element.ALIGN_RIGHT})
+            tblResumenIva.AddCell(New PdfPCell(New Phrase("% IVA", headingFont)) With {.BackgroundColor = BaseColor.LightGray})
+            tblResumenIva.AddCell(New PdfPCell(New Phrase("Base Imponible", headingFont)) With {.BackgroundColor = BaseColor.LightGray, .HorizontalAlignment = Element.ALIGN_RIGHT})
+            tblResumenIva.AddCell(New PdfPCell(New Phrase("Cuota IVA", headingFont)) With {.BackgroundColor = BaseColor.LightGray, .HorizontalAlignment = Element.ALIGN_RIGHT})
 
             ' Hasta X% rellenas tantas líneas como claves en dictIvaGrupo
             If dictIvaGrupo.Count > 0 Then
