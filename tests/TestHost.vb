@@ -83,7 +83,7 @@ Public Class StubServer
     Public ReadOnly Property Port As Integer
     Public ReadOnly Property StateFile As String
 
-    ''' <param name="exeName">LabWs.exe or Fiskaly.exe, beside the test assembly.</param>
+    ''' <param name="exeName">LabWsStub.exe or FiskalyStub.exe, beside the test assembly.</param>
     Public Sub New(ByVal exeName As String, ParamArray extraArgs As String())
         Port = FreePort()
         StateFile = Path.Combine(Path.GetTempPath(), "stub_" & Guid.NewGuid().ToString("N") & ".json")
