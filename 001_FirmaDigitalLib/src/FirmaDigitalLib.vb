@@ -67,7 +67,7 @@ Public Class FirmaDigitalLib
             Dim certificado As X509Certificate2 = Nothing
             If UseStore Then
                 ' Buscar en el almacén de certificados
-                Dim store As New X509Store(StoreLocation.CurrentUser)
+                Dim store As New X509Store(StoreName.My, StoreLocation.CurrentUser)
                 store.Open(OpenFlags.ReadOnly)
 
                 ' Obtener certificados válidos que cumplan la fecha

@@ -162,7 +162,7 @@ Public Class Config
                     If Not String.IsNullOrEmpty(certSubj) Then
                         txtSubjCertificado.Text = certSubj
                     Else
-                        Console.WriteLine("No se encontró la contraseña del certificado en el Registro.")
+                        Console.WriteLine("No se encontró el CN del certificado en el Registro.")
                     End If
 
                 Else
