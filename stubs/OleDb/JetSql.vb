@@ -1,7 +1,6 @@
 ' Stand-in for the Jet SQL dialect of Microsoft.Jet.OLEDB.4.0: carries the Jet SQL that Data's given
 ' SQL uses over to SQLite, and stores parameter values the way the schema (Psdb.sql) keeps them.
 Imports System.Globalization
-Imports System.Text
 Imports System.Text.RegularExpressions
 
 Namespace Global.System.Data.OleDb
@@ -12,44 +11,32 @@ Namespace Global.System.Data.OleDb
 
         ''' <summary>
         ''' Jet to SQLite: "Delete * From" is "DELETE FROM"; DateAdd('d', n, Date()) is today's midnight
-        ''' plus n days; outside quotes, #y/m/d# and #h:m:s# literals become dates in FormatoFecha (a time
-        ''' alone on Jet's day 0, 1899-12-30) and the &amp; concatenation is ||.
+        ''' plus n days; outside quoted literals, #y/m/d# and #h:m:s# literals become dates in FormatoFecha
+        ''' (a time alone on Jet's day 0, 1899-12-30), the &amp; concatenation is ||, and in an UPDATE the
+        ''' columns named with their table (SET Tabla.Campo = ...) lose the table's name, which SQLite refuses.
         ''' </summary>
         Friend Function ToSqlite(ByVal sql As String) As String
             sql = Regex.Replace(sql, "\bDelete\s+\*\s+From\b", "DELETE FROM", RegexOptions.IgnoreCase)
             sql = Regex.Replace(sql, "DateAdd\s*\(\s*'d'\s*,\s*(-?\d+)\s*,\s*Date\s*\(\s*\)\s*\)",
                                 "datetime('now', 'localtime', 'start of day', '$1 days')", RegexOptions.IgnoreCase)
-            Dim sb As New StringBuilder()
-            Dim i As Integer = 0
-            While i < sql.Length
-                Dim c As Char = sql(i)
-                If c = "'"c OrElse c = """"c Then
-                    ' A quoted literal is copied as it is (a doubled quote closes and reopens it).
-                    Dim j As Integer = sql.IndexOf(c, i + 1)
-                    If j < 0 Then j = sql.Length - 1
-                    sb.Append(sql, i, j - i + 1)
-                    i = j + 1
-                ElseIf c = "#"c Then
-                    Dim j As Integer = sql.IndexOf("#"c, i + 1)
-                    Dim d As DateTime
-                    If j > 0 AndAlso DateTime.TryParseExact(sql.Substring(i + 1, j - i - 1), {"yyyy/M/d", "yyyy/M/d H:m:s", "H:m:s", "H:m"},
-                                                            CultureInfo.InvariantCulture, DateTimeStyles.NoCurrentDateDefault, d) Then
-                        If d.Year = 1 Then d = New DateTime(1899, 12, 30).Add(d.TimeOfDay)
-                        sb.Append("'").Append(d.ToString(FormatoFecha, CultureInfo.InvariantCulture)).Append("'")
-                        i = j + 1
-                    Else
-                        sb.Append(c)
-                        i += 1
-                    End If
-                ElseIf c = "&"c Then
-                    sb.Append("||")
-                    i += 1
-                Else
-                    sb.Append(c)
-                    i += 1
-                End If
-            End While
-            Return sb.ToString()
+            Dim update As Match = Regex.Match(sql, "^\s*UPDATE\s+(\w+)", RegexOptions.IgnoreCase)
+            ' The odd pieces are the quoted literals, kept as they are.
+            Dim piezas As String() = Regex.Split(sql, "('[^']*'|""[^""]*"")")
+            For k As Integer = 0 To piezas.Length - 1 Step 2
+                Dim p As String = Regex.Replace(piezas(k), "#([^#]+)#", AddressOf Fecha)
+                p = p.Replace("&", "||")
+                If update.Success Then p = Regex.Replace(p, "\b" & update.Groups(1).Value & "\.(?=\w)", "", RegexOptions.IgnoreCase)
+                piezas(k) = p
+            Next
+            Return String.Concat(piezas)
+        End Function
+
+        Private Function Fecha(ByVal m As Match) As String
+            Dim d As DateTime
+            If Not DateTime.TryParseExact(m.Groups(1).Value.Trim(), {"yyyy/M/d", "yyyy/M/d H:m:s", "H:m:s", "H:m"},
+                                          CultureInfo.InvariantCulture, DateTimeStyles.NoCurrentDateDefault, d) Then Return m.Value
+            If d.Year = 1 Then d = New DateTime(1899, 12, 30).Add(d.TimeOfDay)
+            Return "'" & d.ToString(FormatoFecha, CultureInfo.InvariantCulture) & "'"
         End Function
 
         ''' <summary>A parameter value as SQLite keeps it: dates as text in FormatoFecha, Nothing as NULL.</summary>
