@@ -6,6 +6,10 @@ Imports Data
 ''' with the SQL that sqltxt writes.
 ''' </summary>
 Public Class DataTests
+    Implements IDisposable
+
+    Private Shared ReadOnly Config As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "auxiliary.config")
+    Private ReadOnly configPrevio As String = If(File.Exists(Config), File.ReadAllText(Config), Nothing)
     Private ReadOnly sql As New sqltxt
     Private ReadOnly datos As New Db_Class
     Private ReadOnly db As String = NuevaDb()
@@ -14,12 +18,17 @@ Public Class DataTests
     ''' the test assembly, where Db_Class reads it.</summary>
     Public Shared Function NuevaDb() As String
         Dim db = TestDb.Create(Path.Combine(Path.GetTempPath(), "psdb_" & Guid.NewGuid().ToString("N") & ".mdb"))
-        Dim cfg = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "auxiliary.config")
-        Dim doc = If(File.Exists(cfg), XDocument.Load(cfg), New XDocument(New XElement("configuration", New XElement("Laboratorio"))))
+        Dim doc = If(File.Exists(Config), XDocument.Load(Config), New XDocument(New XElement("configuration", New XElement("Laboratorio"))))
         doc.Root.Element("Laboratorio").SetElementValue("File", db)
-        doc.Save(cfg)
+        doc.Save(Config)
         Return db
     End Function
+
+    ''' <summary>Puts back the shipped auxiliary.config, which other tests copy.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If configPrevio IsNot Nothing Then File.WriteAllText(Config, configPrevio)
+        File.Delete(db)
+    End Sub
 
     ''' <summary>A day from today, as the schema keeps dates.</summary>
     Private Shared Function Dia(ByVal dias As Integer) As String
@@ -345,13 +354,13 @@ Public Class DataTests
     End Sub
 
     <Fact>
-    Public Sub DoUpdateOrden_ComentariosSeAnteponenConAmpersand()
+    Public Sub DoUpdateOrden_ComentariosSeAnteponenConAmpersand_NullComoVacio()
         Orden(9, Dia(-1))
-        TestDb.Exec(db, "INSERT INTO Ordenes_Comentarios (Id, Codigo, Comentarios, Descripcion) VALUES (1, 9, 'previo', 'P11'), (1, 8, 'otra', 'P21')")
+        TestDb.Exec(db, "INSERT INTO Ordenes_Comentarios (Id, Codigo, Comentarios, Descripcion) VALUES (1, 9, 'previo', NULL), (1, 8, 'otra', 'P21')")
         datos.DoUpdate_Orden(sql.GetSql_Orden_Update_estado("9", "0", "", "Dra. Gil", "", ""),
                              sql.GetSql_Orden_Cabecera_Update("9", "nuevo & más; ", "P12 "),
                              sql.GetSql_Orden_Color_Update("9", "Vita", "A3"))
-        Assert.Equal("nuevo & más; previo|P12 P11", Valor("SELECT Comentarios || '|' || Descripcion FROM Ordenes_Comentarios WHERE Codigo = 9"))
+        Assert.Equal("nuevo & más; previo|P12 ", Valor("SELECT Comentarios || '|' || Descripcion FROM Ordenes_Comentarios WHERE Codigo = 9"))
         Assert.Equal("otra", Valor("SELECT Comentarios FROM Ordenes_Comentarios WHERE Codigo = 8"))
         Assert.Equal("A3", Valor("SELECT Color FROM Ordenes_Color"))
     End Sub

@@ -9,10 +9,14 @@ Namespace Global.System.Data.OleDb
         ''' and it sorts and compares as text in date order.</summary>
         Friend Const FormatoFecha As String = "yyyy-MM-dd HH:mm:ss"
 
+        ''' <summary>A column as Jet SQL names it: [Campo], Campo or Tabla.Campo.</summary>
+        Private Const Columna As String = "(\[[^\]]+\]|\b[A-Za-z_]\w*(?:\.\w+)?)"
+
         ''' <summary>
         ''' Jet to SQLite: "Delete * From" is "DELETE FROM"; DateAdd('d', n, Date()) is today's midnight
         ''' plus n days; outside quoted literals, #y/m/d# and #h:m:s# literals become dates in FormatoFecha
-        ''' (a time alone on Jet's day 0, 1899-12-30), the &amp; concatenation is ||, and in an UPDATE the
+        ''' (a time alone on Jet's day 0, 1899-12-30), the &amp; concatenation is || with a column that is
+        ''' Null taken as '' (as Jet's &amp; does), and in an UPDATE the
         ''' columns named with their table (SET Tabla.Campo = ...) lose the table's name, which SQLite refuses.
         ''' </summary>
         Friend Function ToSqlite(ByVal sql As String) As String
@@ -24,6 +28,8 @@ Namespace Global.System.Data.OleDb
             Dim piezas As String() = Regex.Split(sql, "('[^']*'|""[^""]*"")")
             For k As Integer = 0 To piezas.Length - 1 Step 2
                 Dim p As String = Regex.Replace(piezas(k), "#([^#]+)#", AddressOf Fecha)
+                p = Regex.Replace(p, Columna & "(\s*)&", "ifnull($1, '')$2&")
+                p = Regex.Replace(p, "&(\s*)" & Columna, "||$1ifnull($2, '')")
                 p = p.Replace("&", "||")
                 If update.Success Then p = Regex.Replace(p, "\b" & update.Groups(1).Value & "\.(?=\w)", "", RegexOptions.IgnoreCase)
                 piezas(k) = p
