@@ -13,6 +13,7 @@ Public Class DataTests
     Private ReadOnly sql As New sqltxt
     Private ReadOnly datos As New Db_Class
     Private ReadOnly db As String = NuevaDb()
+    Private ReadOnly temporales As New List(Of String)
 
     ''' <summary>A new database from the schema, named as Laboratorio/File in the auxiliary.config beside
     ''' the test assembly, where Db_Class reads it.</summary>
@@ -28,6 +29,9 @@ Public Class DataTests
     Public Sub Dispose() Implements IDisposable.Dispose
         If configPrevio IsNot Nothing Then File.WriteAllText(Config, configPrevio)
         File.Delete(db)
+        For Each d In temporales
+            Directory.Delete(d, True)
+        Next
     End Sub
 
     ''' <summary>A day from today, as the schema keeps dates.</summary>
@@ -190,9 +194,10 @@ Public Class DataTests
         TestDb.Exec(db, "INSERT INTO Albaranes_Lineas (ID, Numero, Codigo, Descripcion, Cantidad, Precio, DTO, IVA, Importe, Lote) VALUES (1, ?, 'P1', 'Corona', 2, 60, 0, 21, 120, 'L1'), (2, ?, 'P2', 'Perno', 1, 0.5, 0, 21, 0.5, 'L2')", numero, numero)
     End Sub
 
-    Private Shared Function CarpetaPdf(ParamArray ficheros As String()) As String
+    Private Function Carpeta(ParamArray ficheros As String()) As String
         Dim dir = Path.Combine(Path.GetTempPath(), "pdf_" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(dir)
+        temporales.Add(dir)
         For Each f In ficheros
             File.WriteAllText(Path.Combine(dir, f), "pdf " & f)
         Next
@@ -208,7 +213,7 @@ Public Class DataTests
         Albaran(50, Dia(-5), 700, 10)
         Albaran(51, Dia(-5), 700, 3)
         Albaran(52, Dia(-5), 701, 10)
-        Dim pdf = CarpetaPdf("Alb.50.pdf", "Orden_DecyEti.700.C1.pdf")
+        Dim pdf = Carpeta("Alb.50.pdf", "Orden_DecyEti.700.C1.pdf")
         Dim a = Assert.Single(datos.get_Db_Alb_lag_ws("700", pdf))
         Assert.Equal("50", a.Numero)
         Assert.Equal(DateTime.Today.AddDays(-5), a.Fecha)
@@ -225,7 +230,7 @@ Public Class DataTests
         Albaran(60, Dia(0), 9, 10)
         Albaran(61, Dia(-1), 9, 10)
         Orden(9, Dia(0))
-        Dim pdf = CarpetaPdf("Alb.9.pdf", "Orden_DecyEti.9.709.pdf")
+        Dim pdf = Carpeta("Alb.9.pdf", "Orden_DecyEti.9.709.pdf")
         Dim a = Assert.Single(datos.get_Db_Alb_doc_ws("dia", pdf))
         Assert.Equal("60", a.Numero)
         Assert.Equal(2, a.Linea_alb.Count)
@@ -397,8 +402,8 @@ Public Class DataTests
     <Fact>
     Public Sub RecordsetToXml_EscribeLasFilas()
         Cliente("C1", True)
-        Dim dir = Path.GetTempPath()
-        Dim f = "clientes_" & Guid.NewGuid().ToString("N") & ".xml"
+        Dim dir = Carpeta() & Path.DirectorySeparatorChar
+        Dim f = "clientes.xml"
         datos.doRecorsetToXml(dir, sql.GetSql_Clientes(), f)
         Dim x = XDocument.Load(Path.Combine(dir, f))
         Assert.Equal("Clinica C1", x.Root.Element("Table").Element("Razon_Social").Value)
