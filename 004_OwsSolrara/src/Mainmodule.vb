@@ -398,6 +398,8 @@ Public Module MainModule
             End If
         End Using
 
+        ' A call's own copy: the verbs below append "\" & sAppN to it, which must not carry into the next call ("retrieve info").
+        Dim sRegbaseFiskaly As String = MainModule.sRegbaseFiskaly
         Dim sUrlstr, sauth, sSigners, sClient, sTaxpayer, apikey, apipass As String
         Using keyApp As RegistryKey = Registry.CurrentUser.OpenSubKey(sRegbaseFiskaly)
             sUrlstr = keyApp.GetValue("Url", String.Empty).ToString

@@ -6,7 +6,7 @@
 #
 # Usage: bash host_settings.sh [NAME=VALUE ...]     (HOME chooses whose registry)
 #   EMPRESA       Datos (default value)            company code, default 01
-#   DB            Datos\<EMPRESA>\1 "Data Source"  database file (not written when empty: the program's default applies)
+#   DB            Datos\<EMPRESA>\1 "Data Source"  database file, default $HOME/Bralario Software/Datos/Psdb.mdb
 #   EXPORT        eFac "Ruta"                      export folder (created), default $HOME/Bralario Software/Export
 #   CERT PASS CN USAR_ALMACEN                      eFac "Cert" "Pass" "CN" "UsarAlmacen" (certificate for FirmaDigitalLib)
 #   CODIGO LOG                                     Ws "codigo", "Log" (1 = log on)
@@ -15,7 +15,7 @@
 set -eu
 
 EMPRESA=01
-DB=
+DB="$HOME/Bralario Software/Datos/Psdb.mdb"
 EXPORT="$HOME/Bralario Software/Export"
 CERT= ; PASS= ; CN= ; USAR_ALMACEN=0
 CODIGO=01 ; LOG=1
@@ -57,7 +57,7 @@ DATOS="$BASE/ps acceso a datos/1.0/configuracion/datos"
 SESION="$BASE/global/configuracion/sesion"
 
 set_value "$DATOS" "" string "$EMPRESA"
-[ -z "$DB" ] || set_value "$DATOS/$EMPRESA/1" "Data Source" string "$DB"
+set_value "$DATOS/$EMPRESA/1" "Data Source" string "$DB"
 
 mkdir -p "$EXPORT"
 set_value "$SESION/efac" Ruta string "$EXPORT"
