@@ -90,7 +90,9 @@ Public Module Program
             End Using
             ' The program joins "Url" and "/auth" etc., so doubled slashes and the /api/v1 prefix are folded.
             Dim ruta = Regex.Replace(req.Url.AbsolutePath, "/+", "/")
-            If ruta.StartsWith("/api/v1/") Then ruta = ruta.Substring(7)
+            While ruta.StartsWith("/api/v1/")
+                ruta = ruta.Substring(7)
+            End While
             ruta = ruta.TrimEnd("/"c)
             res = Encaminar(req.HttpMethod.ToUpperInvariant(), ruta, cuerpo, req.Headers("Authorization"))
         Catch ex As ErrorHttp
