@@ -1,0 +1,254 @@
+Imports System.IO
+Imports System.Text
+Imports Newtonsoft.Json.Linq
+Imports Rest_ws.Rest_ws
+Imports iTextSharp.text.pdf
+
+''' <summary>
+''' Verifactu invoices: the library's forms called directly (Parse_*, the correcting and remedy
+''' builders, the QR and PDF writers).
+''' </summary>
+Public Class VerifactuLibraryTests
+    Private Const FiskalyId As String = "500a9c4a-5174-4987-baa8-4d5e452f2f7f"
+
+    Private Shared Function D(ByVal o As Object) As Dictionary(Of String, Object)
+        Return CType(o, Dictionary(Of String, Object))
+    End Function
+
+    Private Shared Function Data(ByVal invoice As Dictionary(Of String, Object)) As Dictionary(Of String, Object)
+        Return D(D(invoice("content"))("data"))
+    End Function
+
+    Private Shared Function Item(ByVal invoice As Dictionary(Of String, Object), ByVal i As Integer) As Dictionary(Of String, Object)
+        Return D(CType(Data(invoice)("items"), Object())(i))
+    End Function
+
+    Private Shared Function Category(ByVal invoice As Dictionary(Of String, Object), ByVal i As Integer) As Dictionary(Of String, Object)
+        Return D(D(Item(invoice, i)("system"))("category"))
+    End Function
+
+    ''' <summary>factura_2_lineas.xml changed by edit, written to a temp file.</summary>
+    Friend Shared Function XmlVariant(ByVal edit As Action(Of XDocument)) As String
+        Dim doc = XDocument.Load(DataFile("factura_2_lineas.xml"))
+        edit(doc)
+        Dim p = Path.Combine(Path.GetTempPath(), "fact_" & Guid.NewGuid().ToString("N") & ".xml")
+        doc.Save(p)
+        Return p
+    End Function
+
+    Private Shared Function Line(ByVal doc As XDocument, ByVal i As Integer) As XElement
+        Return doc.Descendants("InvoiceLine").ElementAt(i)
+    End Function
+
+    ''' <summary>A fiskaly-shaped invoice answer carrying a PNG QR of its url.</summary>
+    Friend Shared Function FiskalyAnswer(ByVal id As String) As String
+        Dim png As Byte()
+        Using bmp As New System.Drawing.Bitmap(21, 21)
+            For x = 0 To 20
+                For y = 0 To 20
+                    bmp.SetPixel(x, y, If((x * y) Mod 3 = 0, System.Drawing.Color.Black, System.Drawing.Color.White))
+                Next
+            Next
+            Using ms As New MemoryStream()
+                bmp.Save(ms, System.Drawing.Imaging.ImageFormat.Png)
+                png = ms.ToArray()
+            End Using
+        End Using
+        Return New JObject(New JProperty("content", New JObject(
+            New JProperty("id", id),
+            New JProperty("compliance", New JObject(
+                New JProperty("text", "QR tributario: VERI*FACTU"),
+                New JProperty("url", "https://prewww2.aeat.es/wlpl/TIKE-CONT/ValidarQR?nif=B12345674&numserie=F25-0641&fecha=14-03-2025&importe=229.90"),
+                New JProperty("code", New JObject(New JProperty("image", New JObject(New JProperty("data", Convert.ToBase64String(png))))))))))).ToString()
+    End Function
+
+    ' ---------------- Parse_facturae_to_fiskaly_invoice: rules ----------------
+
+    <Fact>
+    Public Sub Parse_LineWithoutGrossAmount_SpreadsDiscountPerUnitAndAddsVatOnRecomputedBase()
+        Dim xml = XmlVariant(Sub(doc)
+                                 Dim l = Line(doc, 1)
+                                 l.Element("GrossAmount").Remove()
+                                 l.SetElementValue("Quantity", "3")
+                                 l.SetElementValue("UnitPriceWithoutTax", "20,00")
+                                 l.Descendants("TaxRate").First().Value = "10.00"
+                             End Sub)
+        Dim inv = Fiskaly.Parse_facturae_to_fiskaly_invoice(xml)
+        ' 10.00 over 3 units is 3.33 each; (20 - 3.33) * 3 = 50.01, plus 10 % VAT 5.00.
+        Assert.Equal("3.33", Item(inv, 1)("discount"))
+        Assert.Equal("55.01", Item(inv, 1)("full_amount"))
+        Assert.Equal("10.00", Category(inv, 1)("rate"))
+        Assert.False(Item(inv, 0).ContainsKey("discount"))
+    End Sub
+
+    <Fact>
+    Public Sub Parse_SpecialTaxableEvent_MakesLineNoVatWithCauseAndNoTaxAdded()
+        Dim xml = XmlVariant(Sub(doc) Line(doc, 0).Add(New XElement("SpecialTaxableEvent",
+                                 New XElement("SpecialTaxableEventCode", "01"),
+                                 New XElement("SpecialTaxableEventReason", "Exenta"))))
+        Dim inv = Fiskaly.Parse_facturae_to_fiskaly_invoice(xml)
+        Assert.Equal("NO_VAT", Category(inv, 0)("type"))
+        Assert.Equal("TAXABLE_EXEMPT_1", Category(inv, 0)("cause"))
+        Assert.False(Category(inv, 0).ContainsKey("rate"))
+        Assert.Equal("100.00", Item(inv, 0)("full_amount"))
+        ' The other line keeps its VAT.
+        Assert.Equal("VAT", Category(inv, 1)("type"))
+    End Sub
+
+    <Fact>
+    Public Sub Parse_WithheldTaxType02_GoesBesideDataAsVatWithholding()
+        Dim xml = XmlVariant(Sub(doc) doc.Descendants("Invoice").First().Element("TaxesOutputs").AddAfterSelf(
+                                 New XElement("TaxesWithheld",
+                                     New XElement("Tax", New XElement("TaxTypeCode", "04"), New XElement("TaxRate", "15.00"),
+                                         New XElement("TaxableBase", New XElement("TotalAmount", "190.00")), New XElement("TaxAmount", New XElement("TotalAmount", "28.50"))),
+                                     New XElement("Tax", New XElement("TaxTypeCode", "02"), New XElement("TaxRate", "10.00"),
+                                         New XElement("TaxAmount", New XElement("TotalAmount", "19,00"))))))
+        Dim inv = Fiskaly.Parse_facturae_to_fiskaly_invoice(xml)
+        Assert.Equal("19.00", D(inv("content"))("vat_withholding"))
+        Assert.False(Data(inv).ContainsKey("vat_withholding"))
+    End Sub
+
+    <Fact>
+    Public Sub Parse_WithoutInvoiceOrBuyerParty_Throws()
+        Dim noInvoice = XmlVariant(Sub(doc) doc.Descendants("Invoices").Remove())
+        Dim noBuyer = XmlVariant(Sub(doc) doc.Descendants("BuyerParty").Remove())
+        Assert.Contains("<Invoice>", Assert.ThrowsAny(Of Exception)(Function() Fiskaly.Parse_facturae_to_fiskaly_invoice(noInvoice)).Message)
+        Assert.Contains("<BuyerParty>", Assert.ThrowsAny(Of Exception)(Function() Fiskaly.Parse_facturae_to_fiskaly_invoice(noBuyer)).Message)
+    End Sub
+
+    ' ---------------- The older forms, on the same XML ----------------
+
+    <Fact>
+    Public Sub ParseV3_SendsWholeLineDiscountAndVatOnPriceTimesQuantity()
+        Dim inv = Fiskaly.Parse_facturae_to_fiskaly_invoice_v3(DataFile("factura_2_lineas.xml"))
+        Assert.Equal("14-03-2025 00:00:00", Data(inv)("issued_at"))
+        Assert.Equal("0.00", Item(inv, 0)("discount"))
+        Assert.Equal("10.00", Item(inv, 1)("discount"))
+        Assert.Equal("108.90", Item(inv, 1)("full_amount"))
+        Assert.Equal("Avenida del Puerto 10 Valencia ESP", D(CType(D(inv("content"))("recipients"), List(Of Object))(0))("address_line"))
+    End Sub
+
+    <Fact>
+    Public Sub ParseV4_SendsGrossAmountAsLineTotalAndDiscountPerUnit()
+        Dim json = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".json")
+        Dim inv = Fiskaly.Parse_facturae_to_fiskaly_invoice_V4(DataFile("factura_2_lineas.xml"), json)
+        Assert.Equal("F25-0641", Data(inv)("number"))
+        Assert.Equal("90.00", Item(inv, 1)("full_amount"))
+        Assert.Equal("5.00", Item(inv, 1)("discount"))
+        Assert.False(Item(inv, 0).ContainsKey("concept"))
+        Assert.Equal("12345678Z", JObject.Parse(File.ReadAllText(json)).SelectToken("content.recipients[0].id.tax_number").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub ParseV5_SendsNetLineAmountsAndMidnightIssue()
+        Dim inv = Fiskaly.Parse_facturae_to_fiskaly_invoice_V5(DataFile("factura_2_lineas.xml"))
+        Assert.Equal("14-03-2025 00:00:00", Data(inv)("issued_at"))
+        Assert.Equal("229.90", Data(inv)("full_amount"))
+        Assert.Equal("100.00", Item(inv, 0)("full_amount"))
+        Assert.Equal("90.00", Item(inv, 1)("full_amount"))
+        Assert.Equal("21.00", Category(inv, 0)("rate"))
+    End Sub
+
+    <Fact>
+    Public Sub ParseV6_AddsVatToGrossAmountAtMidnightIssue()
+        Dim inv = Fiskaly.Parse_facturae_to_fiskaly_invoice_V6(DataFile("factura_2_lineas.xml"))
+        Assert.Equal("14-03-2025 00:00:00", Data(inv)("issued_at"))
+        Assert.Equal("121.00", Item(inv, 0)("full_amount"))
+        Assert.Equal("108.90", Item(inv, 1)("full_amount"))
+        Assert.Equal("5.00", Item(inv, 1)("discount"))
+    End Sub
+
+    ' ---------------- Correcting and remedy invoices ----------------
+
+    Private Shared Function RetrieveFile(ByVal id As String) As String
+        Dim p = Path.Combine(Path.GetTempPath(), "retrieve_" & Guid.NewGuid().ToString("N") & ".json")
+        File.WriteAllText(p, If(id Is Nothing, "{""content"":{""state"":""ISSUED""}}", "{""content"":{""id"":""" & id & """,""state"":""ISSUED""}}"))
+        Return p
+    End Function
+
+    <Fact>
+    Public Sub CorrectingInvoice_NamesOriginalIdUnderNewSeriesNumberAndDate_AndThrowsWithoutId()
+        Dim saved = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".json")
+        Dim inv = Fiskaly.Build_correcting_invoice_from_xml(DataFile("factura_2_lineas.xml"), RetrieveFile(FiskalyId), "R", "641R", New Date(2025, 4, 2), saved)
+        Dim content = D(inv("content"))
+        Assert.Equal("CORRECTING", content("type"))
+        Assert.Equal(FiskalyId, content("id"))
+        Assert.Equal("R", Data(inv)("series"))
+        Assert.Equal("641R", Data(inv)("number"))
+        Assert.Equal("02-04-2025 00:00:00", Data(inv)("issued_at"))
+        Assert.Equal("229.90", Data(inv)("full_amount"))
+        Assert.Equal(FiskalyId, JObject.Parse(File.ReadAllText(saved)).SelectToken("content.id").ToString())
+        Assert.ThrowsAny(Of Exception)(Function() Fiskaly.Build_correcting_invoice_from_xml(DataFile("factura_2_lineas.xml"), RetrieveFile(Nothing), "R", "641R", Date.Today))
+    End Sub
+
+    <Fact>
+    Public Sub RemedyInvoice_SendsXmlInvoiceAgainForOriginalId()
+        Dim saved = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".json")
+        Dim inv = Fiskaly.Build_remedy_invoice_from_xml_and_retrieve(DataFile("factura_2_lineas.xml"), RetrieveFile(FiskalyId), saved)
+        Assert.Equal("REMEDY", D(inv("content"))("type"))
+        Assert.Equal(FiskalyId, D(inv("content"))("id"))
+        Assert.Equal("F25-0641", Data(inv)("number"))
+        Assert.Equal("121.00", Item(inv, 0)("full_amount"))
+        Assert.Equal("REMEDY", JObject.Parse(File.ReadAllText(saved)).SelectToken("content.type").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub ExtractGuidAndSId_SplitsAtLastDash()
+        Assert.Equal((FiskalyId, "641"), Fiskaly.Extract_Guid_and_sId(FiskalyId & "-641"))
+        Assert.Equal(("641", ""), Fiskaly.Extract_Guid_and_sId("641"))
+    End Sub
+
+    ' ---------------- QR files ----------------
+
+    <Fact>
+    Public Sub ExtraerYGuardarQr_WritesPngAndLogsTextAndUrl()
+        Dim dir = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))).FullName
+        Dim png = Path.Combine(dir, "qr.png")
+        Dim log = Path.Combine(dir, "log.txt")
+        Dim answer = FiskalyAnswer(FiskalyId)
+        Fiskaly.Extraer_y_guardar_QR_fiskaly(answer, png, log)
+        Assert.Equal(Convert.FromBase64String(JObject.Parse(answer).SelectToken("content.compliance.code.image.data").ToString()), File.ReadAllBytes(png))
+        Dim text = File.ReadAllText(log)
+        Assert.Contains("Texto QR: QR tributario: VERI*FACTU", text)
+        Assert.Contains("URL AEAT: https://prewww2.aeat.es/", text)
+    End Sub
+
+    ' ---------------- PDF ----------------
+
+    Private Shared Function PdfOf(ByVal write As Action(Of String, String, String, String)) As String
+        Dim dir = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))).FullName
+        Dim qr = Path.Combine(dir, "qr.bmp")
+        Using ms As New MemoryStream(Convert.FromBase64String(JObject.Parse(FiskalyAnswer(FiskalyId)).SelectToken("content.compliance.code.image.data").ToString()))
+            Using img = System.Drawing.Image.FromStream(ms)
+                img.Save(qr, System.Drawing.Imaging.ImageFormat.Bmp)
+            End Using
+        End Using
+        Dim pdf = Path.Combine(dir, "641_eFactura.pdf")
+        write(DataFile("factura_2_lineas.xml"), pdf, qr, "QR tributario: VERI*FACTU")
+        Dim reader As New PdfReader(pdf)
+        Assert.Equal(1, reader.NumberOfPages)
+        Dim page = Encoding.GetEncoding(1252).GetString(reader.GetPageContent(1))
+        Dim xobjects = reader.GetPageN(1).GetAsDict(PdfName.Resources)?.GetAsDict(PdfName.Xobject)
+        Assert.True(xobjects IsNot Nothing AndAlso xobjects.Size > 0, "QR image on the page")
+        reader.Close()
+        Return page
+    End Function
+
+    <Fact>
+    Public Sub FacturaeXmlToPdf_WritesOnePageWithQrNumberAndClient()
+        Dim page = PdfOf(Sub(x, p, q, t) toPdf.Facturae_XML_to_PDF(x, p, q, t))
+        Assert.DoesNotContain("Error al insertar QR", page)
+        Assert.Contains("QR tributario: VERI*FACTU", page)
+        Assert.Contains("0641", page)
+        Assert.Contains("Ana Lopez Ruiz", page)
+    End Sub
+
+    <Fact>
+    Public Sub FacturaeXmlToPdfV1_WritesOnePageWithQrNumberAndClient()
+        Dim page = PdfOf(Sub(x, p, q, t) toPdf.Facturae_XML_to_PDF_v1(x, p, q, t))
+        Assert.DoesNotContain("Error al insertar QR", page)
+        Assert.Contains("QR tributario: VERI*FACTU", page)
+        Assert.Contains("0641", page)
+        Assert.Contains("Ana Lopez Ruiz", page)
+    End Sub
+End Class
