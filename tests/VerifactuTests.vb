@@ -213,6 +213,23 @@ Public Class VerifactuLibraryTests
         Assert.Contains("URL AEAT: https://prewww2.aeat.es/", text)
     End Sub
 
+    <Fact>
+    Public Sub GuardarQrYInfoBmpDb_WritesBmpInfoAndVerifactuRow()
+        Dim dir = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))).FullName
+        Dim db = TestDb.Create(Path.Combine(dir, "Psdb.db"))
+        Dim bmp = Path.Combine(dir, "qr.bmp")
+        Dim info = Path.Combine(dir, "qr_info.txt")
+        Fiskaly.Guardar_QR_y_info_BMP_db(FiskalyAnswer(FiskalyId), bmp, info, db, 641, Path.Combine(dir, "log.txt"))
+        Dim bytes = File.ReadAllBytes(bmp)
+        Assert.Equal("BM", Encoding.ASCII.GetString(bytes, 0, 2))
+        Assert.Contains("Factura ID: " & FiskalyId, File.ReadAllText(info))
+        Dim row = TestDb.Query(db, "SELECT Id_fiskaly, url, Qr, Texto_qr FROM Facturas_Verifactu WHERE Codigo = 641").Rows.Cast(Of DataRow).Single()
+        Assert.Equal(FiskalyId, row("Id_fiskaly"))
+        Assert.StartsWith("https://prewww2.aeat.es/", row("url").ToString())
+        Assert.Equal(bytes, CType(row("Qr"), Byte()))
+        Assert.Equal("QR tributario: VERI*FACTU", row("Texto_qr"))
+    End Sub
+
     ' ---------------- PDF ----------------
 
     Private Shared Function PdfOf(ByVal write As Action(Of String, String, String, String)) As String
