@@ -34,7 +34,11 @@ Partial Public Class Fiskaly
                 ' Guardar la imagen del QR en el archivo .bmp
                 Using ms As New MemoryStream(qrImageBytesDatos)
                     Using qrImage As Image = Image.FromStream(ms)
-                        qrImage.Save(rutaQRbmp, System.Drawing.Imaging.ImageFormat.Bmp)
+                        ' Written through a managed stream: a file name handed to GDI+ skips Mono's
+                        ' path mapping, so a Windows-style path would not be found.
+                        Using fs As New FileStream(rutaQRbmp, FileMode.Create)
+                            qrImage.Save(fs, System.Drawing.Imaging.ImageFormat.Bmp)
+                        End Using
                     End Using
                 End Using
             End If
