@@ -1,3 +1,4 @@
+Imports System.Diagnostics
 Imports System.IO
 Imports System.Text
 Imports Newtonsoft.Json.Linq
@@ -267,5 +268,175 @@ Public Class VerifactuLibraryTests
         Assert.Contains("QR tributario: VERI*FACTU", page)
         Assert.Contains("0641", page)
         Assert.Contains("Ana Lopez Ruiz", page)
+    End Sub
+End Class
+
+''' <summary>
+''' Verifactu invoices: the invoice verbs of OwsSolrara.exe run as processes against the fiskaly
+''' stand-in, with the host settings written into the run's own registry and a database.
+''' </summary>
+Public Class VerifactuVerbTests
+    Implements IDisposable
+
+    Private stub As StubServer
+    Private ReadOnly host As New OwsHost()
+    Private ReadOnly db As String
+    Private ReadOnly export As String
+    Private extraStub As Process
+
+    Public Sub New()
+        db = TestDb.Create(Path.Combine(host.Dir, "Psdb.db"))
+        export = Path.Combine(host.Dir, "export")
+        stub = New StubServer("FiskalyStub.exe", "k1", "s1")
+        Settings(stub.Port)
+        host.Run("create", "taxpayer")
+        host.Run("create", "fiskaly_client")
+    End Sub
+
+    ''' <summary>The host program's settings (stubs/HostSettings) in the run's registry.</summary>
+    Private Sub Settings(ByVal port As Integer)
+        Dim psi As New ProcessStartInfo("bash", String.Join(" ", {Path.Combine(host.Dir, "host_settings.sh"), "DB=" & db, "EXPORT=" & export,
+            "URL=http://127.0.0.1:" & port & "/api/v1", "API_KEY=k1", "API_SECRET=s1"}.Select(Function(a) """" & a & """")))
+        psi.UseShellExecute = False
+        psi.RedirectStandardOutput = True
+        psi.EnvironmentVariables("HOME") = host.Home
+        Using p = Process.Start(psi)
+            p.StandardOutput.ReadToEnd()
+            p.WaitForExit()
+            Assert.Equal(0, p.ExitCode)
+        End Using
+    End Sub
+
+    ''' <summary>Exports xml as invoice n, runs create_invoice n and gives the fiskaly id kept for it.</summary>
+    Private Function CreateInvoice(ByVal n As Integer, Optional ByVal xml As String = Nothing) As String
+        File.Copy(If(xml, DataFile("factura_2_lineas.xml")), Path.Combine(export, n & "_eFactura.xml"), True)
+        host.Run("create_invoice", n.ToString())
+        Return Rows(n).Last()("Id_fiskaly").ToString()
+    End Function
+
+    Private Function Rows(ByVal n As Integer) As DataRow()
+        Return TestDb.Query(db, "SELECT Id_fiskaly, url, Qr, Texto_qr FROM Facturas_Verifactu WHERE Codigo = ?", CDbl(n)).Rows.Cast(Of DataRow).ToArray()
+    End Function
+
+    Private Function StoredInvoice(ByVal id As String) As JObject
+        Return CType(JObject.Parse(File.ReadAllText(stub.StateFile))("invoices")(id), JObject)
+    End Function
+
+    Private Function LogFile(ByVal name As String) As String
+        Return Path.Combine(host.LogDir(), name)
+    End Function
+
+    <Fact>
+    Public Sub CreateInvoice_RegistersAtFiskalyAndKeepsQrRowAndLogFiles()
+        Dim id = CreateInvoice(641)
+        Dim row = Rows(641).Single()
+        Assert.Equal("REGISTERED", StoredInvoice(id).SelectToken("transmission.registration").ToString())
+        Assert.Contains("nif=B12345674&numserie=F25-0641&fecha=14-03-2025&importe=229.90", row("url").ToString())
+        Assert.StartsWith("QR tributario", row("Texto_qr").ToString())
+        Dim bmp = File.ReadAllBytes(LogFile("qr_" & id & ".bmp"))
+        Assert.Equal("BM", Encoding.ASCII.GetString(bmp, 0, 2))
+        Assert.Equal(bmp, CType(row("Qr"), Byte()))
+        Assert.Contains("Factura ID: " & id, File.ReadAllText(LogFile("qr_info_" & id & ".txt")))
+    End Sub
+
+    <Fact>
+    Public Sub RetrieveInvoice_SavesFiskalyAnswerInLog()
+        Dim id = CreateInvoice(641)
+        host.Run("retrieve_invoice", id)
+        Dim answer = JObject.Parse(File.ReadAllText(LogFile("fiskaly_invoice_retrieve_" & id & ".json")))
+        Assert.Equal(id, answer.SelectToken("content.id").ToString())
+        Assert.Equal("F25-0641", answer.SelectToken("content.data.number").ToString())
+    End Sub
+
+    ''' <summary>Restarts the stand-in on its state with one stored invoice's transmission gone.</summary>
+    Private Sub DropTransmission(ByVal id As String)
+        stub.Dispose()
+        Dim state = JObject.Parse(File.ReadAllText(stub.StateFile))
+        state("invoices")(id)("transmission") = JValue.CreateNull()
+        File.WriteAllText(stub.StateFile, state.ToString())
+        Dim port = StubServer.FreePort()
+        Dim psi As New ProcessStartInfo("mono", String.Join(" ", {Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "FiskalyStub.exe"), port.ToString(), stub.StateFile, "k1", "s1"}.Select(Function(a) """" & a & """")))
+        psi.UseShellExecute = False
+        psi.RedirectStandardOutput = True
+        extraStub = Process.Start(psi)
+        extraStub.StandardOutput.ReadLine()
+        Settings(port)
+    End Sub
+
+    <Fact>
+    Public Sub RetrieveListInvoices_MarksRegisteredValidatedFailedRejectedUnreadableInError()
+        Dim registered = CreateInvoice(641)
+        Dim failed = CreateInvoice(642, VerifactuLibraryTests.XmlVariant(Sub(doc) doc.Descendants("BuyerParty").Descendants("TaxIdentificationNumber").First().Value = "ES12345678A"))
+        Dim unreadable = CreateInvoice(643)
+        TestDb.Exec(db, "INSERT INTO Facturas_Verifactu (Codigo, Id_fiskaly) VALUES (644, ?)", registered)
+        For Each n In {641, 642, 643}
+            TestDb.Exec(db, "INSERT INTO Facturas (Numero, Fecha, Facturado) VALUES (?, ?, 8)", CDbl(n), Date.Today.AddDays(-2).ToString("yyyy-MM-dd HH:mm:ss"))
+        Next
+        ' Outside the window of 15 days: not asked for.
+        TestDb.Exec(db, "INSERT INTO Facturas (Numero, Fecha, Facturado) VALUES (644, ?, 8)", Date.Today.AddDays(-40).ToString("yyyy-MM-dd HH:mm:ss"))
+        DropTransmission(unreadable)
+
+        host.Run("retrieve_list_invoices", "-15")
+
+        Dim f = TestDb.Query(db, "SELECT Numero, Facturado, registrationCsv, invoiceId FROM Facturas ORDER BY Numero").Rows.Cast(Of DataRow).ToArray()
+        Assert.Equal({11L, 9L, 10L, 8L}, f.Select(Function(r) CLng(r("Facturado"))).ToArray())
+        Assert.Equal(StoredInvoice(registered).SelectToken("transmission.registration_csv").ToString(), f(0)("registrationCsv"))
+        Assert.Equal(registered, f(0)("invoiceId"))
+        Assert.Equal("E_RECIPIENT_TAX_NUMBER: NIF del destinatario no válido: 12345678A", f(1)("registrationCsv"))
+        Assert.Equal(unreadable, f(2)("invoiceId"))
+        Assert.False(String.IsNullOrEmpty(f(2)("registrationCsv").ToString()))
+        Assert.True(File.Exists(LogFile("fiskaly_invoice_retrieve_" & failed & ".json")))
+    End Sub
+
+    <Fact>
+    Public Sub RemedyInvoice_SendsXmlAgainForOriginalIdUnderNewId()
+        Dim id = CreateInvoice(641)
+        host.Run("retrieve_invoice", id)
+        host.Run("remedy_invoice", id & "-641")
+        Dim filas = Rows(641)
+        Assert.Equal(2, filas.Length)
+        Dim remedy = StoredInvoice(filas(1)("Id_fiskaly").ToString())
+        Assert.Equal("REMEDY", remedy("type").ToString())
+        Assert.Equal(id, remedy("original_id").ToString())
+        Assert.Equal("F25-0641", remedy.SelectToken("data.number").ToString())
+        Assert.True(File.Exists(LogFile("qr_remedy_" & filas(1)("Id_fiskaly").ToString() & ".bmp")))
+    End Sub
+
+    <Fact>
+    Public Sub CreateCorrectingInvoice_NeedsRetrieveFile_ThenCorrectsOriginalId()
+        Dim id = CreateInvoice(641)
+        ' Without the saved retrieve answer of the original nothing is sent.
+        host.Run("create_correcting_invoice", id & "-641")
+        Assert.Single(Rows(641))
+        host.Run("retrieve_invoice", id)
+        host.Run("create_correcting_invoice", id & "-641")
+        Dim filas = Rows(641)
+        Assert.Equal(2, filas.Length)
+        Dim correcting = StoredInvoice(filas(1)("Id_fiskaly").ToString())
+        Assert.Equal("CORRECTING", correcting("type").ToString())
+        Assert.Equal(id, correcting("original_id").ToString())
+        Assert.Equal("641R", correcting.SelectToken("data.number").ToString())
+        Assert.Equal("R", correcting.SelectToken("data.series").ToString())
+        Assert.Equal(id, JObject.Parse(File.ReadAllText(LogFile("fiskaly_invoice_correcting_debug.json"))).SelectToken("content.id").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub CreatePdfInvoice_WritesInvoicePdfWithStoredQr()
+        CreateInvoice(641)
+        host.Run("create_pdf_invoice", "641")
+        Dim reader As New PdfReader(Path.Combine(export, "641_eFactura.pdf"))
+        Assert.Equal(1, reader.NumberOfPages)
+        Dim page = Encoding.GetEncoding(1252).GetString(reader.GetPageContent(1))
+        Assert.Contains("/img0 Do", page)
+        Assert.DoesNotContain("Error al insertar QR", page)
+        Assert.Contains("QR tributario", page)
+        Assert.Contains("0641", page)
+        reader.Close()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        stub.Dispose()
+        If extraStub IsNot Nothing AndAlso Not extraStub.HasExited Then extraStub.Kill()
+        host.Dispose()
     End Sub
 End Class
