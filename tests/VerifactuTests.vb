@@ -10,7 +10,18 @@ Imports iTextSharp.text.pdf
 ''' builders, the QR and PDF writers).
 ''' </summary>
 Public Class VerifactuLibraryTests
+    Implements IDisposable
+
     Private Const FiskalyId As String = "500a9c4a-5174-4987-baa8-4d5e452f2f7f"
+    Private ReadOnly tmp As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "vf_" & Guid.NewGuid().ToString("N"))).FullName
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(tmp, True)
+    End Sub
+
+    Private Function TmpFile(ByVal name As String) As String
+        Return Path.Combine(tmp, name)
+    End Function
 
     Private Shared Function D(ByVal o As Object) As Dictionary(Of String, Object)
         Return CType(o, Dictionary(Of String, Object))
@@ -28,11 +39,11 @@ Public Class VerifactuLibraryTests
         Return D(D(Item(invoice, i)("system"))("category"))
     End Function
 
-    ''' <summary>factura_2_lineas.xml changed by edit, written to a temp file.</summary>
-    Friend Shared Function XmlVariant(ByVal edit As Action(Of XDocument)) As String
+    ''' <summary>factura_2_lineas.xml changed by edit, written into dir.</summary>
+    Friend Shared Function XmlVariant(ByVal dir As String, ByVal edit As Action(Of XDocument)) As String
         Dim doc = XDocument.Load(DataFile("factura_2_lineas.xml"))
         edit(doc)
-        Dim p = Path.Combine(Path.GetTempPath(), "fact_" & Guid.NewGuid().ToString("N") & ".xml")
+        Dim p = Path.Combine(dir, "fact_" & Guid.NewGuid().ToString("N") & ".xml")
         doc.Save(p)
         Return p
     End Function
@@ -67,7 +78,7 @@ Public Class VerifactuLibraryTests
 
     <Fact>
     Public Sub Parse_LineWithoutGrossAmount_SpreadsDiscountPerUnitAndAddsVatOnRecomputedBase()
-        Dim xml = XmlVariant(Sub(doc)
+        Dim xml = XmlVariant(tmp, Sub(doc)
                                  Dim l = Line(doc, 1)
                                  l.Element("GrossAmount").Remove()
                                  l.SetElementValue("Quantity", "3")
@@ -84,7 +95,7 @@ Public Class VerifactuLibraryTests
 
     <Fact>
     Public Sub Parse_SpecialTaxableEvent_MakesLineNoVatWithCauseAndNoTaxAdded()
-        Dim xml = XmlVariant(Sub(doc) Line(doc, 0).Add(New XElement("SpecialTaxableEvent",
+        Dim xml = XmlVariant(tmp, Sub(doc) Line(doc, 0).Add(New XElement("SpecialTaxableEvent",
                                  New XElement("SpecialTaxableEventCode", "01"),
                                  New XElement("SpecialTaxableEventReason", "Exenta"))))
         Dim inv = Fiskaly.Parse_facturae_to_fiskaly_invoice(xml)
@@ -98,7 +109,7 @@ Public Class VerifactuLibraryTests
 
     <Fact>
     Public Sub Parse_WithheldTaxType02_GoesBesideDataAsVatWithholding()
-        Dim xml = XmlVariant(Sub(doc) doc.Descendants("Invoice").First().Element("TaxesOutputs").AddAfterSelf(
+        Dim xml = XmlVariant(tmp, Sub(doc) doc.Descendants("Invoice").First().Element("TaxesOutputs").AddAfterSelf(
                                  New XElement("TaxesWithheld",
                                      New XElement("Tax", New XElement("TaxTypeCode", "04"), New XElement("TaxRate", "15.00"),
                                          New XElement("TaxableBase", New XElement("TotalAmount", "190.00")), New XElement("TaxAmount", New XElement("TotalAmount", "28.50"))),
@@ -111,8 +122,8 @@ Public Class VerifactuLibraryTests
 
     <Fact>
     Public Sub Parse_WithoutInvoiceOrBuyerParty_Throws()
-        Dim noInvoice = XmlVariant(Sub(doc) doc.Descendants("Invoices").Remove())
-        Dim noBuyer = XmlVariant(Sub(doc) doc.Descendants("BuyerParty").Remove())
+        Dim noInvoice = XmlVariant(tmp, Sub(doc) doc.Descendants("Invoices").Remove())
+        Dim noBuyer = XmlVariant(tmp, Sub(doc) doc.Descendants("BuyerParty").Remove())
         Assert.Contains("<Invoice>", Assert.ThrowsAny(Of Exception)(Function() Fiskaly.Parse_facturae_to_fiskaly_invoice(noInvoice)).Message)
         Assert.Contains("<BuyerParty>", Assert.ThrowsAny(Of Exception)(Function() Fiskaly.Parse_facturae_to_fiskaly_invoice(noBuyer)).Message)
     End Sub
@@ -131,7 +142,7 @@ Public Class VerifactuLibraryTests
 
     <Fact>
     Public Sub ParseV4_SendsGrossAmountAsLineTotalAndDiscountPerUnit()
-        Dim json = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".json")
+        Dim json = TmpFile("saved.json")
         Dim inv = Fiskaly.Parse_facturae_to_fiskaly_invoice_V4(DataFile("factura_2_lineas.xml"), json)
         Assert.Equal("F25-0641", Data(inv)("number"))
         Assert.Equal("90.00", Item(inv, 1)("full_amount"))
@@ -161,15 +172,15 @@ Public Class VerifactuLibraryTests
 
     ' ---------------- Correcting and remedy invoices ----------------
 
-    Private Shared Function RetrieveFile(ByVal id As String) As String
-        Dim p = Path.Combine(Path.GetTempPath(), "retrieve_" & Guid.NewGuid().ToString("N") & ".json")
+    Private Function RetrieveFile(ByVal id As String) As String
+        Dim p = TmpFile("retrieve_" & Guid.NewGuid().ToString("N") & ".json")
         File.WriteAllText(p, If(id Is Nothing, "{""content"":{""state"":""ISSUED""}}", "{""content"":{""id"":""" & id & """,""state"":""ISSUED""}}"))
         Return p
     End Function
 
     <Fact>
     Public Sub CorrectingInvoice_NamesOriginalIdUnderNewSeriesNumberAndDate_AndThrowsWithoutId()
-        Dim saved = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".json")
+        Dim saved = TmpFile("saved.json")
         Dim inv = Fiskaly.Build_correcting_invoice_from_xml(DataFile("factura_2_lineas.xml"), RetrieveFile(FiskalyId), "R", "641R", New Date(2025, 4, 2), saved)
         Dim content = D(inv("content"))
         Assert.Equal("CORRECTING", content("type"))
@@ -184,7 +195,7 @@ Public Class VerifactuLibraryTests
 
     <Fact>
     Public Sub RemedyInvoice_SendsXmlInvoiceAgainForOriginalId()
-        Dim saved = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".json")
+        Dim saved = TmpFile("saved.json")
         Dim inv = Fiskaly.Build_remedy_invoice_from_xml_and_retrieve(DataFile("factura_2_lineas.xml"), RetrieveFile(FiskalyId), saved)
         Assert.Equal("REMEDY", D(inv("content"))("type"))
         Assert.Equal(FiskalyId, D(inv("content"))("id"))
@@ -203,7 +214,7 @@ Public Class VerifactuLibraryTests
 
     <Fact>
     Public Sub ExtraerYGuardarQr_WritesPngAndLogsTextAndUrl()
-        Dim dir = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))).FullName
+        Dim dir = tmp
         Dim png = Path.Combine(dir, "qr.png")
         Dim log = Path.Combine(dir, "log.txt")
         Dim answer = FiskalyAnswer(FiskalyId)
@@ -216,7 +227,7 @@ Public Class VerifactuLibraryTests
 
     <Fact>
     Public Sub GuardarQrYInfoBmpDb_WritesBmpInfoAndVerifactuRow()
-        Dim dir = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))).FullName
+        Dim dir = tmp
         Dim db = TestDb.Create(Path.Combine(dir, "Psdb.db"))
         Dim bmp = Path.Combine(dir, "qr.bmp")
         Dim info = Path.Combine(dir, "qr_info.txt")
@@ -233,8 +244,8 @@ Public Class VerifactuLibraryTests
 
     ' ---------------- PDF ----------------
 
-    Private Shared Function PdfOf(ByVal write As Action(Of String, String, String, String)) As String
-        Dim dir = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))).FullName
+    Private Function PdfOf(ByVal write As Action(Of String, String, String, String)) As String
+        Dim dir = tmp
         Dim qr = Path.Combine(dir, "qr.bmp")
         Using ms As New MemoryStream(Convert.FromBase64String(JObject.Parse(FiskalyAnswer(FiskalyId)).SelectToken("content.compliance.code.image.data").ToString()))
             Using img = System.Drawing.Image.FromStream(ms)
@@ -366,7 +377,7 @@ Public Class VerifactuVerbTests
     <Fact>
     Public Sub RetrieveListInvoices_MarksRegisteredValidatedFailedRejectedUnreadableInError()
         Dim registered = CreateInvoice(641)
-        Dim failed = CreateInvoice(642, VerifactuLibraryTests.XmlVariant(Sub(doc) doc.Descendants("BuyerParty").Descendants("TaxIdentificationNumber").First().Value = "ES12345678A"))
+        Dim failed = CreateInvoice(642, VerifactuLibraryTests.XmlVariant(host.Dir, Sub(doc) doc.Descendants("BuyerParty").Descendants("TaxIdentificationNumber").First().Value = "ES12345678A"))
         Dim unreadable = CreateInvoice(643)
         TestDb.Exec(db, "INSERT INTO Facturas_Verifactu (Codigo, Id_fiskaly) VALUES (644, ?)", registered)
         For Each n In {641, 642, 643}
@@ -437,6 +448,8 @@ Public Class VerifactuVerbTests
     Public Sub Dispose() Implements IDisposable.Dispose
         stub.Dispose()
         If extraStub IsNot Nothing AndAlso Not extraStub.HasExited Then extraStub.Kill()
+        extraStub?.WaitForExit(5000)
+        File.Delete(stub.StateFile)
         host.Dispose()
     End Sub
 End Class
