@@ -35,7 +35,7 @@ Public Class LabVerbTests
         Public Sub Orden(ByVal numero As Integer, ByVal docE As Integer, Optional ByVal estado As Integer = 11)
             Exec("INSERT INTO Ordenes (Numero, Fecha, Codigo, Razon_Social, Referencia, Colaborador, Doc_E, Prescripcion, Estado, " &
                  "Cerrada, Fecha_Cierre, Fecha_Entrega, Descripcion) VALUES (?, ?, '0001', 'Clinica Sol SL', 'Juan', 'Dra. Ruiz', ?, ?, ?, " &
-                 "'Prescripción', ?, ?, 'Corona')", numero, Now.Date, docE, CStr(docE), estado, Now.Date, Now.Date.AddDays(5))
+                 "'Prescripción', ?, ?, 'Corona')", numero, Fecha(Now.Date), docE, CStr(docE), estado, Fecha(Now.Date), Fecha(Now.Date.AddDays(5)))
             Exec("INSERT INTO Ordenes_Color (Id, Codigo, Guia, Color) VALUES (1, ?, 'Vita', 'A2')", CStr(numero))
             Exec("INSERT INTO Ordenes_Comentarios (Id, Codigo, Comentarios, Descripcion) VALUES (1, ?, 'previo', '')", CStr(numero))
         End Sub
@@ -67,6 +67,11 @@ Public Class LabVerbTests
             Host.Dispose()
         End Sub
     End Class
+
+    ''' <summary>A date as the OleDb stand-in keeps it.</summary>
+    Private Shared Function Fecha(ByVal d As Date) As String
+        Return d.ToString("yyyy-MM-dd HH:mm:ss")
+    End Function
 
     Private Shared Function Ids(ByVal a As JToken) As String
         Return String.Join(",", a.Select(Function(x) CStr(x("id"))))
@@ -258,7 +263,7 @@ Public Class LabVerbTests
             lab.Orden(42, 501)
             lab.Exec("UPDATE Ordenes SET Cerrada = 'Terminada' WHERE Numero = 42")
             lab.Orden(43, 502)
-            lab.Exec("UPDATE Ordenes SET Fecha_Cierre = ? WHERE Numero = 43", Now.Date.AddDays(-3))
+            lab.Exec("UPDATE Ordenes SET Fecha_Cierre = ? WHERE Numero = 43", Fecha(Now.Date.AddDays(-3)))
             lab.Run("send", "ordenes_estado")
 
             Dim e = CType(lab.State()("estadosprescripciones"), JObject)
@@ -271,7 +276,7 @@ Public Class LabVerbTests
     Private Shared Sub Albaran(ByVal lab As Lab, ByVal decl As String)
         lab.Orden(42, 501)
         lab.Exec("INSERT INTO Albaranes (Numero, Fecha, Codigo, Razon_Social, Serie, Referencia, Descuento, Descuento_PP, Gastos, Total, Doc_E, Estado) " &
-                 "VALUES (7, ?, '0001', 'Clinica Sol SL', 'A', 'Juan', 0, 0, 0, 121, 42, 10)", Now.Date)
+                 "VALUES (7, ?, '0001', 'Clinica Sol SL', 'A', 'Juan', 0, 0, 0, 121, 42, 10)", Fecha(Now.Date))
         lab.Exec("INSERT INTO Albaranes_Lineas (ID, Numero, Codigo, Descripcion, Cantidad, Precio, DTO, IVA, Importe, Lote) " &
                  "VALUES (1, 7, 'P1', 'Corona', 1, 100, 0, 21, 100, 'L1')")
         Dim export = Path.Combine(lab.Host.Dir, "Export")
