@@ -65,6 +65,7 @@ Public Class LabVerbTests
         Public Sub Dispose() Implements IDisposable.Dispose
             Stub.Dispose()
             Host.Dispose()
+            File.Delete(Stub.StateFile)
         End Sub
     End Class
 
