@@ -22,16 +22,7 @@ Public Class FiskalyAccountTests
         Public Sub New(ParamArray ajustes As String())
             Export = Path.Combine(Host.Home, "export")
             Dim args = {"URL=" & Stub.Url & "api/v1", "API_KEY=" & Clave, "API_SECRET=" & Secreto, "EXPORT=" & Export}.Concat(ajustes)
-            Dim psi As New ProcessStartInfo("bash", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "host_settings.sh") & """ " &
-                                            String.Join(" ", args.Select(Function(a) """" & a & """")))
-            psi.UseShellExecute = False
-            psi.RedirectStandardOutput = True
-            psi.EnvironmentVariables("HOME") = Host.Home
-            Using p = Process.Start(psi)
-                p.StandardOutput.ReadToEnd()
-                p.WaitForExit()
-                Assert.Equal(0, p.ExitCode)
-            End Using
+            Host.HostSettings(args.ToArray())
         End Sub
 
         ''' <summary>Runs each verb ("create taxpayer") in turn.</summary>

@@ -60,6 +60,20 @@ Public Class OwsHost
         End Using
     End Function
 
+    ''' <summary>Writes the host program's settings (stubs/HostSettings, NAME=VALUE) into this run's registry.</summary>
+    Public Sub HostSettings(ParamArray settings As String())
+        Dim psi As New ProcessStartInfo("bash", """" & Path.Combine(Dir, "host_settings.sh") & """ " &
+                                        String.Join(" ", settings.Select(Function(a) """" & a & """")))
+        psi.UseShellExecute = False
+        psi.RedirectStandardOutput = True
+        psi.EnvironmentVariables("HOME") = Home
+        Using p = Process.Start(psi)
+            p.StandardOutput.ReadToEnd()
+            p.WaitForExit()
+            Assert.Equal(0, p.ExitCode)
+        End Using
+    End Sub
+
     ''' <summary>The Log folder the program writes beside itself.</summary>
     Public Function LogDir() As String
         Return Path.Combine(Dir, "Log")

@@ -306,16 +306,7 @@ Public Class VerifactuVerbTests
 
     ''' <summary>The host program's settings (stubs/HostSettings) in the run's registry.</summary>
     Private Sub Settings(ByVal port As Integer)
-        Dim psi As New ProcessStartInfo("bash", String.Join(" ", {Path.Combine(host.Dir, "host_settings.sh"), "DB=" & db, "EXPORT=" & export,
-            "URL=http://127.0.0.1:" & port & "/api/v1", "API_KEY=k1", "API_SECRET=s1"}.Select(Function(a) """" & a & """")))
-        psi.UseShellExecute = False
-        psi.RedirectStandardOutput = True
-        psi.EnvironmentVariables("HOME") = host.Home
-        Using p = Process.Start(psi)
-            p.StandardOutput.ReadToEnd()
-            p.WaitForExit()
-            Assert.Equal(0, p.ExitCode)
-        End Using
+        host.HostSettings("DB=" & db, "EXPORT=" & export, "URL=http://127.0.0.1:" & port & "/api/v1", "API_KEY=k1", "API_SECRET=s1")
     End Sub
 
     ''' <summary>Exports xml as invoice n, runs create_invoice n and gives the fiskaly id kept for it.</summary>
