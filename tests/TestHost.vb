@@ -146,29 +146,28 @@ Public Module TestDb
     End Function
 
     Public Sub Exec(ByVal dbPath As String, ByVal sql As String, ParamArray values As Object())
-        Using cn As New SqliteConnection("Data Source=" & dbPath)
-            cn.Open()
-            Using cmd As New SqliteCommand(sql, cn)
-                For Each v In values
-                    cmd.Parameters.Add(New SqliteParameter() With {.Value = v})
-                Next
-                cmd.ExecuteNonQuery()
-            End Using
-        End Using
+        Run(dbPath, sql, values, Function(cmd) cmd.ExecuteNonQuery())
     End Sub
 
     Public Function Query(ByVal dbPath As String, ByVal sql As String, ParamArray values As Object()) As DataTable
+        Return Run(dbPath, sql, values, Function(cmd)
+                                            Dim dt As New DataTable()
+                                            Using r = cmd.ExecuteReader()
+                                                dt.Load(r)
+                                            End Using
+                                            Return dt
+                                        End Function)
+    End Function
+
+    ''' <summary>Opens the file, binds the values to the ? parameters in order and hands the command on.</summary>
+    Private Function Run(Of T)(ByVal dbPath As String, ByVal sql As String, ByVal values As Object(), ByVal work As Func(Of SqliteCommand, T)) As T
         Using cn As New SqliteConnection("Data Source=" & dbPath)
             cn.Open()
             Using cmd As New SqliteCommand(sql, cn)
                 For Each v In values
                     cmd.Parameters.Add(New SqliteParameter() With {.Value = v})
                 Next
-                Dim dt As New DataTable()
-                Using r = cmd.ExecuteReader()
-                    dt.Load(r)
-                End Using
-                Return dt
+                Return work(cmd)
             End Using
         End Using
     End Function
