@@ -361,4 +361,24 @@ Public Class LabVerbTests
             Assert.Equal(New Date(2026, 12, 19), CDate(d("Fecha_Entrega")))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub WsdirAceptaNewAlb_AlbaranDelProveedor()
+        Using lab As New Lab()
+            lab.Run("wsdir", "acepta_new_alb", "42", "501", "2026-12-20", "2026-12-19", "Cerrada", "7", "121", "0001")
+
+            Dim d = lab.State()("deliveries")("42")
+            Assert.Equal({"501", "Cerrada", "Alb.7.pdf"}, {CStr(d("ID")), CStr(d("Estado")), CStr(d("Albaran"))})
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WsdirAceptaNew_EstadoDeLaOrden()
+        Using lab As New Lab()
+            lab.Run("wsdir", "acepta_new", "42", "501", "2026-12-20", "2026-12-19", "Aceptada", "0", "0", "0001")
+
+            Dim e = lab.State()("estados")(0)
+            Assert.Equal({"501", "42", "Aceptada"}, {CStr(e("id")), CStr(e("Orden")), CStr(e("Estado"))})
+        End Using
+    End Sub
 End Class

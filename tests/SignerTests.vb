@@ -199,9 +199,49 @@ Public Class SignerTests
         Dim txt = Path.ChangeExtension(xml, ".txt")
         File.Copy(xml, txt)
         Assert.Equal("Tipo de archivo no soportado.", Consola(Sub() lib_.FirmarArchivo(txt)).Trim())
+    End Sub
 
-        ' By design: FirmarPDF needs a Windows CNG key, which Mono does not have.
+    <Fact>
+    Public Sub Firmar_PdfConPfx_LaFirmaSeVerifica()
+        Registro(Nothing)
         Dim pdf = Copia("blanco.pdf")
-        Assert.Contains("Error: La clave privada no es compatible con RSACng.", Consola(Sub() lib_.FirmarArchivo(pdf)))
+        Dim salida = ConVentana(Sub(f) Firmar(f, pdf, Certificado.Value, Clave, CN))
+        Assert.Contains("Archivo PDF firmado.", salida)
+        Assert.DoesNotContain("Error", salida)
+        Dim campos = New iTextSharp.text.pdf.PdfReader(Path.ChangeExtension(Firmado(pdf), ".pdf")).AcroFields
+        Dim pkcs7 = campos.VerifySignature(campos.GetSignatureNames().Single())
+        Assert.True(pkcs7.Verify())
+        Assert.Contains("CN=" & CN, pkcs7.SigningCertificate.SubjectDN.ToString())
+    End Sub
+
+    ''' <summary>Clicks "Seleccionar de almacén" and, in the picker, takes the test certificate with Aceptar, or Cancelar.</summary>
+    Private Shared Sub Elegir(ByVal f As Form, ByVal aceptar As Boolean)
+        Dim t As New Timer With {.Interval = 50}
+        AddHandler t.Tick, Sub()
+                               Dim dlg = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) x.Text = "Seleccione un certificado")
+                               If dlg Is Nothing Then Return
+                               t.Stop()
+                               Dim lista = dlg.Controls.OfType(Of ListBox)().Single()
+                               lista.SelectedIndex = lista.FindString(CN)
+                               If aceptar Then dlg.AcceptButton.PerformClick() Else dlg.CancelButton.PerformClick()
+                           End Sub
+        t.Start()
+        CType(Campo(f, "btnSeleccionarDesdeAlmacen"), Button).PerformClick()
+        t.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub SeleccionarDeAlmacen_AceptarPoneElCN_CancelarDejaElCampo()
+        Assert.Contains("1 certificate(s) added to store My.", EnAlmacen.Value)
+        Registro(Nothing)
+        Dim leidos As New List(Of String)
+        ConVentana(Sub(f)
+                       Elegir(f, True)
+                       leidos.Add(Campo(f, "txtSubjCertificado").Text)
+                       Campo(f, "txtSubjCertificado").Text = "Otro"
+                       Elegir(f, False)
+                       leidos.Add(Campo(f, "txtSubjCertificado").Text)
+                   End Sub)
+        Assert.Equal({CN, "Otro"}, leidos)
     End Sub
 End Class

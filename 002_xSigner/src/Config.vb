@@ -41,7 +41,7 @@ Public Class Config
 
     Private Sub btnSeleccionarDesdeAlmacen_Click(sender As Object, e As EventArgs) Handles btnSeleccionarDesdeAlmacen.Click
         ' Abre el cuadro de diálogo para seleccionar un certificado del almacén del sistema
-        Dim store As New X509Store(StoreLocation.CurrentUser)
+        Dim store As New X509Store(StoreName.My, StoreLocation.CurrentUser)
         store.Open(OpenFlags.ReadOnly)
 
         Dim certSelected As X509Certificate2Collection = X509Certificate2UI.SelectFromCollection(store.Certificates, "Seleccione un certificado", "Seleccione un certificado para firmar", X509SelectionFlag.SingleSelection)

@@ -332,11 +332,11 @@ Public Module MainModule
                         Else
                             dbConnection = objws.GetResponse_POST_String(sRutaWS_albaranes, "[" & sRespuesta & "]")
                         End If
-                    Case "entrega" 'Nuevo albarán
+                    Case "entrega", "acepta_new_alb" 'Nuevo albarán
                         If boolLog Then Log("Ruta : " & sRutaWS_albaranes, w)
                         If boolLog Then Log("json[" & sRespuesta & "]", w)
                         dbConnection = objws.GetResponse_POST_String(sRutaWS_albaranes, "[" & sRespuesta & "]")
-                    Case "aceptar"
+                    Case "aceptar", "acepta_new"
                         If boolLog Then Log("json[" & sRespuesta & "]", w)
                         dbConnection = objws.GetResponse_POST_String(uristringWS, "[" & sRespuesta & "]")
                     Case "new_ord"
