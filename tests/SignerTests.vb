@@ -20,12 +20,19 @@ Public Class SignerTests
     Private Shared ReadOnly EnAlmacen As New Lazy(Of String)(Function() Ejecutar("certmgr", "-add -c -p " & Clave & " My """ & Certificado.Value & """"))
 
     ' openssl 3 writes AES PFX files by default; Mono's PKCS#12 reader needs 3DES and SHA1.
+    ' Mono's store drops the private key of a key whose D or CRT values are shorter than full
+    ' length (their padded form starts with a zero byte; about one key in twenty): such a key is
+    ' made again.
     Private Shared Function CrearCertificado() As String
         Dim dir = Path.Combine(Path.GetTempPath(), "firma_" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(dir)
-        Ejecutar("openssl", "req -x509 -newkey rsa:2048 -nodes -days 30 -subj ""/CN=" & CN & """ -keyout key.pem -out cert.pem", dir)
-        Ejecutar("openssl", "pkcs12 -export -inkey key.pem -in cert.pem -out cert.pfx -passout pass:" & Clave &
-                 " -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES -macalg sha1", dir)
+        Dim p As Security.Cryptography.RSAParameters
+        Do
+            Ejecutar("openssl", "req -x509 -newkey rsa:2048 -nodes -days 30 -subj ""/CN=" & CN & """ -keyout key.pem -out cert.pem", dir)
+            Ejecutar("openssl", "pkcs12 -export -inkey key.pem -in cert.pem -out cert.pfx -passout pass:" & Clave &
+                     " -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES -macalg sha1", dir)
+            p = CType(New X509Certificate2(Path.Combine(dir, "cert.pfx"), Clave, X509KeyStorageFlags.Exportable).PrivateKey, Security.Cryptography.RSA).ExportParameters(True)
+        Loop Until {p.D, p.DP, p.DQ, p.InverseQ}.All(Function(b) b(0) <> 0)
         File.Delete(Path.Combine(dir, "key.pem"))
         Return Path.Combine(dir, "cert.pfx")
     End Function
