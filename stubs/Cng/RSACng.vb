@@ -2,7 +2,6 @@
 ' X509Certificate2.GetRSAPrivateKey hands out on Windows: Mono has no CNG, so the RSACng wraps the
 ' RSA key Mono has for the certificate and hands every operation on to it. Compiled into
 ' FirmaDigitalLib and xSigner, which name RSACng. Only the members that they and iText call.
-Imports System.IO
 Imports System.Runtime.CompilerServices
 Imports System.Security.Cryptography
 Imports System.Security.Cryptography.X509Certificates
@@ -29,7 +28,6 @@ Namespace Global.System.Security.Cryptography
         Public Sub New(ByVal clave As RSA)
             Me.clave = clave
             KeySizeValue = clave.KeySize
-            LegalKeySizesValue = clave.LegalKeySizes
         End Sub
 
         Public Overrides Function SignHash(ByVal hash As Byte(), ByVal hashAlgorithm As HashAlgorithmName, ByVal padding As RSASignaturePadding) As Byte()
@@ -39,12 +37,6 @@ Namespace Global.System.Security.Cryptography
         Protected Overrides Function HashData(ByVal data As Byte(), ByVal offset As Integer, ByVal count As Integer, ByVal hashAlgorithm As HashAlgorithmName) As Byte()
             Using h = Global.System.Security.Cryptography.HashAlgorithm.Create(hashAlgorithm.Name)
                 Return h.ComputeHash(data, offset, count)
-            End Using
-        End Function
-
-        Protected Overrides Function HashData(ByVal data As Stream, ByVal hashAlgorithm As HashAlgorithmName) As Byte()
-            Using h = Global.System.Security.Cryptography.HashAlgorithm.Create(hashAlgorithm.Name)
-                Return h.ComputeHash(data)
             End Using
         End Function
 
