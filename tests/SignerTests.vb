@@ -104,6 +104,22 @@ Public Class SignerTests
         CType(Campo(f, "btnFirmar"), Button).PerformClick()
     End Sub
 
+    ''' <summary>Runs the action and returns the texts of the message boxes it showed, each closed with OK.</summary>
+    Private Shared Function Avisos(ByVal accion As Action) As List(Of String)
+        Dim textos As New List(Of String)
+        Dim t As New Timer With {.Interval = 50}
+        AddHandler t.Tick, Sub()
+                               For Each caja In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.GetType().Name = "MessageBoxForm").ToList()
+                                   textos.Add(CStr(caja.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(caja)))
+                                   caja.Close()
+                               Next
+                           End Sub
+        t.Start()
+        accion()
+        t.Dispose()
+        Return textos
+    End Function
+
     Private Shared Function Firmado(ByVal archivo As String) As String
         Return Path.Combine(Path.GetDirectoryName(archivo), Path.GetFileNameWithoutExtension(archivo) & "_signed.xml")
     End Function
@@ -151,10 +167,15 @@ Public Class SignerTests
         Assert.Contains("Archivo XML firmado.", salida)
         Using key = Registry.CurrentUser.OpenSubKey(RutaEFac)
             Assert.Equal(Certificado.Value, key.GetValue("Cert"))
-            Assert.Equal(Clave, key.GetValue("Pass"))
+            ' The password is kept with DPAPI, not as text.
+            Dim pass = Assert.IsType(Of Byte())(key.GetValue("Pass"))
+            Assert.Equal(Clave, Text.Encoding.UTF8.GetString(Security.Cryptography.ProtectedData.Unprotect(pass, Nothing, Security.Cryptography.DataProtectionScope.CurrentUser)))
             Assert.Equal(CN, key.GetValue("CN"))
         End Using
         Verificar(Firmado(xml))
+        Dim leida As String = Nothing
+        ConVentana(Sub(f) leida = Campo(f, "txtPassword").Text)
+        Assert.Equal(Clave, leida)
     End Sub
 
     <Fact>
@@ -162,11 +183,27 @@ Public Class SignerTests
         Registro(Nothing)
         Dim xml = Copia("para_firmar.xml")
         For Each ruta In {"", xml & ".no"}
-            Dim salida = ConVentana(Sub(f) Firmar(f, ruta, Certificado.Value, Clave, CN))
-            Assert.Equal("Error: Selecciona un archivo válido", salida.Trim().Split(ControlChars.Lf).Last().Trim())
+            Dim mostrados As List(Of String) = Nothing
+            ConVentana(Sub(f) mostrados = Avisos(Sub() Firmar(f, ruta, Certificado.Value, Clave, CN)))
+            Assert.Equal({"Error: Selecciona un archivo válido"}, mostrados)
         Next
         Assert.Null(Registry.CurrentUser.OpenSubKey(RutaEFac))
         Assert.Single(Directory.GetFiles(Path.GetDirectoryName(xml)))
+    End Sub
+
+    ''' <summary>A wrong password, or a PDF that can't be read: the window tells of the error and no signed file is left.</summary>
+    <Theory>
+    <InlineData("para_firmar.xml", "mala")>
+    <InlineData("roto.pdf", Clave)>
+    Public Sub Firmar_ConError_LoAvisaEnLaVentana(ByVal nombre As String, ByVal pass As String)
+        Registro(Nothing)
+        Dim archivo = Path.Combine(Path.GetDirectoryName(Copia("para_firmar.xml")), nombre)
+        If nombre = "roto.pdf" Then File.WriteAllText(archivo, "no es un PDF")
+        Dim mostrados As List(Of String) = Nothing
+        Dim salida = ConVentana(Sub(f) mostrados = Avisos(Sub() Firmar(f, archivo, Certificado.Value, pass, CN)))
+        Assert.StartsWith("Error al firmar archivo: ", Assert.Single(mostrados))
+        Assert.DoesNotContain("firmado.", salida)
+        Assert.Single(Directory.GetFiles(Path.GetDirectoryName(archivo), Path.GetFileNameWithoutExtension(nombre) & "*"))
     End Sub
 
     <Theory>

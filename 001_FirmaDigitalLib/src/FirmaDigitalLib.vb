@@ -11,8 +11,8 @@ Imports System.Xml
 Imports iTextSharp.text.pdf.security
 
 ''' <summary>
-''' Settings are read again from HKEY_CURRENT_USER on every call. Results and errors are only
-''' written to the console, so callers get no return value or exception.
+''' Settings are read again from HKEY_CURRENT_USER on every call. Results and errors are written
+''' to the console; a signing error is also thrown to the caller.
 ''' </summary>
 Public Class FirmaDigitalLib
     ' Rutas del registro
@@ -31,7 +31,7 @@ Public Class FirmaDigitalLib
 #Region "Pruebas Firma"
 
     ''' <summary>
-    ''' Never throws, since every failure is caught and printed. The output is saved beside the
+    ''' A failure is printed; an error while signing is thrown again. The output is saved beside the
     ''' input and any existing copy is overwritten, e.g. C:\f\inv.pdf gives C:\f\inv_signed.pdf.
     ''' </summary>
     Public Sub FirmarArchivo(archivoPath As String)
@@ -46,7 +46,9 @@ Public Class FirmaDigitalLib
             Using key As RegistryKey = Registry.CurrentUser.OpenSubKey(baseRegistryPath)
                 If key IsNot Nothing Then
                     cert = key.GetValue(certKey, String.Empty).ToString()
-                    pass = key.GetValue(passKey, String.Empty).ToString()
+                    ' xSigner keeps the password encrypted (DPAPI); a plain text value is read as it is.
+                    Dim valorPass = key.GetValue(passKey, String.Empty)
+                    pass = If(TypeOf valorPass Is Byte(), DescifrarDatos(valorPass), valorPass.ToString())
                     registrySubjectFilterValue = key.GetValue(SubjectFilterKey, String.Empty).ToString()
                     ' Only the exact text "1" selects the store. Any other value, or a missing
                     ' value, means the certificate file is used.
@@ -142,6 +144,7 @@ Public Class FirmaDigitalLib
 
         Catch ex As Exception
             Console.WriteLine("Error al firmar: " & ex.Message)
+            Throw
         End Try
     End Sub
 
@@ -217,12 +220,11 @@ Public Class FirmaDigitalLib
                     appearance.Location = "España"
 
                     ' Obtener la clave privada
-                    Dim claveRsa As RSACng = TryCast(cert.GetRSAPrivateKey(), RSACng)
-                    ' Nothing is returned for non-RSA keys, for certificates without a private
-                    ' key, and for RSA keys that are not CNG.
+                    Dim claveRsa As RSA = cert.GetRSAPrivateKey()
+                    ' Nothing is returned for non-RSA keys and for certificates without a private
+                    ' key. CNG and CryptoAPI keys both sign.
                     If claveRsa Is Nothing Then
-                        Console.WriteLine("Error: La clave privada no es compatible con RSACng.")
-                        Return
+                        Throw New CryptographicException("La clave privada no es RSA.")
                     End If
 
                     ' Crear el firmante externo
@@ -239,6 +241,9 @@ Public Class FirmaDigitalLib
             End Using
         Catch ex As Exception
             Console.WriteLine("Error al firmar el PDF: " & ex.Message)
+            ' The output of a failed signing is empty or broken.
+            File.Delete(outputPdf)
+            Throw
         End Try
     End Sub
 
@@ -261,14 +266,14 @@ Public Class FirmaDigitalLib
 End Class
 
 
-' Se crea un firmante externo para RSACng
+' Se crea un firmante externo para la clave RSA (CNG o CryptoAPI)
 Public Class RSACngSignature
     Implements IExternalSignature
 
-    Private ReadOnly claveRsa As RSACng
+    Private ReadOnly claveRsa As RSA
     Private ReadOnly hashAlgorithm As String
 
-    Public Sub New(rsa As RSACng, hashAlgorithm As String)
+    Public Sub New(rsa As RSA, hashAlgorithm As String)
         claveRsa = rsa
         Me.hashAlgorithm = hashAlgorithm
     End Sub

@@ -80,7 +80,7 @@ Public Class Config
 
             ' Verifica que la ruta del archivo esté seleccionada
             If String.IsNullOrEmpty(archivoPath) OrElse Not File.Exists(archivoPath) Then
-                Console.WriteLine("Error: Selecciona un archivo válido")
+                MessageBox.Show("Error: Selecciona un archivo válido")
                 Return
             Else
 
@@ -93,7 +93,7 @@ Public Class Config
             End If
 
         Catch ex As Exception
-            Console.WriteLine("Error al firmar archivo: " & ex.Message)
+            MessageBox.Show("Error al firmar archivo: " & ex.Message)
         End Try
     End Sub
 
@@ -102,7 +102,8 @@ Public Class Config
         Try
             Using registryKey As RegistryKey = Registry.CurrentUser.CreateSubKey(baseRegistryPath)
                 registryKey.SetValue("Cert", certificadoPath, RegistryValueKind.String)
-                registryKey.SetValue("Pass", certificadoPassword, RegistryValueKind.String)
+                ' DPAPI: only the same user can read the password back.
+                registryKey.SetValue("Pass", ProtectedData.Protect(System.Text.Encoding.UTF8.GetBytes(certificadoPassword), Nothing, DataProtectionScope.CurrentUser), RegistryValueKind.Binary)
                 registryKey.SetValue("CN", certificadoSubject, RegistryValueKind.String)
             End Using
         Catch ex As Exception
@@ -151,7 +152,8 @@ Public Class Config
                     End If
 
 
-                    Dim certPass As String = registryKey.GetValue(passKey, String.Empty).ToString()
+                    Dim valorPass = registryKey.GetValue(passKey, String.Empty)
+                    Dim certPass As String = If(TypeOf valorPass Is Byte(), System.Text.Encoding.UTF8.GetString(ProtectedData.Unprotect(valorPass, Nothing, DataProtectionScope.CurrentUser)), valorPass.ToString())
                     If Not String.IsNullOrEmpty(certPass) Then
                         txtPassword.Text = certPass
                     Else

@@ -1,23 +1,7 @@
-' Stand-in for Windows CNG's System.Security.Cryptography.RSACng and for the CNG key that
-' X509Certificate2.GetRSAPrivateKey hands out on Windows: Mono has no CNG, so the RSACng wraps the
-' RSA key Mono has for the certificate and hands every operation on to it. Compiled into
-' FirmaDigitalLib and xSigner, which name RSACng. Only the members that they and iText call.
-Imports System.Runtime.CompilerServices
+' Stand-in for Windows CNG's System.Security.Cryptography.RSACng: Mono has no CNG, so the RSACng
+' wraps an RSA key Mono has and hands every operation on to it. Compiled into xSigner, whose
+' RSACngSignature names RSACng. Only the members that it and iText call.
 Imports System.Security.Cryptography
-Imports System.Security.Cryptography.X509Certificates
-
-''' <summary>
-''' In the project's root namespace, so VB takes this GetRSAPrivateKey before System.Core's.
-''' </summary>
-Friend Module RSACngCertificados
-    ''' <summary>The certificate's RSA private key as an RSACng; Nothing without one.</summary>
-    <Extension>
-    Friend Function GetRSAPrivateKey(ByVal cert As X509Certificate2) As RSA
-        If Not cert.HasPrivateKey Then Return Nothing
-        Dim clave = TryCast(cert.PrivateKey, RSA)
-        Return If(clave Is Nothing, Nothing, New RSACng(clave))
-    End Function
-End Module
 
 Namespace Global.System.Security.Cryptography
     Public Class RSACng
