@@ -123,6 +123,7 @@ CREATE TABLE IF NOT EXISTS Albaranes (
     Referencia TEXT,
     Descuento DOUBLE,
     Descuento_PP DOUBLE,
+    Base DOUBLE DEFAULT 0,
     Gastos DOUBLE,
     Total DOUBLE,
     Doc_E INTEGER,

@@ -139,6 +139,15 @@ Public Class DataTests
     End Sub
 
     <Fact>
+    Public Sub EstadoOrdenes_Mes_DesdeElDiaUno()
+        Orden(9, Dia(0))
+        Orden(8, Dia(1 - DateTime.Today.Day))
+        Orden(7, Dia(-DateTime.Today.Day))
+        Dim t = datos.doRecordsetToDataset(sql.getSQL_Ordenes_Estado("mes")).Tables(0)
+        Assert.Equal({"8", "9"}, t.Rows.Cast(Of DataRow).Select(Function(r) r("Numero").ToString()).OrderBy(Function(n) n))
+    End Sub
+
+    <Fact>
     Public Sub OrdenesPaciente_DeLaOrden()
         Orden(9, Dia(0), "Ana Gil")
         Assert.Equal("Ana Gil", datos.get_Db_Ordenes_Paciente("9"))
@@ -190,7 +199,7 @@ Public Class DataTests
     ' ---- delivery notes ----
 
     Private Sub Albaran(ByVal numero As Integer, ByVal fecha As String, ByVal docE As Integer, ByVal estado As Integer)
-        TestDb.Exec(db, "INSERT INTO Albaranes (Numero, Fecha, Codigo, Razon_Social, Serie, Gastos, Total, Doc_E, Estado) VALUES (?, ?, 'C1', 'Clinica', 'A', 5, 125.5, ?, ?)", numero, fecha, docE, estado)
+        TestDb.Exec(db, "INSERT INTO Albaranes (Numero, Fecha, Codigo, Razon_Social, Serie, Base, Gastos, Total, Doc_E, Estado) VALUES (?, ?, 'C1', 'Clinica', 'A', 100, 5, 125.5, ?, ?)", numero, fecha, docE, estado)
         TestDb.Exec(db, "INSERT INTO Albaranes_Lineas (ID, Numero, Codigo, Descripcion, Cantidad, Precio, DTO, IVA, Importe, Lote) VALUES (1, ?, 'P1', 'Corona', 2, 60, 0, 21, 120, 'L1'), (2, ?, 'P2', 'Perno', 1, 0.5, 0, 21, 0.5, 'L2')", numero, numero)
     End Sub
 
@@ -219,6 +228,7 @@ Public Class DataTests
         Assert.Equal(DateTime.Today.AddDays(-5), a.Fecha)
         Assert.Equal(125.5, a.Total)
         Assert.Equal(5.0, a.Gastos)
+        Assert.Equal(100.0, a.Base)
         Assert.Equal({"P1", "P2"}, a.Linea_alb.Select(Function(l) l.Codigo))
         Assert.Equal(0.5, a.Linea_alb(1).Importe)
         Assert.Equal(Base64("Alb.50.pdf"), a.Fichero_1)
@@ -234,6 +244,7 @@ Public Class DataTests
         Dim a = Assert.Single(datos.get_Db_Alb_doc_ws("dia", pdf))
         Assert.Equal("60", a.Numero)
         Assert.Equal(2, a.Linea_alb.Count)
+        Assert.Equal(100.0, a.Base)
         Assert.Equal(Base64("Alb.9.pdf"), a.Fichero_1)
         Assert.Equal(Base64("Orden_DecyEti.9.709.pdf"), a.Fichero_2)
     End Sub
@@ -296,6 +307,11 @@ Public Class DataTests
         Assert.Equal({"9", "P1", "Corona 11", "3"}, r.ItemArray.Select(Function(v) v.ToString()))
     End Sub
 
+    <Fact>
+    Public Sub DoInsert_ErrorLlegaAlLlamador()
+        Assert.ThrowsAny(Of Exception)(Sub() datos.DoInsert("INSERT INTO Ordenes_Cabecera (NoHay) VALUES (1)"))
+    End Sub
+
     Private Function InsertOrden(ByVal numero As String, ByVal prescripcion As String) As String
         Return sql.GetSql_Orden_Insert(numero, "2025-03-04", "A", "C1", "Clinica O'Neil", "T1", Nothing, "Paciente X", "", "EUR", 0, 0, "", 0, 0, 0, 0, 0, 0, 11, 0, 0, 0, 0, 0, "", "", "", "", "2025-03-10", False, "1", "Corona", "Dr. Ruiz", prescripcion, Nothing, prescripcion, 2, "H1", "", "10:30")
     End Function
@@ -337,7 +353,7 @@ Public Class DataTests
     <Fact>
     Public Sub DoInsertOrden_UnaQueFallaDeshaceTodas()
         TestDb.Exec(db, "INSERT INTO Numeradores (Periodo, Orden_a) VALUES (?, 5)", CStr(Year(Now)))
-        InsertOrdenCompleta("INSERT INTO Ordenes_Cabecera (NoHay) VALUES (1)")
+        Assert.ThrowsAny(Of Exception)(Sub() InsertOrdenCompleta("INSERT INTO Ordenes_Cabecera (NoHay) VALUES (1)"))
         Assert.Equal(5L, Valor("SELECT Orden_a FROM Numeradores"))
         For Each t In {"Ordenes", "Ordenes_Comentarios", "Ordenes_Color", "Ordenes_Odontograma", "Ordenes_Cabecera"}
             Assert.Equal(0L, Cuenta(t))
@@ -368,6 +384,18 @@ Public Class DataTests
         Assert.Equal("nuevo & más; previo|P12 ", Valor("SELECT Comentarios || '|' || Descripcion FROM Ordenes_Comentarios WHERE Codigo = 9"))
         Assert.Equal("otra", Valor("SELECT Comentarios FROM Ordenes_Comentarios WHERE Codigo = 8"))
         Assert.Equal("A3", Valor("SELECT Color FROM Ordenes_Color"))
+    End Sub
+
+    <Fact>
+    Public Sub Textos_ConApostrofo_SeGuardanTalCual()
+        Orden(9, Dia(-1))
+        TestDb.Exec(db, "INSERT INTO Ordenes_Comentarios (Id, Codigo, Comentarios, Descripcion) VALUES (1, 9, 'previo', 'P11')")
+        datos.DoUpdate_Orden(sql.GetSql_Orden_Update_estado("9", "Terminada", "Corona d'or", "Dr. O'Brien", "2025-03-04", ""),
+                             sql.GetSql_Orden_Cabecera_Update("9", "Color d'A3; ", "P'12 "), sql.GetSql_Orden_Color_Update("9", "Vita", "A3"))
+        Assert.Equal("Corona d'or|Dr. O'Brien", Valor("SELECT Descripcion || '|' || Colaborador FROM Ordenes"))
+        Assert.Equal("Color d'A3; previo|P'12 P11", Valor("SELECT Comentarios || '|' || Descripcion FROM Ordenes_Comentarios"))
+        datos.DoInsert(sql.GetSql_Contactos_Insert(New cliente With {.Codigo = "1000", .ExternalID = "4401", .Nombre = "Clinica L'Aurora", .Razon_Social = "D'Ors SL", .Direccion = "Pl. de l'Om 2"}))
+        Assert.Equal("Clinica L'Aurora|D'Ors SL|Pl. de l'Om 2", Valor("SELECT Nombre || '|' || Razon_Social || '|' || Direccion FROM Contactos WHERE ExternalId = 4401"))
     End Sub
 
     <Fact>
@@ -450,6 +478,12 @@ Public Class DataTests
         Assert.Equal(qr, v.ByteQr)
         Assert.Equal({"QR 12", "https://aeat/qr?12", "fk-12"}, {v.sqrtexto, v.doc_url, v.idFiskaly})
         Assert.Null(Db_Class.Leer_Verifactu(13, db).idFiskaly)
+    End Sub
+
+    <Fact>
+    Public Sub VerifactuInsertSql_GuardaLaFila()
+        datos.DoInsert(sql.GetSql_Facturas_Verifactu_Insert(12, "fk-12", "https://aeat/qr?12", "qr", "QR d'12"))
+        Assert.Equal("fk-12|https://aeat/qr?12|qr|QR d'12", Valor("SELECT Id_fiskaly || '|' || url || '|' || Qr || '|' || Textoqr FROM Facturas_Verifactu WHERE Codigo = 12"))
     End Sub
 
     <Fact>

@@ -108,6 +108,23 @@ Public Class LabVerbTests
     End Sub
 
     <Fact>
+    Public Sub GetPrescripciones_DoctorYProtesisConApostrofo()
+        Using lab As New Lab()
+            lab.Seed(Sub(s)
+                         s("prescripciones")(0)("colaborador") = "Dra. D'Ors"
+                         s("prescripciones")(0)("Lineas")(0)("tipo_protesis") = "Corona d'zirconio"
+                     End Sub)
+            lab.Run("get", "prescripciones")
+
+            Dim o = lab.Rows("SELECT Colaborador, Descripcion FROM Ordenes WHERE Doc_E = 501").Rows(0)
+            Assert.Equal("Dra. D'Ors", o("Colaborador"))
+            Assert.StartsWith("Corona d'zirconio", CStr(o("Descripcion")))
+            Assert.Contains("Corona d'zirconio", CStr(lab.Rows("SELECT Comentarios FROM Ordenes_Comentarios WHERE Codigo = '42'").Rows(0)(0)))
+            Assert.Equal("42", CStr(lab.State()("tomadas")(0)("Orden")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub GetPrescripciones_ClienteDesconocido_NoDejaOrdenYSigue()
         Using lab As New Lab()
             lab.Run("get", "prescripciones")

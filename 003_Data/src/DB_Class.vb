@@ -33,6 +33,7 @@ Public Class Db_Class
             End If
             dbCn.Close()
         Catch
+            dbCn?.Close()
         End Try
     End Function
     Public Function get_Db_Transportistas() As List(Of Transportista)
@@ -479,7 +480,7 @@ Public Class Db_Class
                 t.Referencia = dr(5).ToString
                 t.Descuento = dr(6).ToString
                 t.Descuento_PP = dr(7).ToString
-                t.Base = CDbl(dr(9).ToString)
+                t.Base = CDbl(dr(11).ToString)
                 t.Gastos = CDbl(dr(8).ToString)
                 t.Total = CDbl(dr(9).ToString)
                 t.Doc_E = dr(10).ToString
@@ -550,7 +551,7 @@ Public Class Db_Class
                 t.Referencia = dr(5).ToString
                 t.Descuento = dr(6).ToString
                 t.Descuento_PP = dr(7).ToString
-                t.Base = CDbl(dr(9).ToString)
+                t.Base = CDbl(dr(11).ToString)
                 t.Gastos = CDbl(dr(8).ToString)
                 t.Total = CDbl(dr(9).ToString)
                 t.Doc_E = dr(10).ToString
@@ -698,7 +699,7 @@ Public Class Db_Class
                 Catch
 
                 End Try
-                Exit Sub
+                Throw
             End Try
         End Using
     End Sub
@@ -1125,6 +1126,7 @@ Public Class Db_Class
 
             dbCn.Close()
         Catch
+            dbCn?.Close()
         End Try
         Return Result
     End Function
@@ -1192,6 +1194,7 @@ Public Class Db_Class
                 dbCn.Open()
                 dbCm.ExecuteNonQuery()
             Catch ex As Exception
+                Throw
             End Try
         End Using
     End Sub

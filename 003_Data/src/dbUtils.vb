@@ -44,7 +44,7 @@ Err_Handler:
     Public Function FmtFechaGuion(ByVal IsdbFile As Boolean, ByVal MyFecha As String) As String
         On Error GoTo Err_Handler
         ' Dashes replace slashes, and no delimiters are added for either database kind.
-        MyFecha = MyFecha.Replace("/", "-")
+        If IsNothing(MyFecha) = False Then MyFecha = MyFecha.Replace("/", "-")
         If IsNothing(MyFecha) = False Then
             If IsdbFile Then
                 Return MyFecha
@@ -67,7 +67,7 @@ Err_Handler:
         Dim r As String
         Dim cadena As String
         If numero = Nothing Or numero = 0 Then
-            r = Format(0, "standard")
+            r = "0"
 
         Else
             v = numero

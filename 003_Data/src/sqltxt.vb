@@ -95,9 +95,9 @@ Public Class sqltxt
            sSql = sSql & " NIF,  Direccion,"
            sSql = sSql & " Codigo_Postal, Poblacion, Provincia, Telefono, E_Mail"
            sSql = sSql & " ) Values ( '"
-           sSql = sSql & myCT.Codigo & "'," & myCT.ExternalID & ",'" & myCT.Nombre & "','" & myCT.Razon_Social & "','" & myCT.NIF
-           sSql = sSql & "','" & myCT.Direccion & "','" & myCT.Codigo_Postal & "','" & myCT.Poblacion & "','" & myCT.Provincia
-           sSql = sSql & "','" & myCT.Telefono & "','" & myCT.E_Mail & "')"
+           sSql = sSql & myCT.Codigo & "'," & myCT.ExternalID & ",'" & Replace(myCT.Nombre, "'", "''") & "','" & Replace(myCT.Razon_Social, "'", "''") & "','" & Replace(myCT.NIF, "'", "''")
+           sSql = sSql & "','" & Replace(myCT.Direccion, "'", "''") & "','" & Replace(myCT.Codigo_Postal, "'", "''") & "','" & Replace(myCT.Poblacion, "'", "''") & "','" & Replace(myCT.Provincia, "'", "''")
+           sSql = sSql & "','" & Replace(myCT.Telefono, "'", "''") & "','" & Replace(myCT.E_Mail, "'", "''") & "')"
 
            GetSql_Contactos_Insert = sSql
        End Function
@@ -267,7 +267,7 @@ Public Class sqltxt
 
            Dim sSql As String
            sSql = "Select"
-           sSql = sSql & " Albaranes.Numero, Albaranes.Fecha, Albaranes.Codigo As Cod_Cliente, Albaranes.Razon_Social, Albaranes.Serie, Albaranes.Referencia, Albaranes.Descuento, Albaranes.Descuento_PP, Albaranes.Gastos, Albaranes.Total, Albaranes.Doc_E"
+           sSql = sSql & " Albaranes.Numero, Albaranes.Fecha, Albaranes.Codigo As Cod_Cliente, Albaranes.Razon_Social, Albaranes.Serie, Albaranes.Referencia, Albaranes.Descuento, Albaranes.Descuento_PP, Albaranes.Gastos, Albaranes.Total, Albaranes.Doc_E, Albaranes.Base"
            sSql = sSql & " FROM " & vTabla
            sSql = sSql & " WHERE (((Albaranes.Fecha) BETWEEN " & objutil.FmtFecha(True, CDate(d1)) & " AND " & objutil.FmtFecha(True, CDate(d2)) & " ));"
 
@@ -304,7 +304,7 @@ Public Class sqltxt
 
            Dim sSql As String
            sSql = "Select"
-           sSql = sSql & " Albaranes.Numero, Albaranes.Fecha, Albaranes.Codigo As Cod_Cliente, Albaranes.Razon_Social, Albaranes.Serie, Albaranes.Referencia, Albaranes.Descuento, Albaranes.Descuento_PP, Albaranes.Gastos, Albaranes.Total, Albaranes.Doc_E"
+           sSql = sSql & " Albaranes.Numero, Albaranes.Fecha, Albaranes.Codigo As Cod_Cliente, Albaranes.Razon_Social, Albaranes.Serie, Albaranes.Referencia, Albaranes.Descuento, Albaranes.Descuento_PP, Albaranes.Gastos, Albaranes.Total, Albaranes.Doc_E, Albaranes.Base"
            sSql = sSql & " FROM " & vTabla
            sSql = sSql & " WHERE"
            sSql = sSql & " (((Doc_E)=" & sId & ") AND ((Estado)= 10));"
@@ -414,7 +414,7 @@ Public Class sqltxt
 
            Select Case sId
                Case "mes"
-                   d1 = System.DateTime.Today.ToShortDateString
+                   d1 = New Date(System.DateTime.Today.Year, System.DateTime.Today.Month, 1).ToShortDateString
                    d2 = System.DateTime.Today.ToShortDateString
            End Select
 
@@ -542,12 +542,12 @@ Public Class sqltxt
            sSql = "UPDATE "
            sSql = sSql & vTabla & " "
            sSql = sSql & "SET "
-           sSql = sSql & " Ordenes.Colaborador = '" & sDoctor & "' "
+           sSql = sSql & " Ordenes.Colaborador = '" & Replace(sDoctor, "'", "''") & "' "
            If sEstado <> "0" Then
-               sSql = sSql & ", Ordenes.Cerrada = '" & sEstado & "' "
+               sSql = sSql & ", Ordenes.Cerrada = '" & Replace(sEstado, "'", "''") & "' "
            End If
            If sEstado <> "0" Then
-               sSql = sSql & ", Ordenes.Descripcion = '" & sDescripcion & "' "
+               sSql = sSql & ", Ordenes.Descripcion = '" & Replace(sDescripcion, "'", "''") & "' "
            End If
            If sNumControl <> "0" Then
                sSql = sSql & ", Ordenes.Numero_Control = " & sNumControl & " "
@@ -656,13 +656,13 @@ Public Class sqltxt
            sSql = sSql & " " & iEstado & "," & sNumControl & "," & objutil.FmtFecha(True, CDate(dtFecha)) & ", 'Prescripción',"
            sSql = sSql & " '" & CInt(bRepeticion) & "',"
            sSql = sSql & " '" & "1" & "',"
-           sSql = sSql & " '" & sDescripcion & "',"
-           sSql = sSql & " '" & sDoctor & "',"
-           sSql = sSql & " '" & sPrescripcion & "',"
+           sSql = sSql & " '" & Replace(sDescripcion, "'", "''") & "',"
+           sSql = sSql & " '" & Replace(sDoctor, "'", "''") & "',"
+           sSql = sSql & " '" & Replace(sPrescripcion, "'", "''") & "',"
            sSql = sSql & " '" & sTipo & "',"
            sSql = sSql & " '" & iFotos & "',"
-           sSql = sSql & " '" & sExternalId & "',"
-           sSql = sSql & " '" & sCentro & "'"
+           sSql = sSql & " '" & Replace(sExternalId, "'", "''") & "',"
+           sSql = sSql & " '" & Replace(sCentro, "'", "''") & "'"
            If bFecha = True Then
                sSql = sSql & ", " & objutil.FmtFecha(True, CDate(dtFechaEnt)) & ""
            End If
@@ -681,7 +681,7 @@ Public Class sqltxt
            sSql = "INSERT INTO " & vTabla
            sSql = sSql & " ( Numero, Codigo, Descripcion, Cantidad"
            sSql = sSql & " ) Values ( "
-           sSql = sSql & sOrden & ",'" & sCodigo & "','" & Sdescrip & "'," & Icant
+           sSql = sSql & sOrden & ",'" & Replace(sCodigo, "'", "''") & "','" & Replace(Sdescrip, "'", "''") & "'," & Icant
            sSql = sSql & ")"
 
            GetSql_Orden_Insert_Productos = sSql
@@ -699,9 +699,9 @@ Public Class sqltxt
            sSql = sSql & " NIF,  Direccion,"
            sSql = sSql & " Codigo_Postal, Poblacion, Provincia, Telefono, id"
            sSql = sSql & " ) Values ( '"
-           sSql = sSql & sCodigo & "'," & sOrden & ",'" & sNombre & "','" & sEmpresa & "','" & sNif
-           sSql = sSql & "','" & sDireccion & "','" & sCp & "','" & sPoblacion & "','" & sProvincia
-           sSql = sSql & "','" & sTel & "', 1 )"
+           sSql = sSql & sCodigo & "'," & sOrden & ",'" & Replace(sNombre, "'", "''") & "','" & Replace(sEmpresa, "'", "''") & "','" & Replace(sNif, "'", "''")
+           sSql = sSql & "','" & Replace(sDireccion, "'", "''") & "','" & Replace(sCp, "'", "''") & "','" & Replace(sPoblacion, "'", "''") & "','" & Replace(sProvincia, "'", "''")
+           sSql = sSql & "','" & Replace(sTel, "'", "''") & "', 1 )"
 
            GetSql_Orden_Insert_Direccion = sSql
 
@@ -712,8 +712,8 @@ Public Class sqltxt
 
            sSql = "INSERT INTO " & vTabla & " ("
            sSql = sSql & " Id, Codigo, Comentarios, Descripcion)"
-           sSql = sSql & " Values ( " & 1 & " , '" & sId & "', '" & sComentario & "',"
-           sSql = sSql & " '" & sComnetarioLab & "' "
+           sSql = sSql & " Values ( " & 1 & " , '" & sId & "', '" & Replace(sComentario, "'", "''") & "',"
+           sSql = sSql & " '" & Replace(sComnetarioLab, "'", "''") & "' "
            sSql = sSql & " )"
 
            GetSql_Orden_Cabecera_Insert = sSql
@@ -738,11 +738,11 @@ Public Class sqltxt
 
            sSql = "INSERT INTO " & vTabla & " ("
            sSql = sSql & " Id, Codigo, Guia, Color, I2, D2, C2 )"
-           sSql = sSql & " Values ( " & 1 & " , '" & sId & "', '" & sGuia & "',"
-           sSql = sSql & " '" & sColor & "', "
-           sSql = sSql & " '" & sIncisal & "', "
-           sSql = sSql & " '" & sDentina & "', "
-           sSql = sSql & " '" & sCuello & "' "
+           sSql = sSql & " Values ( " & 1 & " , '" & sId & "', '" & Replace(sGuia, "'", "''") & "',"
+           sSql = sSql & " '" & Replace(sColor, "'", "''") & "', "
+           sSql = sSql & " '" & Replace(sIncisal, "'", "''") & "', "
+           sSql = sSql & " '" & Replace(sDentina, "'", "''") & "', "
+           sSql = sSql & " '" & Replace(sCuello, "'", "''") & "' "
            sSql = sSql & " )"
 
            GetSql_Orden_Color_Base_Insert = sSql
@@ -770,11 +770,11 @@ Public Class sqltxt
            Dim sSql As String
            sSql = "UPDATE " & vTabla & " "
            sSql = sSql & "SET "
-           sSql = sSql & "Guia= '" & sGuia & "' "
-           sSql = sSql & ", Color = '" & sColor & "' "
-           sSql = sSql & ", I2 = '" & sIncisal & "' "
-           sSql = sSql & ", D2 = '" & sDentina & "' "
-           sSql = sSql & ", C2 = '" & sCuello & "' "
+           sSql = sSql & "Guia= '" & Replace(sGuia, "'", "''") & "' "
+           sSql = sSql & ", Color = '" & Replace(sColor, "'", "''") & "' "
+           sSql = sSql & ", I2 = '" & Replace(sIncisal, "'", "''") & "' "
+           sSql = sSql & ", D2 = '" & Replace(sDentina, "'", "''") & "' "
+           sSql = sSql & ", C2 = '" & Replace(sCuello, "'", "''") & "' "
            sSql = sSql & " WHERE ("
            sSql = sSql & "((Codigo)=" & sId & ")"
            sSql = sSql & ");"
@@ -879,8 +879,8 @@ Public Class sqltxt
            Dim sSql As String
            sSql = "UPDATE " & vTabla & " "
            sSql = sSql & "SET "
-           sSql = sSql & "Ordenes_Comentarios.Comentarios = " & "'" & sComentario & "'" & "& [Comentarios] "
-           sSql = sSql & ", Ordenes_Comentarios.Descripcion = " & "'" & sComentPzas & "'" & "& [Descripcion] "
+           sSql = sSql & "Ordenes_Comentarios.Comentarios = " & "'" & Replace(sComentario, "'", "''") & "'" & "& [Comentarios] "
+           sSql = sSql & ", Ordenes_Comentarios.Descripcion = " & "'" & Replace(sComentPzas, "'", "''") & "'" & "& [Descripcion] "
            sSql = sSql & "WHERE ("
            sSql = sSql & "((Ordenes_Comentarios.Codigo)=" & sId & ")"
            sSql = sSql & ");"
@@ -960,7 +960,7 @@ Public Class sqltxt
 
            sSql = "INSERT INTO "
            sSql += vTabla
-           sSql += " (Codigo, Id_fiskaly, url, Qr, Textoqr) VALUES (" & dCodigo & ", " & sId_fiskaly & ", " & surl & ", " & sQr & ", " & stextoqr & ")"
+           sSql += " (Codigo, Id_fiskaly, url, Qr, Textoqr) VALUES (" & dCodigo & ", '" & Replace(sId_fiskaly, "'", "''") & "', '" & Replace(surl, "'", "''") & "', '" & Replace(sQr, "'", "''") & "', '" & Replace(stextoqr, "'", "''") & "')"
 
 
            GetSql_Facturas_Verifactu_Insert = sSql
