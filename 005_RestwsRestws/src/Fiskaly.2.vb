@@ -26,7 +26,7 @@ Partial Public Class Fiskaly
         Dim invoiceHeader = invoiceElement.Element(invoiceElement.Name.Namespace + "InvoiceHeader")
         Dim issueData = invoiceElement.Element(invoiceElement.Name.Namespace + "InvoiceIssueData")
         Dim invoiceTotals = invoiceElement.Element(invoiceElement.Name.Namespace + "InvoiceTotals")
-        Dim corrective = invoiceElement.Element(invoiceElement.Name.Namespace + "Corrective")
+        Dim corrective = invoiceHeader?.Element(invoiceHeader.Name.Namespace + "Corrective")
         Dim serie As String = invoiceHeader?.Element(invoiceHeader.Name.Namespace + "InvoiceSeriesCode")?.Value
         Dim number As String = invoiceHeader?.Element(invoiceHeader.Name.Namespace + "InvoiceNumber")?.Value
         Dim issuedDateStr As String = issueData?.Element(issueData.Name.Namespace + "IssueDate")?.Value
@@ -143,10 +143,31 @@ Partial Public Class Fiskaly
             {"NLD", "NL"},
             {"BEL", "BE"},
             {"MEX", "MX"},
-            {"MAR", "MA"}
+            {"MAR", "MA"},
+            {"AUT", "AT"},
+            {"BGR", "BG"},
+            {"CYP", "CY"},
+            {"CZE", "CZ"},
+            {"DNK", "DK"},
+            {"EST", "EE"},
+            {"FIN", "FI"},
+            {"GRC", "GR"},
+            {"HRV", "HR"},
+            {"HUN", "HU"},
+            {"IRL", "IE"},
+            {"LTU", "LT"},
+            {"LUX", "LU"},
+            {"LVA", "LV"},
+            {"MLT", "MT"},
+            {"POL", "PL"},
+            {"ROU", "RO"},
+            {"SWE", "SE"},
+            {"SVN", "SI"},
+            {"SVK", "SK"}
         }
-        ' The map is case-sensitive and covers only these codes. Any other code passes through
-        ' unchanged. An unlisted 3-letter code matches no EU entry and is sent as DOCUMENT.
+        ' The map is case-sensitive and covers only these codes: every EU member state and a
+        ' few others. Any other code passes through unchanged. An unlisted 3-letter code
+        ' matches no EU entry and is sent as DOCUMENT.
         If isoCountry.Length = 3 AndAlso isoMapping.ContainsKey(isoCountry) Then
             isoCountry = isoMapping(isoCountry)
         End If
@@ -233,11 +254,11 @@ Partial Public Class Fiskaly
             ' ----------------------------------------------------------
             Dim discountAmount As Decimal = 0
             Dim discountDec As Decimal = 0
-            ' This searches the whole line, so only the first DiscountAmount found counts. A
-            ' missing TotalAmount leaves the discount at zero.
+            ' This searches the whole line, so only the first DiscountAmount found counts. Its
+            ' TotalAmount child is read, or else its own value.
             Dim discountElem = line.Descendants().FirstOrDefault(Function(e) e.Name.LocalName = "DiscountAmount")
             If discountElem IsNot Nothing Then
-                Dim discountTotalAmountElem = discountElem.Element(discountElem.Name.Namespace + "TotalAmount")?.Value
+                Dim discountTotalAmountElem = If(discountElem.Element(discountElem.Name.Namespace + "TotalAmount"), discountElem).Value
                 If discountTotalAmountElem IsNot Nothing Then
                     discountAmount = Decimal.Parse(discountTotalAmountElem.Replace(",", "."), Globalization.CultureInfo.InvariantCulture)
 
@@ -301,10 +322,10 @@ Partial Public Class Fiskaly
 
             ' Si hay IVA y NO hay cause, se incrementa
             If cause Is Nothing AndAlso taxRateDec > 0 Then
-                ' VAT is rounded per line; for example, 100.00 at 21 gives 21.00 and a line
-                ' total of 121.00. The line totals can add up to a few cents more or less than
+                ' VAT is rounded per line, half a cent up; for example, 100.00 at 21 gives 21.00
+                ' and a line total of 121.00. The line totals can add up to a few cents more or less than
                 ' the invoice full_amount, which comes from InvoiceTotal.
-                Dim vatAmount As Decimal = Math.Round(grossAmountDec * (taxRateDec / 100D), 2)
+                Dim vatAmount As Decimal = Math.Round(grossAmountDec * (taxRateDec / 100D), 2, MidpointRounding.AwayFromZero)
                 totalLine = grossAmountDec + vatAmount
             End If
             Dim vatSystem = New Dictionary(Of String, Object)
@@ -347,14 +368,14 @@ Partial Public Class Fiskaly
         Dim vatWithholdingStr As String = Nothing
         Dim taxesWithheld = invoiceElement.Element(invoiceElement.Name.Namespace + "TaxesWithheld")
         If taxesWithheld IsNot Nothing Then
-            ' Only the first withheld Tax whose TaxTypeCode is "02" is read. Other withheld
-            ' taxes are ignored.
+            ' Only the first withheld Tax whose TaxTypeCode is "04" (IRPF) is read, and its
+            ' TaxAmount. Other withheld taxes are ignored.
             Dim ivaTax = taxesWithheld.Descendants().FirstOrDefault(
                                                                     Function(e) e.Name.LocalName = "Tax" AndAlso
-                                                                               e.Elements().Any(Function(x) x.Name.LocalName = "TaxTypeCode" AndAlso x.Value = "02")
+                                                                               e.Elements().Any(Function(x) x.Name.LocalName = "TaxTypeCode" AndAlso x.Value = "04")
                                                                    )
             If ivaTax IsNot Nothing Then
-                Dim totalAmountStr = ivaTax.Descendants().FirstOrDefault(Function(e) e.Name.LocalName = "TotalAmount")?.Value
+                Dim totalAmountStr = ivaTax.Descendants().FirstOrDefault(Function(e) e.Name.LocalName = "TotalAmount" AndAlso e.Parent.Name.LocalName = "TaxAmount")?.Value
                 If Not String.IsNullOrWhiteSpace(totalAmountStr) Then
                     Dim totalAmountDec = Decimal.Parse(totalAmountStr.Replace(",", "."), Globalization.CultureInfo.InvariantCulture)
                     ' A zero or negative amount leaves vat_withholding out of the content.
@@ -387,7 +408,7 @@ Partial Public Class Fiskaly
             ' Missing Corrective children become empty text, giving "Rectif. factura -.
             ' Motivo: ".
             Dim invoiceSeriesRec As String = corrective.Element(corrective.Name.Namespace + "InvoiceSeriesCode")?.Value
-            Dim invoiceReasonRec As String = corrective.Element(corrective.Name.Namespace + "Reason")?.Value
+            Dim invoiceReasonRec As String = corrective.Element(corrective.Name.Namespace + "ReasonDescription")?.Value
 
             ' Actualizar descripción con motivo de rectificación
             singleData("text") = $"Rectif. factura {invoiceSeriesRec}-{invoiceNumberRec}. Motivo: {invoiceReasonRec}"

@@ -28,7 +28,7 @@ Partial Public Class Fiskaly
         Dim totals = inv.Element(inv.Name.Namespace + "InvoiceTotals")
 
         '— Corrección (nodo <Corrective>)
-        Dim corrective = inv.Element(inv.Name.Namespace + "Corrective")
+        Dim corrective = header?.Element(header.Name.Namespace + "Corrective")
 
         Dim series = header?.Element(header.Name.Namespace + "InvoiceSeriesCode")?.Value
         Dim number = header?.Element(header.Name.Namespace + "InvoiceNumber")?.Value
@@ -139,12 +139,17 @@ Partial Public Class Fiskaly
 
         '— Ajustar countryCode y clasificarlo con ambito_fac
         Dim algaeCountryCode = countryCode
-        ' Only these eleven alpha-3 codes are converted; any other three-letter code passes
-        ' through unchanged and is then classed as neither Spanish nor EU.
+        ' Only these alpha-3 codes are converted, every EU member state and a few others; any
+        ' other three-letter code passes through unchanged and is then classed as neither
+        ' Spanish nor EU.
         Dim alpha3ToAlpha2 = New Dictionary(Of String, String) From {
             {"ESP", "ES"}, {"PRT", "PT"}, {"DEU", "DE"}, {"FRA", "FR"}, {"ITA", "IT"},
             {"USA", "US"}, {"GBR", "GB"}, {"NLD", "NL"}, {"BEL", "BE"}, {"MEX", "MX"},
-            {"MAR", "MA"}
+            {"MAR", "MA"},
+            {"AUT", "AT"}, {"BGR", "BG"}, {"CYP", "CY"}, {"CZE", "CZ"}, {"DNK", "DK"},
+            {"EST", "EE"}, {"FIN", "FI"}, {"GRC", "GR"}, {"HRV", "HR"}, {"HUN", "HU"},
+            {"IRL", "IE"}, {"LTU", "LT"}, {"LUX", "LU"}, {"LVA", "LV"}, {"MLT", "MT"},
+            {"POL", "PL"}, {"ROU", "RO"}, {"SWE", "SE"}, {"SVN", "SI"}, {"SVK", "SK"}
         }
         ' The lookup and the "ES" test are case-sensitive, while the EU set ignores case, so
         ' "esp" stays as it is.
@@ -234,10 +239,11 @@ Partial Public Class Fiskaly
             Dim discountAmountEl = ln.Descendants() _
           .FirstOrDefault(Function(e) e.Name.LocalName = "DiscountAmount")
 
-            ' Only the first DiscountAmount under the line is used.
+            ' Only the first DiscountAmount under the line is used: its TotalAmount child, or
+            ' else its own value.
             Dim discountTotal As Decimal = 0
             If discountAmountEl IsNot Nothing Then
-                Dim ta As XElement = discountAmountEl.Element(discountAmountEl.Name.Namespace + "TotalAmount")
+                Dim ta As XElement = If(discountAmountEl.Element(discountAmountEl.Name.Namespace + "TotalAmount"), discountAmountEl)
                 If ta IsNot Nothing Then
                     discountTotal = Decimal.Parse(ta.Value.Replace(",", "."),
                                  Globalization.CultureInfo.InvariantCulture)
@@ -358,17 +364,18 @@ Partial Public Class Fiskaly
         Dim vatWithholding As String = Nothing
         Dim taxesWithhEl = inv.Element(inv.Name.Namespace + "TaxesWithheld")
         If taxesWithhEl IsNot Nothing Then
-            ' Only the first Tax whose TaxTypeCode is "02" counts toward the withholding.
+            ' Only the first Tax whose TaxTypeCode is "04" (IRPF) counts toward the withholding,
+            ' with the TotalAmount of its TaxAmount.
             Dim retencionTax = taxesWithhEl.Descendants() _
                                .FirstOrDefault(
                                    Function(e) e.Name.LocalName = "Tax" AndAlso
                                    e.Elements().Any(
                                        Function(x) _
                                            x.Name.LocalName = "TaxTypeCode" AndAlso
-                                           x.Value = "02"))
+                                           x.Value = "04"))
             If retencionTax IsNot Nothing Then
                 Dim totalEl = retencionTax.Descendants() _
-                                .FirstOrDefault(Function(e) e.Name.LocalName = "TotalAmount")?.Value
+                                .FirstOrDefault(Function(e) e.Name.LocalName = "TotalAmount" AndAlso e.Parent.Name.LocalName = "TaxAmount")?.Value
                 If Not String.IsNullOrWhiteSpace(totalEl) Then
                     Dim taxVal = Decimal.Parse(totalEl.Replace(",", "."),
                                     Globalization.CultureInfo.InvariantCulture)
@@ -398,7 +405,7 @@ Partial Public Class Fiskaly
             ' A missing series, number or reason leaves a blank in the text.
             Dim invoiceNumberToCorrect = corrective.Element(corrective.Name.Namespace + "InvoiceNumber")?.Value
             Dim invoiceSeriesToCorrect = corrective.Element(corrective.Name.Namespace + "InvoiceSeriesCode")?.Value
-            Dim correctionReason = corrective.Element(corrective.Name.Namespace + "Reason")?.Value
+            Dim correctionReason = corrective.Element(corrective.Name.Namespace + "ReasonDescription")?.Value
 
             ' El descriptor de corrección sustituye al "text" existente
             Dim correctionText As String = _

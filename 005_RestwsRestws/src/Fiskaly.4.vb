@@ -16,7 +16,7 @@ Partial Public Class Fiskaly
         Dim invoiceHeader = invoice.Element(invoice.Name.Namespace + "InvoiceHeader")
         Dim invoiceIssueData = invoice.Element(invoice.Name.Namespace + "InvoiceIssueData")
         Dim invoiceTotals = invoice.Element(invoice.Name.Namespace + "InvoiceTotals")
-        Dim corrective = invoice.Element(invoice.Name.Namespace + "Corrective")
+        Dim corrective = invoiceHeader?.Element(invoiceHeader.Name.Namespace + "Corrective")
 
         Dim serie = invoiceHeader?.Element(invoiceHeader.Name.Namespace + "InvoiceSeriesCode")?.Value
         Dim invoiceNumber = invoiceHeader?.Element(invoiceHeader.Name.Namespace + "InvoiceNumber")?.Value
@@ -103,13 +103,17 @@ Partial Public Class Fiskaly
         Dim alpha3To2 As New Dictionary(Of String, String) From {
             {"ESP", "ES"}, {"PRT", "PT"}, {"DEU", "DE"}, {"FRA", "FR"}, {"ITA", "IT"},
             {"USA", "US"}, {"GBR", "GB"}, {"NLD", "NL"}, {"BEL", "BE"}, {"MEX", "MX"},
-            {"MAR", "MA"}
+            {"MAR", "MA"},
+            {"AUT", "AT"}, {"BGR", "BG"}, {"CYP", "CY"}, {"CZE", "CZ"}, {"DNK", "DK"},
+            {"EST", "EE"}, {"FIN", "FI"}, {"GRC", "GR"}, {"HRV", "HR"}, {"HUN", "HU"},
+            {"IRL", "IE"}, {"LTU", "LT"}, {"LUX", "LU"}, {"LVA", "LV"}, {"MLT", "MT"},
+            {"POL", "PL"}, {"ROU", "RO"}, {"SWE", "SE"}, {"SVN", "SI"}, {"SVK", "SK"}
         }
 
         ' Si es ISO 3166-1 alpha-3, conviértelo a alpha-2
         If countryCodeForRecipient.Length = 3 AndAlso alpha3To2.ContainsKey(countryCodeForRecipient) Then
-            ' Codes missing from this table pass through unchanged. An unlisted three-letter code
-            ' is then neither "ES" nor in the EU set.
+            ' Codes missing from this table, none of them an EU member state, pass through
+            ' unchanged. An unlisted three-letter code is then neither "ES" nor in the EU set.
             countryCodeForRecipient = alpha3To2(countryCodeForRecipient)
         End If
 
@@ -198,11 +202,11 @@ Partial Public Class Fiskaly
             ' Buscar el importe total del descuento (<TotalAmount>) dentro de <DiscountAmount>
             Dim discountAmount As Decimal = 0D
 
-            ' Only the first DiscountAmount found in the line is used. Several discounts on one
-            ' line are not added together.
+            ' Only the first DiscountAmount found in the line is used, its TotalAmount child or
+            ' else its own value. Several discounts on one line are not added together.
             Dim discountNode = line.Descendants().FirstOrDefault(Function(e) e.Name.LocalName = "DiscountAmount")
             If discountNode IsNot Nothing Then
-                Dim totalAmountNode = discountNode.Element(discountNode.Name.Namespace + "TotalAmount")
+                Dim totalAmountNode = If(discountNode.Element(discountNode.Name.Namespace + "TotalAmount"), discountNode)
                 If totalAmountNode IsNot Nothing Then
                     discountAmount = Decimal.Parse(totalAmountNode.Value.Replace(",", "."), CultureInfo.InvariantCulture)
                 End If
@@ -316,11 +320,11 @@ Partial Public Class Fiskaly
         Dim vatWithholding As String = Nothing
         Dim taxesWithhelNode = invoice.Element(invoice.Name.Namespace + "TaxesWithheld")
         If taxesWithhelNode IsNot Nothing Then
-            ' Buscar el bloque <Tax> cuyo <TaxTypeCode> sea "02"
-            Dim taxNode = taxesWithhelNode.Descendants().FirstOrDefault(Function(e) e.Name.LocalName = "Tax" AndAlso e.Elements().Any(Function(x) x.Name.LocalName = "TaxTypeCode" AndAlso x.Value = "02"))
+            ' Buscar el bloque <Tax> cuyo <TaxTypeCode> sea "04" (IRPF)
+            Dim taxNode = taxesWithhelNode.Descendants().FirstOrDefault(Function(e) e.Name.LocalName = "Tax" AndAlso e.Elements().Any(Function(x) x.Name.LocalName = "TaxTypeCode" AndAlso x.Value = "04"))
             If taxNode IsNot Nothing Then
-                ' Buscar el <TotalAmount> dentro de ese <Tax>
-                Dim totalAmountStrW = taxNode.Descendants().FirstOrDefault(Function(e) e.Name.LocalName = "TotalAmount")?.Value
+                ' Buscar el <TotalAmount> del <TaxAmount> de ese <Tax>
+                Dim totalAmountStrW = taxNode.Descendants().FirstOrDefault(Function(e) e.Name.LocalName = "TotalAmount" AndAlso e.Parent.Name.LocalName = "TaxAmount")?.Value
                 If Not String.IsNullOrWhiteSpace(totalAmountStrW) Then
                     Dim vatWithholdingValue As Decimal = Decimal.Parse(totalAmountStrW.Replace(",", "."), CultureInfo.InvariantCulture)
                     If vatWithholdingValue > 0 Then
@@ -346,7 +350,7 @@ Partial Public Class Fiskaly
 
             Dim correctedInvoiceNumber = corrective.Element(corrective.Name.Namespace + "InvoiceNumber")?.Value
             Dim correctedSerieCode = corrective.Element(corrective.Name.Namespace + "InvoiceSeriesCode")?.Value
-            Dim correctedReason = corrective.Element(corrective.Name.Namespace + "Reason")?.Value
+            Dim correctedReason = corrective.Element(corrective.Name.Namespace + "ReasonDescription")?.Value
             ' This replaces the default text. Missing corrective parts appear as empty strings in
             ' the message.
             data("text") = $"Rectif. factura {correctedSerieCode}-{correctedInvoiceNumber}. Motivo: {correctedReason}"

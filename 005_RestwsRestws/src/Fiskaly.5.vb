@@ -33,7 +33,7 @@ Partial Public Class Fiskaly
         ' are not found and stay Nothing.
         Dim issueNode = invoiceNode.Element(invoiceNode.Name.Namespace + "InvoiceIssueData")
         Dim totalsNode = invoiceNode.Element(invoiceNode.Name.Namespace + "InvoiceTotals")
-        Dim correctiveNode = invoiceNode.Element(invoiceNode.Name.Namespace + "Corrective")
+        Dim correctiveNode = headerNode?.Element(headerNode.Name.Namespace + "Corrective")
 
         'columnas de la cabecera
         Dim serie = headerNode?.Element(headerNode.Name.Namespace + "InvoiceSeriesCode")?.Value
@@ -199,14 +199,15 @@ Partial Public Class Fiskaly
             '--------------------------------------------------------------------
             Dim discount As Decimal = 0D
 
-            ' descuentos (o recargos) vienen en <DiscountsAndRebates> → <DiscountAmount> → <TotalAmount>
+            ' descuentos (o recargos) vienen en <DiscountsAndRebates> → <DiscountAmount> (→ <TotalAmount>)
             Dim discountAndRebates = lineNode.Descendants().
                          FirstOrDefault(Function(e) e.Name.LocalName = "DiscountAmount")
             'Se espera 0.00 si no hay descuento
             If discountAndRebates IsNot Nothing Then
-                ' Only the first DiscountAmount found in the line is read, and further discounts
-                ' are ignored. It is an amount subtracted from the base, not a percentage.
-                Dim totalAmtNode = discountAndRebates.Element(discountAndRebates.Name.Namespace + "TotalAmount")
+                ' Only the first DiscountAmount found in the line is read, its TotalAmount child or
+                ' else its own value, and further discounts are ignored. It is an amount
+                ' subtracted from the base, not a percentage.
+                Dim totalAmtNode = If(discountAndRebates.Element(discountAndRebates.Name.Namespace + "TotalAmount"), discountAndRebates)
                 If totalAmtNode IsNot Nothing Then
                     discount = Decimal.Parse(totalAmtNode.Value.Replace(",", "."),
                                              CultureInfo.InvariantCulture)
@@ -276,9 +277,9 @@ Partial Public Class Fiskaly
             ' taxCatType is never changed from "VAT", so in practice only a positive rate adds
             ' tax. A missing TaxRate leaves the rate at 0, and full_amount then equals the base.
             If taxCatType = "VAT" AndAlso taxRate > 0 Then
-                ' Math.Round with no mode rounds halves to even, so a tax of 3.885 (2 × 10.00 −
-                ' 1.50 = 18.50 at 21 %) becomes 3.88, not 3.89.
-                taxAmount = Math.Round(totalBase * (taxRate / 100D), 2)
+                ' Half a cent rounds up, so a tax of 3.885 (2 × 10.00 − 1.50 = 18.50 at 21 %)
+                ' becomes 3.89.
+                taxAmount = Math.Round(totalBase * (taxRate / 100D), 2, MidpointRounding.AwayFromZero)
             End If
 
             '--------------------------------------------------------------------
@@ -323,24 +324,24 @@ Partial Public Class Fiskaly
         Dim withheldNode As XElement = invoiceNode.Element(invoiceNode.Name.Namespace + "TaxesWithheld")
         Dim vatWithholdingStr As String = Nothing
 
-        ' The vat_withholding key appears only when a Tax with TaxTypeCode "02" exists anywhere
+        ' The vat_withholding key appears only when a Tax with TaxTypeCode "04" exists anywhere
         ' under TaxesWithheld and its amount is positive.
         If withheldNode IsNot Nothing Then
-            ' Buscamos un <Tax> cuyo <TaxTypeCode> sea 02
+            ' Buscamos un <Tax> cuyo <TaxTypeCode> sea 04 (IRPF)
             Dim irpfTax As XElement =
                 withheldNode.Descendants().
                     FirstOrDefault(Function(e) e.Name.LocalName = "Tax" AndAlso
                                            e.Elements().Any(
                                                Function(x) x.Name.LocalName = "TaxTypeCode" AndAlso
-                                                           x.Value = "02"))
+                                                           x.Value = "04"))
 
             If irpfTax IsNot Nothing Then
-                'leemos el campo estándar “TotalAmount” **dentro** de ese <Tax>
+                'leemos el campo estándar “TotalAmount” del <TaxAmount> de ese <Tax>
                 Dim totalNode =
                     irpfTax.Descendants().
-                        FirstOrDefault(Function(e) e.Name.LocalName = "TotalAmount")
+                        FirstOrDefault(Function(e) e.Name.LocalName = "TotalAmount" AndAlso e.Parent.Name.LocalName = "TaxAmount")
 
-                ' Takes the first TotalAmount at any depth inside that Tax.
+                ' Takes the withheld amount, not the TotalAmount of its TaxableBase.
                 Dim totalStrIrpf As String = totalNode?.Value
 
                 If Not String.IsNullOrWhiteSpace(totalStrIrpf) Then
@@ -375,7 +376,7 @@ Partial Public Class Fiskaly
         If correctiveNode IsNot Nothing Then
             Dim invNum As String = correctiveNode.Element(correctiveNode.Name.Namespace + "InvoiceNumber")?.Value
             Dim serieRect As String = correctiveNode.Element(correctiveNode.Name.Namespace + "InvoiceSeriesCode")?.Value
-            Dim motivo As String = correctiveNode.Element(correctiveNode.Name.Namespace + "Reason")?.Value
+            Dim motivo As String = correctiveNode.Element(correctiveNode.Name.Namespace + "ReasonDescription")?.Value
 
             ' Replaces the default text. Missing parts render empty, for example "Rectif. factura
             ' -. Motivo: ".

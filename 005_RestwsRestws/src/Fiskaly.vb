@@ -34,7 +34,7 @@ Partial Public Class Fiskaly
         Dim headerElem = invoiceElem.Element(invoiceElem.Name.Namespace + "InvoiceHeader")
         Dim issueElem = invoiceElem.Element(invoiceElem.Name.Namespace + "InvoiceIssueData")
         Dim totalsElem = invoiceElem.Element(invoiceElem.Name.Namespace + "InvoiceTotals")
-        Dim correctiveElem = invoiceElem.Element(invoiceElem.Name.Namespace + "Corrective")
+        Dim correctiveElem = headerElem?.Element(headerElem.Name.Namespace + "Corrective")
 
         ' 4) Sacamos serie, número, fecha, total
         Dim serieCode = headerElem?.Element(headerElem.Name.Namespace + "InvoiceSeriesCode")?.Value
@@ -153,11 +153,31 @@ Partial Public Class Fiskaly
             {"NLD", "NL"},
             {"BEL", "BE"},
             {"MEX", "MX"},
-            {"MAR", "MA"}
+            {"MAR", "MA"},
+            {"AUT", "AT"},
+            {"BGR", "BG"},
+            {"CYP", "CY"},
+            {"CZE", "CZ"},
+            {"DNK", "DK"},
+            {"EST", "EE"},
+            {"FIN", "FI"},
+            {"GRC", "GR"},
+            {"HRV", "HR"},
+            {"HUN", "HU"},
+            {"IRL", "IE"},
+            {"LTU", "LT"},
+            {"LUX", "LU"},
+            {"LVA", "LV"},
+            {"MLT", "MT"},
+            {"POL", "PL"},
+            {"ROU", "RO"},
+            {"SWE", "SE"},
+            {"SVN", "SI"},
+            {"SVK", "SK"}
         }
-        ' Only the listed 3-letter codes are shortened. Any other code, e.g. "AUT", stays 3
-        ' letters, so it matches neither "ES" nor the EU set and the buyer is sent as
-        ' DOCUMENT.
+        ' Only the listed 3-letter codes are shortened: every EU member state and a few
+        ' others. Any other code, e.g. "CHE", stays 3 letters, so it matches neither "ES" nor
+        ' the EU set and the buyer is sent as DOCUMENT.
         If countryCodeFiskaly.Length = 3 AndAlso invertoryCodeMapping.ContainsKey(countryCodeFiskaly) Then
             countryCodeFiskaly = invertoryCodeMapping(countryCodeFiskaly)
         End If
@@ -237,11 +257,12 @@ Partial Public Class Fiskaly
             Dim qtyDec = Decimal.Parse(lineElem.Element(lineElem.Name.Namespace + "Quantity").Value.Replace(",", "."), CultureInfo.InvariantCulture)
             Dim unitPWithoutTax = Decimal.Parse(lineElem.Element(lineElem.Name.Namespace + "UnitPriceWithoutTax").Value.Replace(",", "."), CultureInfo.InvariantCulture)
             Dim lineBruto As Decimal = 0.0D
-            ' Only the first DiscountAmount anywhere under the line is read. Its TotalAmount
-            ' is the whole line's discount, not a per-unit value.
+            ' Only the first DiscountAmount anywhere under the line is read. Its amount, a
+            ' TotalAmount child or else its own value, is the whole line's discount, not a
+            ' per-unit value.
             Dim discountAmount = lineElem.Descendants().FirstOrDefault(Function(e) e.Name.LocalName = "DiscountAmount")
             If discountAmount IsNot Nothing Then
-                Dim discTotal = discountAmount.Element(discountAmount.Name.Namespace + "TotalAmount")?.Value
+                Dim discTotal = If(discountAmount.Element(discountAmount.Name.Namespace + "TotalAmount"), discountAmount).Value
                 If discTotal IsNot Nothing Then
                     lineBruto = Decimal.Parse(discTotal.Replace(",", "."), CultureInfo.InvariantCulture)
                 End If
@@ -290,9 +311,10 @@ Partial Public Class Fiskaly
 
             Dim fullAmt = lineBase
             ' VAT is added only for lines with no exemption code and a positive rate. The rate
-            ' is a percentage: base 100.00 at 21 gives 21.00, so full_amount is 121.00.
+            ' is a percentage: base 100.00 at 21 gives 21.00, so full_amount is 121.00. Half a
+            ' cent rounds up.
             If specialCode Is Nothing AndAlso taxRate > 0 Then
-                Dim ivaAmt = Math.Round(lineBase * (taxRate / 100D), 2)
+                Dim ivaAmt = Math.Round(lineBase * (taxRate / 100D), 2, MidpointRounding.AwayFromZero)
                 fullAmt += ivaAmt
             End If
 
@@ -334,15 +356,15 @@ Partial Public Class Fiskaly
         Dim taxesWithheldElem = invoiceElem.Element(invoiceElem.Name.Namespace + "TaxesWithheld")
 
         If taxesWithheldElem IsNot Nothing Then
-            ' Only the withheld Tax whose TaxTypeCode is "02" counts, and only the first
-            ' TotalAmount beneath it. Blank, zero or negative amounts leave vat_withholding
-            ' out entirely.
+            ' Only the withheld Tax whose TaxTypeCode is "04" (IRPF) counts, and only the
+            ' TotalAmount of its TaxAmount. Blank, zero or negative amounts leave
+            ' vat_withholding out entirely.
             Dim ivaWithheldNode = taxesWithheldElem.Descendants().FirstOrDefault(
                 Function(e) e.Name.LocalName = "Tax" AndAlso
-                   e.Elements().Any(Function(x) x.Name.LocalName = "TaxTypeCode" AndAlso x.Value = "02")
+                   e.Elements().Any(Function(x) x.Name.LocalName = "TaxTypeCode" AndAlso x.Value = "04")
             )
             If ivaWithheldNode IsNot Nothing Then
-                Dim retencionNode = ivaWithheldNode.Descendants().FirstOrDefault(Function(e) e.Name.LocalName = "TotalAmount")
+                Dim retencionNode = ivaWithheldNode.Descendants().FirstOrDefault(Function(e) e.Name.LocalName = "TotalAmount" AndAlso e.Parent.Name.LocalName = "TaxAmount")
                 If retencionNode IsNot Nothing Then
                     Dim amtVal = retencionNode.Value
                     If Not String.IsNullOrWhiteSpace(amtVal) Then
@@ -374,7 +396,7 @@ Partial Public Class Fiskaly
         If correctiveElem IsNot Nothing Then
             Dim corrInvoiceNumber = correctiveElem.Element(correctiveElem.Name.Namespace + "InvoiceNumber")?.Value
             Dim corrSeriesCode = correctiveElem.Element(correctiveElem.Name.Namespace + "InvoiceSeriesCode")?.Value
-            Dim corrReason = correctiveElem.Element(correctiveElem.Name.Namespace + "Reason")?.Value
+            Dim corrReason = correctiveElem.Element(correctiveElem.Name.Namespace + "ReasonDescription")?.Value
             Dim textReason = $"Rectif. factura {corrSeriesCode}-{corrInvoiceNumber}. Motivo: {corrReason}"
             dataDict("text") = textReason
         End If
