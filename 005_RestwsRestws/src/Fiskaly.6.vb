@@ -13,7 +13,8 @@ Partial Public Class Fiskaly
 
     ''' <summary>
     ''' Reads an invoice response and writes the QR image (BMP) and a text file with its details,
-    ''' then inserts a database row. Any exception is caught here and never reaches the caller.
+    ''' then inserts a database row. Any exception is written to logPath, when given, and
+    ''' thrown on to the caller.
     ''' </summary>
     Public Shared Sub Guardar_QR_y_info_BMP_db(responseJson As String, rutaQRbmp As String, rutaInfoQR As String, sDbfile As String, dCodigo As Double, Optional logPath As String = "")
         Try
@@ -52,9 +53,9 @@ Partial Public Class Fiskaly
             End Using
 
             Dim QR_imagen As Byte()
-            ' The file at rutaQRbmp is read as it stands. When the response has no image and no
-            ' earlier file exists, this read throws and no row is inserted.
-            QR_imagen = System.IO.File.ReadAllBytes(rutaQRbmp)
+            ' The image is read back only when this response brought one, so a file left at
+            ' rutaQRbmp by an earlier invoice is never stored; without one the row has no QR.
+            QR_imagen = If(String.IsNullOrEmpty(base64Img), Nothing, System.IO.File.ReadAllBytes(rutaQRbmp))
 
             ' Only the stored text falls back to the tbai value; the .txt file above already holds
             ' both values as received.
@@ -68,17 +69,18 @@ Partial Public Class Fiskaly
 
         Catch ex As Exception
 
-            ' With no logPath the error is dropped and nothing tells the caller the invoice was
-            ' not recorded.
+            ' The error is logged when a logPath is given and always thrown on, so the caller
+            ' knows the invoice was not recorded.
             If logPath <> "" Then
                 Using writer As StreamWriter = File.AppendText(logPath)
                     Dim sException As String = ex.Message
                     If ex.InnerException IsNot Nothing Then
                         sException += " " + ex.InnerException.Message
                     End If
-                    writer.WriteLine("An error occurred: " & sException, writer)
+                    writer.WriteLine("An error occurred: " & sException)
                 End Using
             End If
+            Throw
 
         End Try
 
@@ -101,9 +103,9 @@ Partial Public Class Fiskaly
                               }}
                             }}"
 
-        ' Values are placed into the JSON text as they are, so none may contain a quote or a
-        ' backslash. A Nothing metadata argument becomes an empty string.
-        Dim sConOrganizaciones As String = String.Format(sConOperacionesCon, taxNumber, legalName, territory, metadata1, metadata2)
+        ' Each value is escaped as JSON string text, so a quote or a backslash stays part of
+        ' the value. A Nothing metadata argument becomes an empty string.
+        Dim sConOrganizaciones As String = String.Format(sConOperacionesCon, {taxNumber, legalName, territory, metadata1, metadata2}.Select(Function(v) System.Web.HttpUtility.JavaScriptStringEncode(v)).ToArray())
         Return New StringContent(sConOrganizaciones, System.Text.Encoding.UTF8, "application/json")
     End Function
 
@@ -165,8 +167,8 @@ Partial Public Class Fiskaly
                                   }}{metadataPart}
                                 }}"
 
-        ' Guardar en archivo temporal
-        File.WriteAllText("C:\temp\fiskaly_patch.json", json)
+        ' Guardar en archivo temporal (en la carpeta temporal del usuario)
+        File.WriteAllText(Path.Combine(Path.GetTempPath(), "fiskaly_patch.json"), json)
 
         Return New StringContent(json, Encoding.UTF8, "application/json")
     End Function

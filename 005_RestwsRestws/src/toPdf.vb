@@ -257,7 +257,8 @@ Public Class toPdf
             '— Bucle de líneas para base e IVA
             For Each det In facturaNode.Descendants().Where(Function(x) x.Name.LocalName = "InvoiceLine")
 
-                Dim importeBruto = ToDecimal(det.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "TotalCost")?.Value)
+                ' The line's base is its GrossAmount, TotalCost less the line's own discounts.
+                Dim importeBruto = ToDecimal(det.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "GrossAmount")?.Value)
                 Dim tipoIva = ToDecimal(det.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "TaxRate")?.Value)
                 Dim descGrl = det.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "SpecialTaxableEventReason")?.Value
 
@@ -288,8 +289,16 @@ Public Class toPdf
 
             '— Cálculo de cantidades estáticas
             Dim totalDescuentosGenerales = ToDecimal(facturaNode.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "TotalGeneralDiscounts")?.Value)
-            ' The general discount is subtracted after VAT is added. For example, base 150, VAT
-            ' 31.5 and TotalGeneralDiscounts 10 give 171.5.
+            ' The general discount lowers the taxable base before VAT, shared among the rates in
+            ' proportion to their bases. For example, base 150, VAT 21 % and
+            ' TotalGeneralDiscounts 15 give a base of 135, VAT 28.35 and 163.35.
+            If totalDescuentosGenerales <> 0D AndAlso totalBaseImpon <> 0D Then
+                Dim factorDto = (totalBaseImpon - totalDescuentosGenerales) / totalBaseImpon
+                totalCuotaIVA *= factorDto
+                For Each tipo In dictIvaGrupo.Keys.ToList()
+                    dictIvaGrupo(tipo) *= factorDto
+                Next
+            End If
             Dim totalFactura As Decimal = totalBaseImpon + totalCuotaIVA - totalDescuentosGenerales
 
             ' 7) Definir columnas dinámicas para el detalle de factura ---
@@ -329,9 +338,9 @@ Public Class toPdf
                 ' %.
                 Dim descPct = ToDecimal(det.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "DiscountRate")?.Value)
                 Dim ivaPct = ToDecimal(det.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "TaxRate")?.Value)
-                ' TotalCost is printed as given and is not recomputed from quantity, price and
-                ' discount.
-                Dim importe = ToDecimal(det.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "TotalCost")?.Value)
+                ' GrossAmount, the line's amount after its discount, is printed as given and is not
+                ' recomputed from quantity, price and discount.
+                Dim importe = ToDecimal(det.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "GrossAmount")?.Value)
                 ' — DECIDIR EL TEXTO de Dto (%) y IVA para mostrar:
                 Dim descColString As String = If(descPct > 0D, ToFrom(descPct) & " %", " ")
                 Dim ivaColString As String = If(ivaPct > 0D, ToFrom(ivaPct) & " %", " ")
@@ -365,9 +374,9 @@ Public Class toPdf
 
             ' Hasta X% rellenas tantas líneas como claves en dictIvaGrupo
             If dictIvaGrupo.Count > 0 Then
-                ' Each quota is recomputed from its grouped base, e.g. 150 × 21 / 100 = 31.5, the
-                ' same as 21 + 10.5 from the lines. In a mixed invoice, zero-rate lines count in
-                ' the total but get no row here.
+                ' Each quota is recomputed from its grouped base, after any general discount, e.g.
+                ' 150 × 21 / 100 = 31.5, the same as 21 + 10.5 from the lines. In a mixed invoice,
+                ' zero-rate lines count in the total but get no row here.
                 For Each kvp In dictIvaGrupo  ' Key= %IVA, Value= Base Imponible
                     Dim baseImp = kvp.Value
                     Dim cuotaB = (baseImp * kvp.Key) / 100D
@@ -604,7 +613,8 @@ Public Class toPdf
             '— Bucle de líneas para base e IVA
             For Each det In facturaNode.Descendants().Where(Function(x) x.Name.LocalName = "InvoiceLine")
 
-                Dim importeBruto = ToDecimal(det.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "TotalCost")?.Value)
+                ' The line's base is its GrossAmount, TotalCost less the line's own discounts.
+                Dim importeBruto = ToDecimal(det.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "GrossAmount")?.Value)
                 Dim tipoIva = ToDecimal(det.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "TaxRate")?.Value)
                 Dim descGrl = det.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "SpecialTaxableEventReason")?.Value
 
@@ -664,7 +674,7 @@ Public Class toPdf
                 Dim precio = ToDecimal(det.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "UnitPriceWithoutTax")?.Value)
                 Dim descPct = ToDecimal(det.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "DiscountRate")?.Value)
                 Dim ivaPct = ToDecimal(det.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "TaxRate")?.Value)
-                Dim importe = ToDecimal(det.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "TotalCost")?.Value)
+                Dim importe = ToDecimal(det.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "GrossAmount")?.Value)
                 ' — DECIDIR EL TEXTO de Dto (%) y IVA para mostrar:
                 Dim descColString As String = If(descPct > 0D, ToFrom(descPct) & " %", " ")
                 Dim ivaColString As String = If(ivaPct > 0D, ToFrom(ivaPct) & " %", " ")
