@@ -81,8 +81,9 @@ Partial Public Class Fiskaly
                 ' --- Si respuesta es HTML, devolvemos error limpio ---
                 If respJson.Trim().StartsWith("<") Then
                     ' An HTML body is wrapped in an error object; double quotes become single
-                    ' quotes so they do not close the body string early.
-                    Return "{ ""error"": ""HTML recibido"", ""body"": """ & respJson.Replace(Chr(34), "'") & """ }"
+                    ' quotes, and the text goes in as a JSON string, so line breaks and
+                    ' backslashes are escaped.
+                    Return "{ ""error"": ""HTML recibido"", ""body"": " & JsonConvert.ToString(respJson.Replace(Chr(34), "'")) & " }"
                 End If
                 ' --- Si respuesta no es JSON, devolvemos error limpio ---
                 Try
@@ -91,14 +92,14 @@ Partial Public Class Fiskaly
                     JObject.Parse(respJson)
                     Return respJson  ' Correcto: es JSON
                 Catch
-                    Return "{ ""error"": ""Respuesta no JSON"", ""body"": """ & respJson.Replace(Chr(34), "'") & """ }"
+                    Return "{ ""error"": ""Respuesta no JSON"", ""body"": " & JsonConvert.ToString(respJson.Replace(Chr(34), "'")) & " }"
                 End Try
             End Using
         Catch ex As Exception
             ' Network and serialization failures come back as an error object instead of an
             ' exception. The log write above sits outside this Try, so a bad log path still
             ' throws.
-            Return "{ ""error"": """ & ex.Message.Replace(Chr(34), "'") & """ }"
+            Return "{ ""error"": " & JsonConvert.ToString(ex.Message.Replace(Chr(34), "'")) & " }"
         End Try
     End Function
 

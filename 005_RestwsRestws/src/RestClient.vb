@@ -74,10 +74,10 @@ Public Class RestClient
             response.Close()
 
             Return reponseFromServer
-        Catch ex As HttpException
-            ' A 404 is rethrown as a plain Exception that names the url; any other
-            ' HttpException is rethrown.
-            If ex.ErrorCode = 404 Then
+        Catch ex As WebException
+            ' A 404 reply is rethrown as a plain Exception that names the url; any other
+            ' WebException is rethrown.
+            If TryCast(ex.Response, HttpWebResponse)?.StatusCode = HttpStatusCode.NotFound Then
                 Throw New Exception(Convert.ToString("Not found remote service ") & url)
             Else
                 Throw ex
@@ -102,6 +102,7 @@ Public Class RestClient
             request.ContentLength = byteArray.Length
             streamdata = request.GetRequestStream()
             streamdata.Write(byteArray, 0, byteArray.Length)
+            streamdata.Close()
             Dim response As WebResponse = request.GetResponse()
             streamdata = response.GetResponseStream()
             Dim reader As StreamReader = New StreamReader(streamdata)
@@ -112,8 +113,8 @@ Public Class RestClient
             response.Close()
 
             Return reponseFromServer
-        Catch ex As HttpException
-            If ex.ErrorCode = 404 Then
+        Catch ex As WebException
+            If TryCast(ex.Response, HttpWebResponse)?.StatusCode = HttpStatusCode.NotFound Then
                 Throw New Exception(Convert.ToString("Not found remote service ") & url)
             Else
                 Throw ex
@@ -136,6 +137,7 @@ Public Class RestClient
             request.ContentLength = bytes.Length
             streamdata = request.GetRequestStream()
             streamdata.Write(bytes, 0, bytes.Length)
+            streamdata.Close()
             Dim response As WebResponse = request.GetResponse()
             streamdata = response.GetResponseStream()
             Dim reader As StreamReader = New StreamReader(streamdata)
@@ -146,8 +148,8 @@ Public Class RestClient
             response.Close()
 
             Return reponseFromServer
-        Catch ex As HttpException
-            If ex.ErrorCode = 404 Then
+        Catch ex As WebException
+            If TryCast(ex.Response, HttpWebResponse)?.StatusCode = HttpStatusCode.NotFound Then
                 Throw New Exception(Convert.ToString("Not found remote service ") & url)
             Else
                 Throw ex
@@ -171,6 +173,7 @@ Public Class RestClient
             request.ContentLength = bytesa.Length
             streamdata = request.GetRequestStream()
             streamdata.Write(bytesa, 0, bytesa.Length)
+            streamdata.Close()
             Dim response As WebResponse = request.GetResponse()
             streamdata = response.GetResponseStream()
             Dim reader As StreamReader = New StreamReader(streamdata)
@@ -181,8 +184,8 @@ Public Class RestClient
             response.Close()
 
             Return reponseFromServer
-        Catch ex As HttpException
-            If ex.ErrorCode = 404 Then
+        Catch ex As WebException
+            If TryCast(ex.Response, HttpWebResponse)?.StatusCode = HttpStatusCode.NotFound Then
                 Throw New Exception(Convert.ToString("Not found remote service ") & url)
             Else
                 Throw ex
@@ -230,11 +233,10 @@ Public Class RestClient
         Try
             client.Headers("content-type") = "application/json"
             Dim data As Byte()
-            ' Encoding.Default is the system's ANSI code page on .NET Framework, so the body
-            ' and the reply are decoded with it.
-            Dim bytes As Byte() = System.Text.Encoding.Default.GetBytes(resString)
+            ' The JSON body is sent, and the reply read, as UTF-8.
+            Dim bytes As Byte() = System.Text.Encoding.UTF8.GetBytes(resString)
             data = client.UploadData(urlToPost, "post", bytes)
-            resString = System.Text.Encoding.Default.GetString(data)
+            resString = System.Text.Encoding.UTF8.GetString(data)
             Console.WriteLine(resString)
             client.Dispose()
             Return True
@@ -246,13 +248,14 @@ Public Class RestClient
     End Function
 
     ''' <summary>
-    ''' UploadString encodes the body with the client's Encoding property. The result only
-    ''' reports success; the reply is printed.
+    ''' UploadString encodes the body with the client's Encoding property, set to UTF-8. The
+    ''' result only reports success; the reply is printed.
     ''' </summary>
     Public Function PostString(urlToPost As String, resString As String) As Boolean
         Dim client = New WebClient()
         Try
             client.Headers("content-type") = "application/json"
+            client.Encoding = System.Text.Encoding.UTF8
 
             resString = client.UploadString(urlToPost, resString)
             Console.WriteLine(resString)
