@@ -1,3 +1,4 @@
+Imports Newtonsoft.Json.Linq
 Imports Rest_ws.Rest_ws
 
 Public Class FiskalyParseTests
@@ -24,5 +25,12 @@ Public Class FiskalyParseTests
         Assert.Equal("12345678Z", id("tax_number"))
         Assert.Equal("Ana Lopez Ruiz", id("legal_name"))
         Assert.Equal("46001", recipient("postal_code"))
+    End Sub
+
+    <Fact>
+    Public Sub BuildTaxpayerContent_GivesTaxpayerJson()
+        Dim json = JObject.Parse(Fiskaly.BuildTaxpayerContent("B12345674", "Laboratorio Demo SL", "SPAIN_OTHER", city:="Madrid").ReadAsStringAsync().Result)
+        Assert.Equal("Laboratorio Demo SL", json.SelectToken("content.issuer.legal_name").ToString())
+        Assert.Equal("COMPANY", json.SelectToken("content.type").ToString())
     End Sub
 End Class

@@ -107,17 +107,59 @@ Public Class VerifactuLibraryTests
         Assert.Equal("VAT", Category(inv, 1)("type"))
     End Sub
 
+    ''' <summary>Parse_facturae_to_fiskaly_invoice and its older forms v3, V4, V5 and V6.</summary>
+    Private Shared ReadOnly Parsers As Func(Of String, Dictionary(Of String, Object))() = {
+        Function(x) Fiskaly.Parse_facturae_to_fiskaly_invoice(x), Function(x) Fiskaly.Parse_facturae_to_fiskaly_invoice_v3(x),
+        Function(x) Fiskaly.Parse_facturae_to_fiskaly_invoice_V4(x), Function(x) Fiskaly.Parse_facturae_to_fiskaly_invoice_V5(x),
+        Function(x) Fiskaly.Parse_facturae_to_fiskaly_invoice_V6(x)}
+
     <Fact>
-    Public Sub Parse_WithheldTaxType02_GoesBesideDataAsVatWithholding()
+    Public Sub Parse_WithheldIncomeTax04_GoesBesideDataAsItsTaxAmount()
         Dim xml = XmlVariant(tmp, Sub(doc) doc.Descendants("Invoice").First().Element("TaxesOutputs").AddAfterSelf(
                                  New XElement("TaxesWithheld",
                                      New XElement("Tax", New XElement("TaxTypeCode", "04"), New XElement("TaxRate", "15.00"),
                                          New XElement("TaxableBase", New XElement("TotalAmount", "190.00")), New XElement("TaxAmount", New XElement("TotalAmount", "28.50"))),
                                      New XElement("Tax", New XElement("TaxTypeCode", "02"), New XElement("TaxRate", "10.00"),
                                          New XElement("TaxAmount", New XElement("TotalAmount", "19,00"))))))
-        Dim inv = Fiskaly.Parse_facturae_to_fiskaly_invoice(xml)
-        Assert.Equal("19.00", D(inv("content"))("vat_withholding"))
-        Assert.False(Data(inv).ContainsKey("vat_withholding"))
+        For Each parse In Parsers
+            Dim inv = parse(xml)
+            Assert.Equal("28.50", D(inv("content"))("vat_withholding"))
+            Assert.False(Data(inv).ContainsKey("vat_withholding"))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub Parse_CorrectiveInInvoiceHeader_SetsRectificationText()
+        Dim xml = XmlVariant(tmp, Sub(doc) doc.Descendants("InvoiceHeader").First().Add(New XElement("Corrective",
+                                 New XElement("InvoiceNumber", "0600"), New XElement("InvoiceSeriesCode", "F25"),
+                                 New XElement("ReasonCode", "01"), New XElement("ReasonDescription", "Número de la factura"))))
+        For Each parse In Parsers
+            Assert.Equal("Rectif. factura F25-0600. Motivo: Número de la factura", Data(parse(xml))("text"))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub Parse_BuyerInAustria_IsSentByTaxNumberWithAlpha2Country()
+        Dim xml = XmlVariant(tmp, Sub(doc)
+                                 Dim buyer = doc.Descendants("BuyerParty").First()
+                                 buyer.Descendants("TaxIdentificationNumber").First().Value = "ATU12345678"
+                                 buyer.Descendants("AddressInSpain").First().Name = "OverseasAddress"
+                                 buyer.Descendants("CountryCode").First().Value = "AUT"
+                             End Sub)
+        ' v3 has no country rules.
+        For Each parse In {Parsers(0), Parsers(2), Parsers(3), Parsers(4)}
+            Dim id = D(D(CType(D(parse(xml)("content"))("recipients"), List(Of Object))(0))("id"))
+            Assert.Equal("TAX_NUMBER", id("type"))
+            Assert.Equal("AT", id("country_code"))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub Parse_DiscountAmountAsPlainValue_CountsLikeItsTotalAmount()
+        Dim xml = XmlVariant(tmp, Sub(doc) doc.Descendants("DiscountAmount").First().ReplaceNodes("10.00"))
+        For Each parse In Parsers
+            Assert.Equal(JToken.FromObject(Data(parse(DataFile("factura_2_lineas.xml")))("items")).ToString(), JToken.FromObject(Data(parse(xml))("items")).ToString())
+        Next
     End Sub
 
     <Fact>
@@ -240,6 +282,23 @@ Public Class VerifactuLibraryTests
         Assert.StartsWith("https://prewww2.aeat.es/", row("url").ToString())
         Assert.Equal(bytes, CType(row("Qr"), Byte()))
         Assert.Equal("QR tributario: VERI*FACTU", row("Texto_qr"))
+        ' An answer without a QR image, saved under the same file name, stores no QR.
+        Dim sinQr = JObject.Parse(FiskalyAnswer(FiskalyId))
+        sinQr.SelectToken("content.compliance.code").Parent.Remove()
+        Fiskaly.Guardar_QR_y_info_BMP_db(sinQr.ToString(), bmp, info, db, 642)
+        Assert.True(IsDBNull(TestDb.Query(db, "SELECT Qr FROM Facturas_Verifactu WHERE Codigo = 642").Rows(0)("Qr")))
+    End Sub
+
+    <Fact>
+    Public Sub GuardarQrYInfoBmpDb_UnreadableAnswer_IsLoggedAndReachesCaller()
+        Dim db = TestDb.Create(TmpFile("Psdb.db"))
+        Dim log = TmpFile("log.txt")
+        ' The parse error's message holds the brace.
+        Dim answer = FiskalyAnswer(FiskalyId) & "}"
+        Assert.ThrowsAny(Of Exception)(Sub() Fiskaly.Guardar_QR_y_info_BMP_db(answer, TmpFile("qr.bmp"), TmpFile("qr.txt"), db, 641))
+        Dim ex = Assert.ThrowsAny(Of Exception)(Sub() Fiskaly.Guardar_QR_y_info_BMP_db(answer, TmpFile("qr.bmp"), TmpFile("qr.txt"), db, 641, log))
+        Assert.Contains("An error occurred: " & ex.Message, File.ReadAllText(log))
+        Assert.Empty(TestDb.Query(db, "SELECT * FROM Facturas_Verifactu").Rows)
     End Sub
 
     ' ---------------- PDF ----------------
@@ -270,6 +329,19 @@ Public Class VerifactuLibraryTests
         Assert.Contains("QR tributario: VERI*FACTU", page)
         Assert.Contains("0641", page)
         Assert.Contains("Ana Lopez Ruiz", page)
+    End Sub
+
+    <Fact>
+    Public Sub FacturaeXmlToPdf_GeneralDiscountLowersBaseBeforeVat()
+        Dim pdf = TmpFile("dto.pdf")
+        toPdf.Facturae_XML_to_PDF(XmlVariant(tmp, Sub(doc) doc.Descendants("TotalGeneralDiscounts").First().Value = "19.00"), pdf, TmpFile("sin_qr.bmp"), "")
+        Dim reader As New PdfReader(pdf)
+        Dim page = Encoding.GetEncoding(1252).GetString(reader.GetPageContent(1))
+        reader.Close()
+        ' 190.00 less 19.00 is a base of 171.00, with 35.91 of VAT at 21 %.
+        Assert.Contains("171,00", page)
+        Assert.Contains("35,91", page)
+        Assert.Contains("206,91", page)
     End Sub
 
     <Fact>
@@ -433,6 +505,8 @@ Public Class VerifactuVerbTests
         Assert.DoesNotContain("Error al insertar QR", page)
         Assert.Contains("QR tributario", page)
         Assert.Contains("0641", page)
+        ' The line discount is off the base: 190.00 and 39.90 of VAT.
+        Assert.Contains("229,90", page)
         reader.Close()
     End Sub
 
