@@ -204,6 +204,12 @@ Public Class LabVerbTests
     <Fact>
     Public Sub GetTodos_Daltarel_ImportaLosPedidos()
         Using lab As New Lab(daltarel:=True)
+            lab.Seed(Sub(st)
+                         Dim otro = CType(st("pedidos")(0).DeepClone(), JObject)
+                         otro("id") = 802
+                         otro("Lineas")(0)("piezas_detalle") = "solo 21"
+                         CType(st("pedidos"), JArray).Add(otro)
+                     End Sub)
             lab.Run("get", "todos")
 
             Dim o = lab.Rows("SELECT Numero, Colaborador, Referencia FROM Ordenes WHERE Doc_E = 801")
@@ -216,6 +222,10 @@ Public Class LabVerbTests
             Assert.Empty(s("pedidos"))
             Assert.Equal("42", CStr(s("pedidosTomados")(0)("orden_magic")))
             Assert.Equal(2, s("prescripciones").Count())
+            ' The second order's notes hold its own pieces only.
+            Dim com = CStr(lab.Rows("SELECT Comentarios FROM Ordenes_Comentarios WHERE Codigo = '43'").Rows(0)(0))
+            Assert.Contains("SOLO 21", com)
+            Assert.DoesNotContain("14 Y 15", com)
         End Using
     End Sub
 
@@ -253,8 +263,8 @@ Public Class LabVerbTests
             lab.Orden(42, 501)
             lab.Run("send", "ordenes")
 
-            Dim o = lab.State()("partners")("42")
-            Assert.Equal({"0001", "Vita", "501"}, {CStr(o("cod_Cliente")), CStr(o("guia")), CStr(o("Id_Prescripcion"))})
+            Dim o = lab.State()("ordenes")(0)
+            Assert.Equal({"42", "0001", "Vita", "501"}, {CStr(o("Id_Orden")), CStr(o("cod_Cliente")), CStr(o("guia")), CStr(o("Id_Prescripcion"))})
         End Using
     End Sub
 
@@ -290,11 +300,11 @@ Public Class LabVerbTests
         Return Convert.ToBase64String(Text.Encoding.ASCII.GetBytes(s))
     End Function
 
-    <Fact>
-    Public Sub SendAlbaranDaltarel_ElAlbaranConLineasYPdfs()
+    <Theory, InlineData("albarandaltarel"), InlineData("albaran")>
+    Public Sub SendAlbaranDaltarel_ElAlbaranConLineasYPdfs(ByVal verbo As String)
         Using lab As New Lab(daltarel:=True)
             Albaran(lab, "Orden_DecyEti.42.0001.pdf")
-            lab.Run("send", "albarandaltarel", "42")
+            lab.Run("send", verbo, "42")
 
             Dim a = lab.State()("magicimportarpedido")("7")
             Assert.Equal(121.0, CDbl(a("Total")))
@@ -303,13 +313,14 @@ Public Class LabVerbTests
         End Using
     End Sub
 
-    <Fact>
-    Public Sub SendAlbaranDocumentos_LosAlbaranesDeHoy()
-        Using lab As New Lab(daltarel:=True)
+    <Theory, InlineData(True, "magicimportardocs"), InlineData(False, "deliveries")>
+    Public Sub SendAlbaranDocumentos_LosAlbaranesDeHoy(ByVal daltarel As Boolean, ByVal destino As String)
+        Using lab As New Lab(daltarel)
             Albaran(lab, "Orden_DecyEti.42.501.pdf")
             lab.Run("send", "albarandocumentos")
 
-            Dim a = lab.State()("magicimportardocs")("7")
+            Dim a = lab.State()(destino).Values().Single()
+            Assert.Equal("7", CStr(a("Numero")))
             Assert.Equal("42", CStr(a("Doc_E")))
             Assert.Equal({B64("%PDF-alb"), B64("%PDF-decl")}, {CStr(a("Fichero_1")), CStr(a("Fichero_2"))})
         End Using

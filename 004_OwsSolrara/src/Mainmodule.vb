@@ -54,7 +54,7 @@ Public Module MainModule
                         Case "albarandaltarel"
                             WS_Select(cmdArgs(1).ToString.ToLower(), cmdArgs(2).ToString.ToLower())
                         Case "albaran"
-                            WS_Select(cmdArgs(0).ToString.ToLower(), cmdArgs(1).ToString.ToLower(), cmdArgs(2).ToString.ToLower())
+                            WS_Select(cmdArgs(0).ToString.ToLower(), cmdArgs(1).ToString.ToLower(), , , , , , , cmdArgs(2).ToString.ToLower())
                         Case "albarandocumentos"
                             WS_Select(cmdArgs(1).ToString.ToLower(), "0")
                         Case Else
@@ -303,7 +303,7 @@ Public Module MainModule
                         dbConnection = objws.GetResponse_POST_String(sRutaWS_clientes, dbConnection)
                     Case "send_ordenes"
                         dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Ordenes_ws())
-                        dbConnection = objws.GetResponse_POST_String(sRutaWS_clientes, dbConnection)
+                        dbConnection = objws.GetResponse_POST_String(sRutaWS_orden_new, dbConnection)
                     Case "send_ordenes_estado" 'Desarrollada apde envio Ordenes
                         dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Estado_Ordenes())
                         dbConnection = objws.GetResponse_POST_String(sRutaWS_ord_estados, dbConnection)
@@ -318,11 +318,11 @@ Public Module MainModule
                             dbConnection = objws.GetResponse_POST_String(sRutaWS_lg_doc, dbConnection)
                         Else
                             dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Alb_doc_ws("dia", sExport))
-                            dbConnection = objws.GetResponse_POST_String(sRutaWS_albaranes, "[" & sRespuesta & "]")
+                            dbConnection = objws.GetResponse_POST_String(sRutaWS_albaranes, dbConnection)
                         End If
                         If boolLog Then Log("json : [" & sRespuesta & "]", w)
 
-                    Case "albaran" 'Nuevo albarán
+                    Case "albaran", "send_albaran" 'Nuevo albarán
                         If boolLog Then Log("Ruta : " & sRutaWS_albaranes, w)
                         If boolLog Then Log("json : [" & sRespuesta & "]", w)
                         If daltarel Then
@@ -2037,6 +2037,7 @@ Public Module MainModule
             For Each Item In (ldBejson)
 
                 sTipos_prod = Nothing
+                pieza_det = Nothing
                 sColor_technique = "   "
                 sColaborador = Nothing
                 sPaciente = Nothing
@@ -2422,6 +2423,9 @@ Public Module MainModule
             json_convertido = JsonConvert.SerializeObject(ldBejson)
 
         Catch ex As Exception
+            Using w As StreamWriter = File.AppendText(slogfile & CStr(DateTime.Now.Day) & "_" & DateTime.Now.Month & "_" & DateTime.Now.Year & ".txt")
+                Log("Error - ImportJson_Comentarios " & ex.Message, w)
+            End Using
         End Try
 
         Return json_convertido

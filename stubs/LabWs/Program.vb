@@ -12,7 +12,7 @@
 '   GET  base/prescriptioncomments   pending comments; POST: handed-over ones leave the list
 '   GET  base/NewPartners            new partners; POST base/ConfirmPartners: confirmed ones leave
 '   POST base/couriers, partners, prescribers, deliveries, estadosprescripciones: stored by key
-'   POST base/Orders                 stores the order, answers a new prescription number
+'   POST base/Orders                 stores the orders, numbering those without a prescription; answers the last number
 '   GET/POST magicexportarpedido, POST magicimportarpedido, magicimportardocs  (?apikey=, else 401)
 '
 ' State keys: prescripciones / tomadas / estados, comentarios / comentariosEntregados,
@@ -33,7 +33,7 @@ Public Module Program
     ' Key field(s) of the items of each stored route: a later post of the same key replaces the earlier.
     Private ReadOnly claves As New Dictionary(Of String, String()) From {
         {"couriers", {"Codigo"}},
-        {"partners", {"Codigo", "Id_Orden"}},
+        {"partners", {"Codigo"}},
         {"prescribers", {"Id"}},
         {"deliveries", {"Orden"}},
         {"estadosprescripciones", {"Orden"}},
@@ -130,11 +130,14 @@ Public Module Program
                 answer = Recibidos(n)
             Case "orders"
                 If esGet Then status = 405 : Return ""
-                ' Each new order gets the next prescription number, which is the answer.
+                ' Each new order (no Id_Prescripcion) gets the next prescription number, which is the
+                ' answer; an order that carries one (send ordenes) keeps it.
                 Dim num As Integer = CInt(state("ultimaPrescripcion"))
                 For Each o As JObject In Items(body)
-                    num += 1
-                    o("Id_Prescripcion") = num.ToString()
+                    If String.IsNullOrEmpty(CStr(o("Id_Prescripcion"))) Then
+                        num += 1
+                        o("Id_Prescripcion") = num.ToString()
+                    End If
                     Lista(state, "ordenes").Add(o)
                 Next
                 state("ultimaPrescripcion") = num
