@@ -208,6 +208,7 @@ Public Class LabVerbTests
                          Dim otro = CType(st("pedidos")(0).DeepClone(), JObject)
                          otro("id") = 802
                          otro("Lineas")(0)("piezas_detalle") = "solo 21"
+                         otro("Lineas")(0)("anotaciones") = New JArray()
                          CType(st("pedidos"), JArray).Add(otro)
                      End Sub)
             lab.Run("get", "todos")
@@ -222,10 +223,11 @@ Public Class LabVerbTests
             Assert.Empty(s("pedidos"))
             Assert.Equal("42", CStr(s("pedidosTomados")(0)("orden_magic")))
             Assert.Equal(2, s("prescripciones").Count())
-            ' The second order's notes hold its own pieces only.
+            ' The second order holds its own pieces only, and no delivery date of the first.
             Dim com = CStr(lab.Rows("SELECT Comentarios FROM Ordenes_Comentarios WHERE Codigo = '43'").Rows(0)(0))
             Assert.Contains("SOLO 21", com)
             Assert.DoesNotContain("14 Y 15", com)
+            Assert.IsType(Of DBNull)(lab.Rows("SELECT Fecha_Entrega FROM Ordenes WHERE Numero = 43").Rows(0)(0))
         End Using
     End Sub
 

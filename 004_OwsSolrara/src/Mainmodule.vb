@@ -2038,6 +2038,7 @@ Public Module MainModule
 
                 sTipos_prod = Nothing
                 pieza_det = Nothing
+                sFecha_entrega = Nothing
                 sColor_technique = "   "
                 sColaborador = Nothing
                 sPaciente = Nothing
