@@ -333,11 +333,8 @@ Public Class VerifactuLibraryTests
 
     <Fact>
     Public Sub FacturaeXmlToPdf_GeneralDiscountLowersBaseBeforeVat()
-        Dim pdf = TmpFile("dto.pdf")
-        toPdf.Facturae_XML_to_PDF(XmlVariant(tmp, Sub(doc) doc.Descendants("TotalGeneralDiscounts").First().Value = "19.00"), pdf, TmpFile("sin_qr.bmp"), "")
-        Dim reader As New PdfReader(pdf)
-        Dim page = Encoding.GetEncoding(1252).GetString(reader.GetPageContent(1))
-        reader.Close()
+        Dim xml = XmlVariant(tmp, Sub(doc) doc.Descendants("TotalGeneralDiscounts").First().Value = "19.00")
+        Dim page = PdfOf(Sub(x, p, q, t) toPdf.Facturae_XML_to_PDF(xml, p, q, t))
         ' 190.00 less 19.00 is a base of 171.00, with 35.91 of VAT at 21 %.
         Assert.Contains("171,00", page)
         Assert.Contains("35,91", page)
