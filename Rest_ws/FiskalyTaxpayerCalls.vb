@@ -1,5 +1,4 @@
 Imports System.Net.Http.Headers
-Imports System.Web.Http
 Imports Newtonsoft.Json
 Imports System.Text
 Imports System.IO
