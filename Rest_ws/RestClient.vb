@@ -14,8 +14,8 @@ Public Class RestClient
     ''' <summary>
     ''' Dispatches on the enum; any other value throws NotImplementedException.
     ''' </summary>
-    Public Shared Function GetResponse(urlBase As String, parameters As Dictionary(Of String, String), method__1 As Method) As String
-        Select Case method__1
+    Public Shared Function GetResponse(urlBase As String, parameters As Dictionary(Of String, String), httpMethod As Method) As String
+        Select Case httpMethod
             Case Method.GET
                 Return GetResponse_GET(urlBase, parameters)
             Case Method.POST
