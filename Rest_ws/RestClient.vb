@@ -57,9 +57,9 @@ Public Class RestClient
             ' With no parameters the url is used as given, with no trailing "?". With
             ' {"id":"5"}, "base" becomes "base?id=5".
             If parameters Is Nothing OrElse parameters.Count = 0 Then
-                fullUri = Convert.ToString(url)
+                fullUri = url
             Else
-                fullUri = Convert.ToString(url & Convert.ToString("?")) & strParams
+                fullUri = url & "?" & strParams
             End If
             Dim request As HttpWebRequest = DirectCast(WebRequest.Create(fullUri), HttpWebRequest)
             request.Method = "GET"
@@ -78,7 +78,7 @@ Public Class RestClient
             ' A 404 reply is rethrown as a plain Exception that names the url; any other
             ' WebException is rethrown.
             If TryCast(ex.Response, HttpWebResponse)?.StatusCode = HttpStatusCode.NotFound Then
-                Throw New Exception(Convert.ToString("Not found remote service ") & url)
+                Throw New Exception("Not found remote service " & url)
             Else
                 Throw ex
             End If
@@ -115,7 +115,7 @@ Public Class RestClient
             Return reponseFromServer
         Catch ex As WebException
             If TryCast(ex.Response, HttpWebResponse)?.StatusCode = HttpStatusCode.NotFound Then
-                Throw New Exception(Convert.ToString("Not found remote service ") & url)
+                Throw New Exception("Not found remote service " & url)
             Else
                 Throw ex
             End If
@@ -150,7 +150,7 @@ Public Class RestClient
             Return reponseFromServer
         Catch ex As WebException
             If TryCast(ex.Response, HttpWebResponse)?.StatusCode = HttpStatusCode.NotFound Then
-                Throw New Exception(Convert.ToString("Not found remote service ") & url)
+                Throw New Exception("Not found remote service " & url)
             Else
                 Throw ex
             End If
@@ -186,7 +186,7 @@ Public Class RestClient
             Return reponseFromServer
         Catch ex As WebException
             If TryCast(ex.Response, HttpWebResponse)?.StatusCode = HttpStatusCode.NotFound Then
-                Throw New Exception(Convert.ToString("Not found remote service ") & url)
+                Throw New Exception("Not found remote service " & url)
             Else
                 Throw ex
             End If
