@@ -289,8 +289,7 @@ Partial Public Class Fiskaly
 "    }" & vbLf &
 "}"
 
-        Dim strNewTenantContent As New StringContent(strNewTenant, System.Text.Encoding.UTF8, "application/json")
-        Return strNewTenantContent
+        Return New StringContent(strNewTenant, System.Text.Encoding.UTF8, "application/json")
     End Function
 
     ''' <summary>

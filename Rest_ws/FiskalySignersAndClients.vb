@@ -9,7 +9,6 @@ Partial Public Class Fiskaly
 
 #Region "Signers"
     Public Shared Async Function Retrieve_access_token(sUrlFiskaly As String, apikey As String, apisecret As String) As Task(Of String)
-        Dim res As String
         Dim client As New HttpClient()
         Dim request As New HttpRequestMessage(HttpMethod.Post, sUrlFiskaly)
         request.Headers.Add("Accept", "application/json")
@@ -19,8 +18,7 @@ Partial Public Class Fiskaly
         ' A non-2xx status throws HttpRequestException here, so the caller gets an exception
         ' rather than the reply JSON.
         response.EnsureSuccessStatusCode()
-        res = Await response.Content.ReadAsStringAsync()
-        Return res
+        Return Await response.Content.ReadAsStringAsync()
     End Function
 
 
@@ -105,7 +103,6 @@ Partial Public Class Fiskaly
 
 
     Public Shared Async Function Retrieve_software_information(stoken As String, sUrl As String) As Task(Of String)
-        Dim res As String
         Dim client As New HttpClient()
         ' "/software" brings its own slash, so sUrl must not end with one.
         Dim request As New HttpRequestMessage(HttpMethod.Get, sUrl & "/software")
@@ -114,13 +111,11 @@ Partial Public Class Fiskaly
 
         Dim response As HttpResponseMessage = Await client.SendAsync(request)
         response.EnsureSuccessStatusCode()
-        res = Await response.Content.ReadAsStringAsync()
-        Return res
+        Return Await response.Content.ReadAsStringAsync()
     End Function
 
 
     Public Shared Async Function Create_signer(stoken As String, sgId As String, sUrl As String) As Task(Of String)
-        Dim res As String
         Dim client As New HttpClient()
         ' The id is appended with no separator, so sUrl must already end with the collection path
         ' and its slash.
@@ -142,13 +137,11 @@ Partial Public Class Fiskaly
 
         Dim response As HttpResponseMessage = Await client.SendAsync(request)
         response.EnsureSuccessStatusCode()
-        res = Await response.Content.ReadAsStringAsync()
-        Return res
+        Return Await response.Content.ReadAsStringAsync()
     End Function
 
 
     Public Shared Async Function Disable_signer(stoken As String, sgId As String, sUrl As String) As Task(Of String)
-        Dim res As String
         Dim client As New HttpClient()
         ' .NET Framework 4.8 has no HttpMethod.Patch, so the method is built by name.
         Dim method As HttpMethod = New HttpMethod("PATCH")
@@ -172,8 +165,7 @@ Partial Public Class Fiskaly
         request.Content = content
         Dim response As HttpResponseMessage = Await client.SendAsync(request)
         response.EnsureSuccessStatusCode()
-        res = Await response.Content.ReadAsStringAsync()
-        Return res
+        Return Await response.Content.ReadAsStringAsync()
     End Function
 
 #End Region
@@ -186,7 +178,6 @@ Partial Public Class Fiskaly
     ''' what is created.
     ''' </summary>
     Public Shared Async Function Create_Client(stoken As String, sgId As String, sUrl As String) As Task(Of String)
-        Dim res As String
         Dim client As New HttpClient()
         Dim request As New HttpRequestMessage(HttpMethod.Put, sUrl + sgId)
 
@@ -205,8 +196,7 @@ Partial Public Class Fiskaly
 
         Dim response As HttpResponseMessage = Await client.SendAsync(request)
         response.EnsureSuccessStatusCode()
-        res = Await response.Content.ReadAsStringAsync()
-        Return res
+        Return Await response.Content.ReadAsStringAsync()
     End Function
 
 #End Region
