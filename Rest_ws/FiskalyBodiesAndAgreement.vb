@@ -63,7 +63,6 @@ Partial Public Class Fiskaly
                 qrText = qrTextTbai
             End If
 
-            Dim objDb_Class As New Global.Data.Db_Class
             ' Runs only after both files are written, so a failure in either write leaves no row.
             Global.Data.Db_Class.Insertar_Verifactu(dCodigo, facturaId, aeatUrl, QR_imagen, qrText, sDbfile)
 

@@ -260,7 +260,6 @@ Public Class toPdf
                 ' The line's base is its GrossAmount, TotalCost less the line's own discounts.
                 Dim importeBruto = ToDecimal(det.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "GrossAmount")?.Value)
                 Dim tipoIva = ToDecimal(det.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "TaxRate")?.Value)
-                Dim descGrl = det.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "SpecialTaxableEventReason")?.Value
 
                 ' A missing, empty, zero or negative TaxRate is treated as exempt. The amount goes
                 ' into the base but into no rate group.
@@ -616,7 +615,6 @@ Public Class toPdf
                 ' The line's base is its GrossAmount, TotalCost less the line's own discounts.
                 Dim importeBruto = ToDecimal(det.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "GrossAmount")?.Value)
                 Dim tipoIva = ToDecimal(det.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "TaxRate")?.Value)
-                Dim descGrl = det.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "SpecialTaxableEventReason")?.Value
 
                 If tipoIva > 0D Then
                     ' Calculo la cuota de IVA para esta línea
