@@ -301,13 +301,13 @@ Public Class toPdf
             Dim totalFactura As Decimal = totalBaseImpon + totalCuotaIVA - totalDescuentosGenerales
 
             ' 7) Definir columnas dinámicas para el detalle de factura ---
-            Dim sinIvaRows As Boolean = dictIvaGrupo.Count > 0
-            Dim nColsDetalle = If(sinIvaRows, 6, 5)
+            Dim conIvaRows As Boolean = dictIvaGrupo.Count > 0
+            Dim nColsDetalle = If(conIvaRows, 6, 5)
             Dim tblDetalle As New PdfPTable(nColsDetalle)
             tblDetalle.WidthPercentage = 100
 
             ' AÑADIR COLUMNA DE IVA DINAMICA (si existen bases con IVA)
-            If sinIvaRows Then
+            If conIvaRows Then
                 ' The widths are relative and sum to 100. Each array must have exactly
                 ' nColsDetalle entries, and the same holds for the 5-column case below.
                 tblDetalle.SetWidths({45, 12, 12, 10, 10, 11})
@@ -316,7 +316,7 @@ Public Class toPdf
             End If
 
             ' Encabezados
-            Dim header = If(sinIvaRows,
+            Dim header = If(conIvaRows,
                                       {"Descripción", "Cantidad", "Precio", "Dto. (%)", "IVA", "Importe"},
                                       {"Descripción", "Cantidad", "Precio", "Dto. (%)", "Importe"})
             For Each titulo In header
@@ -348,7 +348,7 @@ Public Class toPdf
                 tblDetalle.AddCell(New PdfPCell(New Phrase(ToFrom(cant), normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
                 tblDetalle.AddCell(New PdfPCell(New Phrase(ToFrom(precio), normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
                 tblDetalle.AddCell(New PdfPCell(New Phrase(descColString, normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
-                If sinIvaRows Then
+                If conIvaRows Then
                     ' This cell is added under the same condition as the IVA header, so each row
                     ' has exactly nColsDetalle cells. Adding it always would push every later cell
                     ' one column over.
@@ -641,13 +641,13 @@ Public Class toPdf
             Dim totalFactura As Decimal = totalBaseImpon + totalCuotaIVA
 
             ' 7) Definir columnas dinámicas para el detalle de factura ---
-            Dim sinIvaRows As Boolean = dictIvaGrupo.Count > 0
-            Dim nColsDetalle = If(sinIvaRows, 6, 5)
+            Dim conIvaRows As Boolean = dictIvaGrupo.Count > 0
+            Dim nColsDetalle = If(conIvaRows, 6, 5)
             Dim tblDetalle As New PdfPTable(nColsDetalle)
             tblDetalle.WidthPercentage = 100
 
             ' AÑADIR COLUMNA DE IVA DINAMICA (si existen bases con IVA)
-            If sinIvaRows Then
+            If conIvaRows Then
                 ' The same width rule applies: the entries must match nColsDetalle.
                 tblDetalle.SetWidths({45, 12, 12, 10, 10, 11})
             Else
@@ -655,7 +655,7 @@ Public Class toPdf
             End If
 
             ' Encabezados
-            Dim header = If(sinIvaRows,
+            Dim header = If(conIvaRows,
                                       {"Descripción", "Cantidad", "Precio", "Dto. (%)", "IVA", "Importe"},
                                       {"Descripción", "Cantidad", "Precio", "Dto. (%)", "Importe"})
             For Each titulo In header
@@ -681,7 +681,7 @@ Public Class toPdf
                 tblDetalle.AddCell(New PdfPCell(New Phrase(ToFrom(cant), normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
                 tblDetalle.AddCell(New PdfPCell(New Phrase(ToFrom(precio), normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
                 tblDetalle.AddCell(New PdfPCell(New Phrase(descColString, normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
-                If sinIvaRows Then
+                If conIvaRows Then
                     ' This cell is added only when the IVA header exists, so each row keeps the
                     ' header's column count.
                     tblDetalle.AddCell(New PdfPCell(New Phrase(ivaColString, normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
