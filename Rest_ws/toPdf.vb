@@ -27,7 +27,7 @@ Public Class toPdf
         Dim ToDecimal = Function(s As String) If(String.IsNullOrWhiteSpace(s), 0D, Decimal.Parse(s, culture))
         ' This is the Spanish display form with a thousands dot and two decimals, e.g. 1234.5
         ' gives "1.234,50".
-        Dim ToFrom = Function(v As Decimal) v.ToString("N2", culturaEs)
+        Dim ToText = Function(v As Decimal) v.ToString("N2", culturaEs)
 
         ' 1) Cargar el XML Facturae
         Dim doc = XDocument.Load(xmlPath)
@@ -341,12 +341,12 @@ Public Class toPdf
                 ' recomputed from quantity, price and discount.
                 Dim importe = ToDecimal(det.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "GrossAmount")?.Value)
                 ' — DECIDIR EL TEXTO de Dto (%) y IVA para mostrar:
-                Dim descColString As String = If(descPct > 0D, ToFrom(descPct) & " %", " ")
-                Dim ivaColString As String = If(ivaPct > 0D, ToFrom(ivaPct) & " %", " ")
+                Dim descColString As String = If(descPct > 0D, ToText(descPct) & " %", " ")
+                Dim ivaColString As String = If(ivaPct > 0D, ToText(ivaPct) & " %", " ")
                 ' — Agregar cada columna
                 tblDetalle.AddCell(New PdfPCell(New Phrase(desc, normalFont)) With {.HorizontalAlignment = Element.ALIGN_LEFT})
-                tblDetalle.AddCell(New PdfPCell(New Phrase(ToFrom(cant), normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
-                tblDetalle.AddCell(New PdfPCell(New Phrase(ToFrom(precio), normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
+                tblDetalle.AddCell(New PdfPCell(New Phrase(ToText(cant), normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
+                tblDetalle.AddCell(New PdfPCell(New Phrase(ToText(precio), normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
                 tblDetalle.AddCell(New PdfPCell(New Phrase(descColString, normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
                 If conIvaRows Then
                     ' This cell is added under the same condition as the IVA header, so each row
@@ -354,7 +354,7 @@ Public Class toPdf
                     ' one column over.
                     tblDetalle.AddCell(New PdfPCell(New Phrase(ivaColString, normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
                 End If
-                tblDetalle.AddCell(New PdfPCell(New Phrase(ToFrom(importe), normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
+                tblDetalle.AddCell(New PdfPCell(New Phrase(ToText(importe), normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
             Next
             pdfDoc.Add(tblDetalle)
             pdfDoc.Add(New Paragraph(" "))
@@ -379,17 +379,17 @@ Public Class toPdf
                 For Each kvp In dictIvaGrupo  ' Key= %IVA, Value= Base Imponible
                     Dim baseImp = kvp.Value
                     Dim cuotaB = (baseImp * kvp.Key) / 100D
-                    tblResumenIva.AddCell(New PdfPCell(New Phrase($"{ToFrom(kvp.Key)} %", normalFont)))
-                    tblResumenIva.AddCell(New PdfPCell(New Phrase($"{ToFrom(baseImp)} €", normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
-                    tblResumenIva.AddCell(New PdfPCell(New Phrase($"{ToFrom(cuotaB)} €", normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
+                    tblResumenIva.AddCell(New PdfPCell(New Phrase($"{ToText(kvp.Key)} %", normalFont)))
+                    tblResumenIva.AddCell(New PdfPCell(New Phrase($"{ToText(baseImp)} €", normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
+                    tblResumenIva.AddCell(New PdfPCell(New Phrase($"{ToText(cuotaB)} €", normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
                 Next
             Else
                 ' Bases Exentas: base imponsable suplemantaria, cuota 0,00
                 tblResumenIva.AddCell(New PdfPCell(New Phrase("Exento (art. 20 Ley 37/1992)", normalFont)))
                 ' This branch is reached only when no line has a positive rate, so this single row
                 ' carries the whole base.
-                tblResumenIva.AddCell(New PdfPCell(New Phrase(ToFrom(totalBaseImpon) & " €", normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
-                ' The literal is in the same es-ES "N2" form that ToFrom produces.
+                tblResumenIva.AddCell(New PdfPCell(New Phrase(ToText(totalBaseImpon) & " €", normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
+                ' The literal is in the same es-ES "N2" form that ToText produces.
                 tblResumenIva.AddCell(New PdfPCell(New Phrase("0,00 €", normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
             End If
 
@@ -404,18 +404,18 @@ Public Class toPdf
                 ' Si queremos “Dto. General (xx %)” arriba, pero aquí sólo cabe importe, colocamos etiqueta “Imp. Dto.” y signo “–”
                 Dim labelDto As String = "Imp. Dto."
                 If descuentoPct > 0D Then
-                    labelDto &= $" ({ToFrom(descuentoPct)} %)"
+                    labelDto &= $" ({ToText(descuentoPct)} %)"
                 End If
                 ' Celda de etiqueta (colspan=2 para ocupar Base Imponible y Cuota IVA)
                 tblResumenIva.AddCell(New PdfPCell(New Phrase(labelDto, headingFont)) With {.Colspan = 2})
                 ' This row appears only when TotalGeneralDiscounts is positive. The amount is
                 ' shown with a leading minus, e.g. -10,00 €.
-                tblResumenIva.AddCell(New PdfPCell(New Phrase("-" & ToFrom(totalDescuentosGenerales) & " €", normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
+                tblResumenIva.AddCell(New PdfPCell(New Phrase("-" & ToText(totalDescuentosGenerales) & " €", normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
             End If
 
             ' 10) TOTAL FACTURA
             tblResumenIva.AddCell(New PdfPCell(New Phrase("TOTAL FACTURA", headingFont)) With {.Colspan = 2, .Border = 1})
-            tblResumenIva.AddCell(New PdfPCell(New Phrase(ToFrom(totalFactura) & " €", headingFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT, .Border = 1})
+            tblResumenIva.AddCell(New PdfPCell(New Phrase(ToText(totalFactura) & " €", headingFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT, .Border = 1})
             pdfDoc.Add(tblResumenIva)
             pdfDoc.Add(New Paragraph(" "))
 
@@ -441,7 +441,7 @@ Public Class toPdf
         Dim culture = CultureInfo.InvariantCulture
         Dim culturaEs = New CultureInfo("es-ES")
         Dim ToDecimal = Function(s As String) If(String.IsNullOrWhiteSpace(s), 0D, Decimal.Parse(s, culture))
-        Dim ToFrom = Function(v As Decimal) v.ToString("N2", culturaEs)
+        Dim ToText = Function(v As Decimal) v.ToString("N2", culturaEs)
 
         ' 1) Cargar el XML Facturae
         Dim doc = XDocument.Load(xmlPath)
@@ -674,19 +674,19 @@ Public Class toPdf
                 Dim ivaPct = ToDecimal(det.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "TaxRate")?.Value)
                 Dim importe = ToDecimal(det.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "GrossAmount")?.Value)
                 ' — DECIDIR EL TEXTO de Dto (%) y IVA para mostrar:
-                Dim descColString As String = If(descPct > 0D, ToFrom(descPct) & " %", " ")
-                Dim ivaColString As String = If(ivaPct > 0D, ToFrom(ivaPct) & " %", " ")
+                Dim descColString As String = If(descPct > 0D, ToText(descPct) & " %", " ")
+                Dim ivaColString As String = If(ivaPct > 0D, ToText(ivaPct) & " %", " ")
                 ' — Agregar cada columna
                 tblDetalle.AddCell(New PdfPCell(New Phrase(desc, normalFont)) With {.HorizontalAlignment = Element.ALIGN_LEFT})
-                tblDetalle.AddCell(New PdfPCell(New Phrase(ToFrom(cant), normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
-                tblDetalle.AddCell(New PdfPCell(New Phrase(ToFrom(precio), normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
+                tblDetalle.AddCell(New PdfPCell(New Phrase(ToText(cant), normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
+                tblDetalle.AddCell(New PdfPCell(New Phrase(ToText(precio), normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
                 tblDetalle.AddCell(New PdfPCell(New Phrase(descColString, normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
                 If conIvaRows Then
                     ' This cell is added only when the IVA header exists, so each row keeps the
                     ' header's column count.
                     tblDetalle.AddCell(New PdfPCell(New Phrase(ivaColString, normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
                 End If
-                tblDetalle.AddCell(New PdfPCell(New Phrase(ToFrom(importe), normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
+                tblDetalle.AddCell(New PdfPCell(New Phrase(ToText(importe), normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
             Next
             pdfDoc.Add(tblDetalle)
             pdfDoc.Add(New Paragraph(" "))
@@ -706,23 +706,23 @@ Public Class toPdf
                 For Each kvp In dictIvaGrupo  ' Key= %IVA, Value= Base Imponible
                     Dim baseImp = kvp.Value
                     Dim cuotaB = (baseImp * kvp.Key) / 100D
-                    tblResumenIva.AddCell(New PdfPCell(New Phrase($"{ToFrom(kvp.Key)} %", normalFont)))
-                    tblResumenIva.AddCell(New PdfPCell(New Phrase($"{ToFrom(baseImp)} €", normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
-                    tblResumenIva.AddCell(New PdfPCell(New Phrase($"{ToFrom(cuotaB)} €", normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
+                    tblResumenIva.AddCell(New PdfPCell(New Phrase($"{ToText(kvp.Key)} %", normalFont)))
+                    tblResumenIva.AddCell(New PdfPCell(New Phrase($"{ToText(baseImp)} €", normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
+                    tblResumenIva.AddCell(New PdfPCell(New Phrase($"{ToText(cuotaB)} €", normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
                 Next
             Else
                 ' Bases Exentas: base imponsable suplemantaria, cuota 0,00
                 tblResumenIva.AddCell(New PdfPCell(New Phrase("Exento (art. 20 Ley 37/1992)", normalFont)))
                 ' The same exempt rule applies: this is reached only when no line has a positive
                 ' rate.
-                tblResumenIva.AddCell(New PdfPCell(New Phrase(ToFrom(totalBaseImpon) & " €", normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
+                tblResumenIva.AddCell(New PdfPCell(New Phrase(ToText(totalBaseImpon) & " €", normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
                 tblResumenIva.AddCell(New PdfPCell(New Phrase("0,00 €", normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
             End If
 
 
             ' 10) TOTAL FACTURA
             tblResumenIva.AddCell(New PdfPCell(New Phrase("TOTAL FACTURA", headingFont)) With {.Colspan = 2, .Border = 1})
-            tblResumenIva.AddCell(New PdfPCell(New Phrase(ToFrom(totalFactura) & " €", headingFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT, .Border = 1})
+            tblResumenIva.AddCell(New PdfPCell(New Phrase(ToText(totalFactura) & " €", headingFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT, .Border = 1})
             pdfDoc.Add(tblResumenIva)
             pdfDoc.Add(New Paragraph(" "))
 
