@@ -88,7 +88,7 @@ Partial Public Class Fiskaly
     Public Shared Function BuildTaxpayerContent_min(taxNumber As String, legalName As String, territory As String, Optional metadata1 As String = Nothing, Optional metadata2 As String = Nothing) As StringContent
         ' Doubled braces are literal braces for String.Format; {0} to {4} are the only
         ' placeholders.
-        Dim sConOperacionesCon As String = "{{ 
+        Dim sTaxpayerTemplate As String = "{{ 
                               ""content"": {{
                                 ""issuer"": {{
                                   ""tax_number"": ""{0}"",
@@ -104,8 +104,8 @@ Partial Public Class Fiskaly
 
         ' Each value is escaped as JSON string text, so a quote or a backslash stays part of
         ' the value. A Nothing metadata argument becomes an empty string.
-        Dim sConOrganizaciones As String = String.Format(sConOperacionesCon, {taxNumber, legalName, territory, metadata1, metadata2}.Select(Function(v) System.Web.HttpUtility.JavaScriptStringEncode(v)).ToArray())
-        Return New StringContent(sConOrganizaciones, System.Text.Encoding.UTF8, "application/json")
+        Dim sTaxpayerJson As String = String.Format(sTaxpayerTemplate, {taxNumber, legalName, territory, metadata1, metadata2}.Select(Function(v) System.Web.HttpUtility.JavaScriptStringEncode(v)).ToArray())
+        Return New StringContent(sTaxpayerJson, System.Text.Encoding.UTF8, "application/json")
     End Function
 
     Public Shared Function BuildTaxpayerContent(
