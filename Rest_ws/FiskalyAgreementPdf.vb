@@ -17,7 +17,7 @@ Partial Public Class Fiskaly
     Public Shared Async Function Download_agreement_pdf(token As String, savePath As String, sUrl As String) As Task
 
         ' sUrl is expected without a trailing slash, otherwise the path gets "//".
-        Dim url_config As String = sUrl & "/agreement.pdf"
+        Dim url_pdf As String = sUrl & "/agreement.pdf"
 
         Using client As New HttpClient()
 
@@ -25,7 +25,7 @@ Partial Public Class Fiskaly
             client.DefaultRequestHeaders.Accept.Add(New MediaTypeWithQualityHeaderValue("application/pdf"))
 
 
-            Dim response As HttpResponseMessage = Await client.GetAsync(url_config)
+            Dim response As HttpResponseMessage = Await client.GetAsync(url_pdf)
 
             If response.IsSuccessStatusCode Then
 
