@@ -29,7 +29,7 @@ Public Class toPdf
         ' gives "1.234,50".
         Dim ToText = Function(v As Decimal) v.ToString("N2", culturaEs)
 
-        ' 1) Cargar el XML Facturae
+        ' Cargar el XML Facturae
         Dim doc = XDocument.Load(xmlPath)
         ' Matching on LocalName ignores the XML namespace, so any namespaced variant of the schema
         ' is accepted. The first Invoice in document order is used.
@@ -107,7 +107,7 @@ Public Class toPdf
             Directory.CreateDirectory(pdfDirectory)
         End If
 
-        ' 1) Definir el documento PDF en tamaño A4, márgenes de 40 a los lados, 50 arriba y 60 abajo
+        ' Definir el documento PDF en tamaño A4, márgenes de 40 a los lados, 50 arriba y 60 abajo
         Dim pdfDoc As New Document(PageSize.A4, 40, 40, 50, 60)
 
         ' FileMode.Create overwrites an existing file of the same name, and FileShare.None keeps
@@ -123,7 +123,7 @@ Public Class toPdf
             ' Opening creates page 1, and the QR drawing below lands on it.
             pdfDoc.Open()
 
-            ' 2) Insertar QR si el archivo existe
+            ' Insertar QR si el archivo existe
             Try
                 If File.Exists(qrPath) Then
                     ' Tamanyo y margen
@@ -163,7 +163,7 @@ Public Class toPdf
                         cb.EndText()
                     End If
 
-                    ' 2.5. Dibujar la línea horizontal debajo del QR y su texto
+                    ' Dibujar la línea horizontal debajo del QR y su texto
                     Dim lineY = qrY - 35 ' 35 puntos de separación
                     cb.SetLineWidth(0.5F)
                     ' These stroke settings stay in effect on DirectContentUnder for anything
@@ -191,7 +191,7 @@ Public Class toPdf
             espacioSuperior.SpacingAfter = 130
             pdfDoc.Add(espacioSuperior)
 
-            ' 3) Datos Cliente, emisora y cliente tabla
+            ' Datos Cliente, emisora y cliente tabla
             Dim titleFont = FontFactory.GetFont("Helvetica-Bold", 16)
             Dim headingFont = FontFactory.GetFont("Helvetica-Bold", 10)
             Dim normalFont = FontFactory.GetFont("Helvetica", 9)
@@ -248,7 +248,7 @@ Public Class toPdf
             pdfDoc.Add(New Paragraph(" "))
 
             '=============================================
-            ' 6) Cálculo fiscal acumulado
+            ' Cálculo fiscal acumulado
             '=============================================
             Dim totalBaseImpon As Decimal = 0D
             Dim totalCuotaIVA As Decimal = 0D
@@ -300,7 +300,7 @@ Public Class toPdf
             End If
             Dim totalFactura As Decimal = totalBaseImpon + totalCuotaIVA - totalDescuentosGenerales
 
-            ' 7) Definir columnas dinámicas para el detalle de factura ---
+            ' Definir columnas dinámicas para el detalle de factura ---
             Dim conIvaRows As Boolean = dictIvaGrupo.Count > 0
             Dim nColsDetalle = If(conIvaRows, 6, 5)
             Dim tblDetalle As New PdfPTable(nColsDetalle)
@@ -328,7 +328,7 @@ Public Class toPdf
                     })
             Next
 
-            ' 5) Por cada línea de detalle, sacamos:
+            ' Por cada línea de detalle, sacamos:
             For Each det In facturaNode.Descendants().Where(Function(x) x.Name.LocalName = "InvoiceLine")
                 Dim desc = det.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "ItemDescription")?.Value
                 Dim cant = ToDecimal(det.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "Quantity")?.Value)
@@ -359,7 +359,7 @@ Public Class toPdf
             pdfDoc.Add(tblDetalle)
             pdfDoc.Add(New Paragraph(" "))
 
-            ' 8) --- Insertar tabla Resumen de IVA ---
+            ' --- Insertar tabla Resumen de IVA ---
             Dim tblResumenIva As New PdfPTable(3)
             ' The table takes 60% of the usable width and sits against the right edge.
             tblResumenIva.WidthPercentage = 60
@@ -393,7 +393,7 @@ Public Class toPdf
                 tblResumenIva.AddCell(New PdfPCell(New Phrase("0,00 €", normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
             End If
 
-            ' 9) IMP. DTO si existe
+            ' IMP. DTO si existe
             If totalDescuentosGenerales > 0D Then
                 ' Extraer cadena con Dto. General del nodo GeneralDiscount
                 Dim nodoDtoGral = facturaNode.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "GeneralDiscount")
@@ -413,13 +413,13 @@ Public Class toPdf
                 tblResumenIva.AddCell(New PdfPCell(New Phrase("-" & ToText(totalDescuentosGenerales) & " €", normalFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT})
             End If
 
-            ' 10) TOTAL FACTURA
+            ' TOTAL FACTURA
             tblResumenIva.AddCell(New PdfPCell(New Phrase("TOTAL FACTURA", headingFont)) With {.Colspan = 2, .Border = 1})
             tblResumenIva.AddCell(New PdfPCell(New Phrase(ToText(totalFactura) & " €", headingFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT, .Border = 1})
             pdfDoc.Add(tblResumenIva)
             pdfDoc.Add(New Paragraph(" "))
 
-            ' 12) PIE TEXT LPD: Mensaje sobre protección de datos
+            ' PIE TEXT LPD: Mensaje sobre protección de datos
             Dim protTxt As String = "Conforme con lo establecido en el Reglamento (UE) 2016/679 (RGPD), sus datos personales serán tratados conforme a la normativa vigente. Puede ejercer sus derechos de acceso, rectificación, cancelación, supresión, limitación de tratamiento, portabilidad y oposición mediante solicitud escrita junto con copia de su DNI."
             pdfDoc.Add(New Paragraph(protTxt, smallFont))
 
@@ -443,7 +443,7 @@ Public Class toPdf
         Dim ToDecimal = Function(s As String) If(String.IsNullOrWhiteSpace(s), 0D, Decimal.Parse(s, culture))
         Dim ToText = Function(v As Decimal) v.ToString("N2", culturaEs)
 
-        ' 1) Cargar el XML Facturae
+        ' Cargar el XML Facturae
         Dim doc = XDocument.Load(xmlPath)
         ' The lookup is namespace-agnostic and throws on a missing Invoice, as in the current
         ' layout.
@@ -496,7 +496,7 @@ Public Class toPdf
             Directory.CreateDirectory(pdfDirectory)
         End If
 
-        ' 1) Definir el documento PDF en tamaño A4, márgenes de 40 a los lados, 50 arriba y 60 abajo
+        ' Definir el documento PDF en tamaño A4, márgenes de 40 a los lados, 50 arriba y 60 abajo
         Dim pdfDoc As New Document(PageSize.A4, 40, 40, 50, 60)
 
         ' The same file rules apply: the file is overwritten if present, locked while writing, and
@@ -508,7 +508,7 @@ Public Class toPdf
 
             pdfDoc.Open()
 
-            ' 2) Insertar QR si el archivo existe
+            ' Insertar QR si el archivo existe
             Try
                 If File.Exists(qrPath) Then
                     ' Tamanyo y margen
@@ -537,7 +537,7 @@ Public Class toPdf
                         cb.EndText()
                     End If
 
-                    ' 2.5. Dibujar la línea horizontal debajo del QR y su texto
+                    ' Dibujar la línea horizontal debajo del QR y su texto
                     Dim lineY = qrY - 35 ' 35 puntos de separación
                     cb.SetLineWidth(0.5F)
                     cb.SetGrayStroke(0.5F)
@@ -561,7 +561,7 @@ Public Class toPdf
             pdfDoc.Add(New Paragraph(" "))
             pdfDoc.Add(New Paragraph(" "))
 
-            ' 3) Datos Cliente, emisora y cliente tabla
+            ' Datos Cliente, emisora y cliente tabla
             Dim titleFont = FontFactory.GetFont("Helvetica-Bold", 16)
             Dim headingFont = FontFactory.GetFont("Helvetica-Bold", 10)
             Dim normalFont = FontFactory.GetFont("Helvetica", 9)
@@ -603,7 +603,7 @@ Public Class toPdf
             pdfDoc.Add(New Paragraph(" "))
 
             '=============================================
-            ' 6) Cálculo fiscal acumulado
+            ' Cálculo fiscal acumulado
             '=============================================
             Dim totalBaseImpon As Decimal = 0D
             Dim totalCuotaIVA As Decimal = 0D
@@ -640,7 +640,7 @@ Public Class toPdf
             '— Cálculo de cantidades estáticas
             Dim totalFactura As Decimal = totalBaseImpon + totalCuotaIVA
 
-            ' 7) Definir columnas dinámicas para el detalle de factura ---
+            ' Definir columnas dinámicas para el detalle de factura ---
             Dim conIvaRows As Boolean = dictIvaGrupo.Count > 0
             Dim nColsDetalle = If(conIvaRows, 6, 5)
             Dim tblDetalle As New PdfPTable(nColsDetalle)
@@ -665,7 +665,7 @@ Public Class toPdf
                     })
             Next
 
-            ' 5) Por cada línea de detalle, sacamos:
+            ' Por cada línea de detalle, sacamos:
             For Each det In facturaNode.Descendants().Where(Function(x) x.Name.LocalName = "InvoiceLine")
                 Dim desc = det.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "ItemDescription")?.Value
                 Dim cant = ToDecimal(det.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "Quantity")?.Value)
@@ -691,7 +691,7 @@ Public Class toPdf
             pdfDoc.Add(tblDetalle)
             pdfDoc.Add(New Paragraph(" "))
 
-            ' 8) --- Insertar tabla Resumen de IVA ---
+            ' --- Insertar tabla Resumen de IVA ---
             Dim tblResumenIva As New PdfPTable(3)
             tblResumenIva.WidthPercentage = 60
             tblResumenIva.HorizontalAlignment = Element.ALIGN_RIGHT
@@ -720,13 +720,13 @@ Public Class toPdf
             End If
 
 
-            ' 10) TOTAL FACTURA
+            ' TOTAL FACTURA
             tblResumenIva.AddCell(New PdfPCell(New Phrase("TOTAL FACTURA", headingFont)) With {.Colspan = 2, .Border = 1})
             tblResumenIva.AddCell(New PdfPCell(New Phrase(ToText(totalFactura) & " €", headingFont)) With {.HorizontalAlignment = Element.ALIGN_RIGHT, .Border = 1})
             pdfDoc.Add(tblResumenIva)
             pdfDoc.Add(New Paragraph(" "))
 
-            ' 12) PIE TEXT LPD: Mensaje sobre protección de datos
+            ' PIE TEXT LPD: Mensaje sobre protección de datos
             Dim protTxt As String = "Conforme con lo establecido en el Reglamento (UE) 2016/679 (RGPD), sus datos personales serán tratados conforme a la normativa vigente. Puede ejercer sus derechos de acceso, rectificación, cancelación, supresión, limitación de tratamiento, portabilidad y oposición mediante solicitud escrita junto con copia de su DNI."
             pdfDoc.Add(New Paragraph(protTxt, smallFont))
 
