@@ -8,9 +8,6 @@ Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 
 Partial Public Class Fiskaly
-    '----------------------------------------------------
-    'OK PARSE XML CABECERA PRO FISKALY
-    '----------------------------------------------------
 
     Public Shared Function Parse_facturae_to_fiskaly_invoice_v3(xmlPath As String,
                                                             Optional saveJsonPath As String = "") _
@@ -136,8 +133,7 @@ Partial Public Class Fiskaly
         }
 
         '--------------------------------------------------------------------
-        ' 4. EXTRAER LÍNEAS  –  Cambio en el nombre de las 5 primeras columnas
-        '    de l’array items que se manda a Fiskaly
+        ' 4. EXTRAER LÍNEAS
         '--------------------------------------------------------------------
         Dim itemsNode = invoiceNode.Element(invoiceNode.Name.Namespace + "Items")
         ' Only direct InvoiceLine children of Items count. Their order in the XML is the order of
