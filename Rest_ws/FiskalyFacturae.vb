@@ -72,7 +72,7 @@ Partial Public Class Fiskaly
 
         ' Usamos serie + numero
         Dim uniqueInvoiceNumber = serieCode & "-" & invoiceNumber
-        Dim uniqueInvoiceSeries = "COMPLETE"
+        Dim invoiceType = "COMPLETE"
 
         ' --------------------------------------------------------------------------
         ' 5) PARTIES
@@ -116,13 +116,13 @@ Partial Public Class Fiskaly
         Dim addressToUse = addressInSpainElem
         Dim addressStr As String = Nothing
         Dim postalCodeStr As String = Nothing
-        Dim provinceStr As String = Nothing
+        Dim townStr As String = Nothing
         Dim countryCodeStr As String = Nothing
 
         If addressToUse IsNot Nothing Then
             addressStr = addressToUse.Elements().FirstOrDefault(Function(e) e.Name.LocalName = "Address")?.Value
             postalCodeStr = addressToUse.Elements().FirstOrDefault(Function(e) e.Name.LocalName = "PostCode")?.Value
-            provinceStr = addressToUse.Elements().FirstOrDefault(Function(e) e.Name.LocalName = "Town")?.Value
+            townStr = addressToUse.Elements().FirstOrDefault(Function(e) e.Name.LocalName = "Town")?.Value
             countryCodeStr = addressToUse.Elements().FirstOrDefault(Function(e) e.Name.LocalName = "CountryCode")?.Value
         End If
 
@@ -133,7 +133,7 @@ Partial Public Class Fiskaly
 
         ' Blank parts leave their separating spaces, e.g. no address gives " Madrid ESP". The
         ' regex then drops every character outside the allowed set but keeps spaces.
-        Dim fullAddress As String = $"{addressStr} {provinceStr} {countryCodeStr}"
+        Dim fullAddress As String = $"{addressStr} {townStr} {countryCodeStr}"
         fullAddress = Regex.Replace(
             fullAddress,
             "[^ 0-9A-Za-zñÑáÁàÀéÉèÈíÍïÏóÓòÒúÚüÜçÇ°ºª·.,()\-_/]",
@@ -142,7 +142,7 @@ Partial Public Class Fiskaly
 
         ' Pasar de 3 letras a 2 si procede
         Dim countryCodeFiskaly = countryCodeStr ' p.ej. "ESP"
-        Dim invertoryCodeMapping As New Dictionary(Of String, String) From {
+        Dim countryCodeMapping As New Dictionary(Of String, String) From {
             {"ESP", "ES"},
             {"PRT", "PT"},
             {"DEU", "DE"},
@@ -178,8 +178,8 @@ Partial Public Class Fiskaly
         ' Only the listed 3-letter codes are shortened: every EU member state and a few
         ' others. Any other code, e.g. "CHE", stays 3 letters, so it matches neither "ES" nor
         ' the EU set and the buyer is sent as DOCUMENT.
-        If countryCodeFiskaly.Length = 3 AndAlso invertoryCodeMapping.ContainsKey(countryCodeFiskaly) Then
-            countryCodeFiskaly = invertoryCodeMapping(countryCodeFiskaly)
+        If countryCodeFiskaly.Length = 3 AndAlso countryCodeMapping.ContainsKey(countryCodeFiskaly) Then
+            countryCodeFiskaly = countryCodeMapping(countryCodeFiskaly)
         End If
 
         ' ----------------------------------------------------------------------
@@ -256,7 +256,7 @@ Partial Public Class Fiskaly
             ' throws.
             Dim qtyDec = Decimal.Parse(lineElem.Element(lineElem.Name.Namespace + "Quantity").Value.Replace(",", "."), CultureInfo.InvariantCulture)
             Dim unitPWithoutTax = Decimal.Parse(lineElem.Element(lineElem.Name.Namespace + "UnitPriceWithoutTax").Value.Replace(",", "."), CultureInfo.InvariantCulture)
-            Dim lineBruto As Decimal = 0.0D
+            Dim lineDiscount As Decimal = 0.0D
             ' Only the first DiscountAmount anywhere under the line is read. Its amount, a
             ' TotalAmount child or else its own value, is the whole line's discount, not a
             ' per-unit value.
@@ -264,7 +264,7 @@ Partial Public Class Fiskaly
             If discountAmount IsNot Nothing Then
                 Dim discTotal = If(discountAmount.Element(discountAmount.Name.Namespace + "TotalAmount"), discountAmount).Value
                 If discTotal IsNot Nothing Then
-                    lineBruto = Decimal.Parse(discTotal.Replace(",", "."), CultureInfo.InvariantCulture)
+                    lineDiscount = Decimal.Parse(discTotal.Replace(",", "."), CultureInfo.InvariantCulture)
                 End If
             End If
 
@@ -272,8 +272,8 @@ Partial Public Class Fiskaly
             Dim discountPerUnit As Decimal = 0.0D
             ' The discount is spread per unit and rounded to 2 decimals, e.g. 10.00 over 3
             ' units gives 3.33. A zero quantity skips the division and leaves no discount.
-            If qtyDec <> 0 AndAlso lineBruto <> 0 Then
-                discountPerUnit = Math.Round(lineBruto / qtyDec, 2)
+            If qtyDec <> 0 AndAlso lineDiscount <> 0 Then
+                discountPerUnit = Math.Round(lineDiscount / qtyDec, 2)
             End If
 
             Dim taxRate = 0.0D
@@ -359,12 +359,12 @@ Partial Public Class Fiskaly
             ' Only the withheld Tax whose TaxTypeCode is "04" (IRPF) counts, and only the
             ' TotalAmount of its TaxAmount. Blank, zero or negative amounts leave
             ' vat_withholding out entirely.
-            Dim ivaWithheldNode = taxesWithheldElem.Descendants().FirstOrDefault(
+            Dim irpfWithheldNode = taxesWithheldElem.Descendants().FirstOrDefault(
                 Function(e) e.Name.LocalName = "Tax" AndAlso
                    e.Elements().Any(Function(x) x.Name.LocalName = "TaxTypeCode" AndAlso x.Value = "04")
             )
-            If ivaWithheldNode IsNot Nothing Then
-                Dim retencionNode = ivaWithheldNode.Descendants().FirstOrDefault(Function(e) e.Name.LocalName = "TotalAmount" AndAlso e.Parent.Name.LocalName = "TaxAmount")
+            If irpfWithheldNode IsNot Nothing Then
+                Dim retencionNode = irpfWithheldNode.Descendants().FirstOrDefault(Function(e) e.Name.LocalName = "TotalAmount" AndAlso e.Parent.Name.LocalName = "TaxAmount")
                 If retencionNode IsNot Nothing Then
                     Dim amtVal = retencionNode.Value
                     If Not String.IsNullOrWhiteSpace(amtVal) Then
@@ -402,7 +402,7 @@ Partial Public Class Fiskaly
         End If
 
         Dim contentDict As New Dictionary(Of String, Object) From {
-            {"type", uniqueInvoiceSeries},
+            {"type", invoiceType},
             {"data", dataDict},
             {"recipients", New List(Of Object) From {buyerPartyJson}}
         }
