@@ -258,9 +258,9 @@ Partial Public Class Fiskaly
             ' TotalAmount child is read, or else its own value.
             Dim discountElem = line.Descendants().FirstOrDefault(Function(e) e.Name.LocalName = "DiscountAmount")
             If discountElem IsNot Nothing Then
-                Dim discountTotalAmountElem = If(discountElem.Element(discountElem.Name.Namespace + "TotalAmount"), discountElem).Value
-                If discountTotalAmountElem IsNot Nothing Then
-                    discountAmount = Decimal.Parse(discountTotalAmountElem.Replace(",", "."), Globalization.CultureInfo.InvariantCulture)
+                Dim discountTotalAmountStr = If(discountElem.Element(discountElem.Name.Namespace + "TotalAmount"), discountElem).Value
+                If discountTotalAmountStr IsNot Nothing Then
+                    discountAmount = Decimal.Parse(discountTotalAmountStr.Replace(",", "."), Globalization.CultureInfo.InvariantCulture)
 
                 End If
             End If
@@ -287,10 +287,10 @@ Partial Public Class Fiskaly
                 If tax IsNot Nothing Then
                     ' Only the first Tax under TaxesOutputs is used. TaxRate is a percentage;
                     ' for example, "21.00" gives 21.
-                    Dim taxTypeCode = tax.Element(tax.Name.Namespace + "TaxRate")?.Value
+                    Dim taxRateStr = tax.Element(tax.Name.Namespace + "TaxRate")?.Value
 
-                    If taxTypeCode IsNot Nothing Then
-                        taxRateDec = Decimal.Parse(taxTypeCode.Replace(",", "."), Globalization.CultureInfo.InvariantCulture)
+                    If taxRateStr IsNot Nothing Then
+                        taxRateDec = Decimal.Parse(taxRateStr.Replace(",", "."), Globalization.CultureInfo.InvariantCulture)
                     End If
                 End If
             End If
@@ -328,21 +328,21 @@ Partial Public Class Fiskaly
                 Dim vatAmount As Decimal = Math.Round(grossAmountDec * (taxRateDec / 100D), 2, MidpointRounding.AwayFromZero)
                 totalLine = grossAmountDec + vatAmount
             End If
-            Dim vatSystem = New Dictionary(Of String, Object)
+            Dim categoryDict = New Dictionary(Of String, Object)
             ' ----------------------------------------------------------
             ' MONTAR EL ITEM
             ' ----------------------------------------------------------
             If cause IsNot Nothing Then
-                vatSystem.Add("type", "NO_VAT")
-                vatSystem.Add("cause", cause)
+                categoryDict.Add("type", "NO_VAT")
+                categoryDict.Add("cause", cause)
             Else
-                vatSystem.Add("type", "VAT")
+                categoryDict.Add("type", "VAT")
                 ' A line with no tax data and no cause is still sent as VAT at "0.00".
-                vatSystem.Add("rate", taxRateDec.ToString("F2", Globalization.CultureInfo.InvariantCulture))
+                categoryDict.Add("rate", taxRateDec.ToString("F2", Globalization.CultureInfo.InvariantCulture))
             End If
-            Dim categoryDict = New Dictionary(Of String, Object) From {
+            Dim systemDict = New Dictionary(Of String, Object) From {
                 {"type", "REGULAR"},
-                {"category", vatSystem}
+                {"category", categoryDict}
             }
 
             Dim itemObject = New Dictionary(Of String, Object) From {
@@ -350,7 +350,7 @@ Partial Public Class Fiskaly
                 {"quantity", quantityDec.ToString("F2", Globalization.CultureInfo.InvariantCulture)},
                 {"unit_amount", unitPriceDec.ToString("F2", Globalization.CultureInfo.InvariantCulture)},
                 {"full_amount", totalLine.ToString("F2", Globalization.CultureInfo.InvariantCulture)},
-                {"system", categoryDict}
+                {"system", systemDict}
             }
 
             ' discount is sent only when non-zero. It is the per-unit value, not the line
@@ -370,12 +370,12 @@ Partial Public Class Fiskaly
         If taxesWithheld IsNot Nothing Then
             ' Only the first withheld Tax whose TaxTypeCode is "04" (IRPF) is read, and its
             ' TaxAmount. Other withheld taxes are ignored.
-            Dim ivaTax = taxesWithheld.Descendants().FirstOrDefault(
+            Dim irpfTax = taxesWithheld.Descendants().FirstOrDefault(
                                                                     Function(e) e.Name.LocalName = "Tax" AndAlso
                                                                                e.Elements().Any(Function(x) x.Name.LocalName = "TaxTypeCode" AndAlso x.Value = "04")
                                                                    )
-            If ivaTax IsNot Nothing Then
-                Dim totalAmountStr = ivaTax.Descendants().FirstOrDefault(Function(e) e.Name.LocalName = "TotalAmount" AndAlso e.Parent.Name.LocalName = "TaxAmount")?.Value
+            If irpfTax IsNot Nothing Then
+                Dim totalAmountStr = irpfTax.Descendants().FirstOrDefault(Function(e) e.Name.LocalName = "TotalAmount" AndAlso e.Parent.Name.LocalName = "TaxAmount")?.Value
                 If Not String.IsNullOrWhiteSpace(totalAmountStr) Then
                     Dim totalAmountDec = Decimal.Parse(totalAmountStr.Replace(",", "."), Globalization.CultureInfo.InvariantCulture)
                     ' A zero or negative amount leaves vat_withholding out of the content.
