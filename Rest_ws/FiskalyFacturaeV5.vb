@@ -44,7 +44,7 @@ Partial Public Class Fiskaly
         Dim dt = DateTime.Parse(issued)
         ' The output is day-first and the time is always 00:00:00, so any time of day in
         ' IssueDate is dropped.
-        Dim isoDate = dt.ToString("dd-MM-yyyy 00:00:00")
+        Dim issuedAt = dt.ToString("dd-MM-yyyy 00:00:00")
         Dim shortDate = dt.ToString("dd-MM-yyyy")
         ' Commas become dots before the invariant parse, so "1234,50" and "1234.50" both read
         ' as 1234.50; every number below is read the same way.
@@ -138,7 +138,7 @@ Partial Public Class Fiskaly
         addressLine = Regex.Replace(addressLine, "[^ 0-9A-Za-zñÑáÁàÀéÉèÈíÍïÏóÓòÒúÚüÜĿŀçÇ°ºª·.,()\-_/&ß']", "")
 
         '— Ajustar countryCode y clasificarlo con ambito_fac
-        Dim algaeCountryCode = countryCode
+        Dim isoCountryCode = countryCode
         ' Only these alpha-3 codes are converted, every EU member state and a few others; any
         ' other three-letter code passes through unchanged and is then classed as neither
         ' Spanish nor EU.
@@ -153,11 +153,11 @@ Partial Public Class Fiskaly
         }
         ' The lookup and the "ES" test are case-sensitive, while the EU set ignores case, so
         ' "esp" stays as it is.
-        If algaeCountryCode.Length = 3 AndAlso alpha3ToAlpha2.ContainsKey(algaeCountryCode) Then
-            algaeCountryCode = alpha3ToAlpha2(algaeCountryCode)
+        If isoCountryCode.Length = 3 AndAlso alpha3ToAlpha2.ContainsKey(isoCountryCode) Then
+            isoCountryCode = alpha3ToAlpha2(isoCountryCode)
         End If
 
-        Dim isSpanish As Boolean = (algaeCountryCode = "ES")
+        Dim isSpanish As Boolean = (isoCountryCode = "ES")
 
         ' ES is in this set, but Spanish buyers never reach the branch that reads this flag,
         ' so in effect only other EU countries get TAX_NUMBER.
@@ -165,7 +165,7 @@ Partial Public Class Fiskaly
             "AT", "BE", "BG", "CY", "CZ", "DE", "DK", "EE", "ES", "FI", "FR",
             "GR", "HR", "HU", "IE", "IT", "LT", "LU", "LV", "MT", "NL", "PL",
             "PT", "RO", "SE", "SI", "SK"
-        }.Contains(algaeCountryCode)
+        }.Contains(isoCountryCode)
 
         '— Montar el bloque “id”
         Dim idBlock As New Dictionary(Of String, Object) From {
@@ -183,7 +183,7 @@ Partial Public Class Fiskaly
                 idBlock("type") = "DOCUMENT"
             End If
             idBlock("number") = buyerTIN.Trim()
-            idBlock("country_code") = algaeCountryCode
+            idBlock("country_code") = isoCountryCode
         End If
 
         '— Recipient
@@ -231,7 +231,7 @@ Partial Public Class Fiskaly
                           ln.Element(ln.Name.Namespace + "Quantity").Value.Replace(",", "."),
                           Globalization.CultureInfo.InvariantCulture)
 
-            Dim Priceunitpricewithouttax = Decimal.Parse(
+            Dim unitPrice = Decimal.Parse(
                           ln.Element(ln.Name.Namespace + "UnitPriceWithoutTax").Value.Replace(",", "."),
                           Globalization.CultureInfo.InvariantCulture)
 
@@ -310,7 +310,7 @@ Partial Public Class Fiskaly
                 ' This fallback uses the rounded per-unit discount, so it can differ by a cent
                 ' from gross minus total discount: with 10.00 over 3 units, (10.00 - 3.33) * 3
                 ' = 20.01.
-                grossAmount = Math.Round((Priceunitpricewithouttax - discountPerUnit) * qty, 2)
+                grossAmount = Math.Round((unitPrice - discountPerUnit) * qty, 2)
             End If
 
             ' full_amount is the net line amount; no VAT is added.
@@ -319,7 +319,7 @@ Partial Public Class Fiskaly
             Dim itm As New Dictionary(Of String, Object) From {
                 {"text", itemText},
                 {"quantity", qty.ToString("F2", Globalization.CultureInfo.InvariantCulture)},
-                {"unit_amount", Priceunitpricewithouttax.ToString("F2", Globalization.CultureInfo.InvariantCulture)},
+                {"unit_amount", unitPrice.ToString("F2", Globalization.CultureInfo.InvariantCulture)},
                 {"full_amount", full_amount.ToString("F2", Globalization.CultureInfo.InvariantCulture)},
                 {"system", system}
             }
@@ -374,10 +374,10 @@ Partial Public Class Fiskaly
                                            x.Name.LocalName = "TaxTypeCode" AndAlso
                                            x.Value = "04"))
             If retencionTax IsNot Nothing Then
-                Dim totalEl = retencionTax.Descendants() _
+                Dim totalAmountStr = retencionTax.Descendants() _
                                 .FirstOrDefault(Function(e) e.Name.LocalName = "TotalAmount" AndAlso e.Parent.Name.LocalName = "TaxAmount")?.Value
-                If Not String.IsNullOrWhiteSpace(totalEl) Then
-                    Dim taxVal = Decimal.Parse(totalEl.Replace(",", "."),
+                If Not String.IsNullOrWhiteSpace(totalAmountStr) Then
+                    Dim taxVal = Decimal.Parse(totalAmountStr.Replace(",", "."),
                                     Globalization.CultureInfo.InvariantCulture)
                     ' A zero or negative withholding leaves vat_withholding unset; a positive
                     ' one is sent as a positive amount.
@@ -393,7 +393,7 @@ Partial Public Class Fiskaly
             {"type", "SIMPLIFIED"},
             {"number", externalId},
             {"series", series},
-            {"issued_at", isoDate},
+            {"issued_at", issuedAt},
             {"transaction_date", shortDate},
             {"text", "Factura generada desde XML"},
             {"full_amount", fullAmount},
@@ -425,7 +425,7 @@ Partial Public Class Fiskaly
             content("vat_withholding") = vatWithholding
         End If
         '— JSON final
-        Dim temp As New Dictionary(Of String, Object) From {
+        Dim finalJson As New Dictionary(Of String, Object) From {
             {"content", content},
             {"metadata", New Dictionary(Of String, Object) From {
                 {"source", "Facturae XML"}
@@ -435,10 +435,10 @@ Partial Public Class Fiskaly
         ' A blank or whitespace path skips writing; otherwise any existing file is
         ' overwritten.
         If Not String.IsNullOrWhiteSpace(saveJsonPath) Then
-            Dim json = JsonConvert.SerializeObject(temp, Formatting.Indented)
+            Dim json = JsonConvert.SerializeObject(finalJson, Formatting.Indented)
             IO.File.WriteAllText(saveJsonPath, json)
         End If
 
-        Return temp
+        Return finalJson
     End Function
 End Class
