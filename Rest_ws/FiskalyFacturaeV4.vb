@@ -50,14 +50,14 @@ Partial Public Class Fiskaly
         If buyerPartyNode Is Nothing Then Throw New Exception("No se encontró <BuyerParty> en el XML.")
 
         Dim nif = buyerPartyNode.Descendants().FirstOrDefault(Function(e) e.Name.LocalName = "TaxIdentificationNumber")?.Value
-        Dim name1 = buyerPartyNode.Elements().FirstOrDefault(Function(e) e.Name.LocalName = "LegalEntity")?.Elements().FirstOrDefault(Function(e) e.Name.LocalName = "CorporateName")?.Value
+        Dim corporateName = buyerPartyNode.Elements().FirstOrDefault(Function(e) e.Name.LocalName = "LegalEntity")?.Elements().FirstOrDefault(Function(e) e.Name.LocalName = "CorporateName")?.Value
 
         Dim name As String = Nothing
         Dim individual = buyerPartyNode.Elements().FirstOrDefault(Function(e) e.Name.LocalName = "Individual")
         ' LegalEntity takes precedence over Individual, even when it has no CorporateName. With
         ' neither element present, legal_name is sent as Nothing.
         If buyerPartyNode.Elements().FirstOrDefault(Function(e) e.Name.LocalName = "LegalEntity") IsNot Nothing Then
-            name = name1
+            name = corporateName
         ElseIf individual IsNot Nothing Then
             Dim firstName = individual.Elements().FirstOrDefault(Function(e) e.Name.LocalName = "Name")?.Value
             Dim firstSurname = individual.Elements().FirstOrDefault(Function(e) e.Name.LocalName = "FirstSurname")?.Value
@@ -69,11 +69,11 @@ Partial Public Class Fiskaly
 
 
         Dim addressNode = buyerPartyNode.Descendants().FirstOrDefault(Function(e) e.Name.LocalName = "AddressInSpain")
-        Dim addressNode2 = buyerPartyNode.Descendants().FirstOrDefault(Function(e) e.Name.LocalName = "OverseasAddress")
+        Dim overseasAddressNode = buyerPartyNode.Descendants().FirstOrDefault(Function(e) e.Name.LocalName = "OverseasAddress")
         ' A Spanish address is preferred. OverseasAddress is used only when AddressInSpain is
         ' absent.
         If addressNode Is Nothing Then
-            addressNode = addressNode2
+            addressNode = overseasAddressNode
         End If
         Dim addressNode_Comprador = addressNode
         Dim address As String = Nothing
@@ -126,29 +126,29 @@ Partial Public Class Fiskaly
             "NL", "PL", "PT", "RO", "SE", "SI", "SK"
         }.Contains(countryCodeForRecipient)
 
-        ' Construcción del bloque recipients con o sin tipo de identificador según el país
-        Dim recipients As New Dictionary(Of String, Object) From {
+        ' Construcción del bloque id con o sin tipo de identificador según el país
+        Dim recipientId As New Dictionary(Of String, Object) From {
             {"legal_name", name}
         }
         ' For Spanish buyers every "ES" is removed from the tax number and no type is sent.
         ' Foreign buyers keep the number as given, plus a type and an alpha-2 country.
         If esEspana Then
             ' Si es España, solo NIF limpio (sin el ES) y sin type
-            recipients("tax_number") = nif.Replace("ES", "").Trim()
+            recipientId("tax_number") = nif.Replace("ES", "").Trim()
         Else
             ' Si es extranjero, se añade type y number, y country_code con valor alpha-2
             If esComunitario Then
-                recipients("type") = "TAX_NUMBER"
+                recipientId("type") = "TAX_NUMBER"
             Else
-                recipients("type") = "DOCUMENT"
+                recipientId("type") = "DOCUMENT"
             End If
-            recipients("number") = nif.Trim()
-            recipients("country_code") = countryCodeForRecipient
+            recipientId("number") = nif.Trim()
+            recipientId("country_code") = countryCodeForRecipient
         End If
 
         ' Construcción de recipients con id, dirección y código postal
         Dim recipientsObj As New Dictionary(Of String, Object) From {
-            {"id", recipients},
+            {"id", recipientId},
             {"address_line", addressLine},
             {"postal_code", postalCode}
         }
