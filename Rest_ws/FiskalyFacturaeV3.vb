@@ -357,7 +357,7 @@ Partial Public Class Fiskaly
         '--------------------------------------------------------------------
         ' 5. ARMAR estructura final para Fiskaly
         '--------------------------------------------------------------------
-        Dim content As New Dictionary(Of String, Object) From {
+        Dim data As New Dictionary(Of String, Object) From {
             {"type", "SIMPLIFIED"},
             {"number", idFactura},
             {"series", serie},
@@ -376,22 +376,22 @@ Partial Public Class Fiskaly
 
             ' Replaces the default text. Missing parts render empty, for example "Rectif. factura
             ' -. Motivo: ".
-            content("text") = $"Rectif. factura {serieRect}-{invNum}. Motivo: {motivo}"
+            data("text") = $"Rectif. factura {serieRect}-{invNum}. Motivo: {motivo}"
         End If
 
-        Dim data As New Dictionary(Of String, Object) From {
+        Dim content As New Dictionary(Of String, Object) From {
             {"type", tipoFactura},
-            {"data", content},
+            {"data", data},
             {"recipients", New List(Of Object) From {recipient}}
         }
 
         ' vat_withholding sits beside type, data and recipients, not inside data.
         If vatWithholdingStr IsNot Nothing Then
-            data.Add("vat_withholding", vatWithholdingStr)
+            content.Add("vat_withholding", vatWithholdingStr)
         End If
         ' ---------- ENVOLTORIO FISKALY -----------------------------------------
         Dim fiskaly As New Dictionary(Of String, Object) From {
-            {"content", data},
+            {"content", content},
             {"metadata", New Dictionary(Of String, Object) From {
                 {"source", "Facturae XML"}
             }}
