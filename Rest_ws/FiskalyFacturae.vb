@@ -100,10 +100,9 @@ Partial Public Class Fiskaly
             Dim firstSurname = individualElem.Elements().FirstOrDefault(Function(e) e.Name.LocalName = "FirstSurname")?.Value
             Dim secondSurname = individualElem.Elements().FirstOrDefault(Function(e) e.Name.LocalName = "SecondSurname")?.Value
             Dim parts As String() = {individualName, firstSurname, secondSurname}
-            Dim separator As String = " "
             ' Blank name parts are skipped, so "X", missing and "Z" gives "X Z" with no double
             ' space.
-            buyerCorpName = String.Join(separator, parts.Where(Function(x) Not String.IsNullOrWhiteSpace(x)))
+            buyerCorpName = String.Join(" ", parts.Where(Function(x) Not String.IsNullOrWhiteSpace(x)))
         End If
 
         Dim addressInSpainElem = buyerPartyElem.Descendants().FirstOrDefault(Function(e) e.Name.LocalName = "AddressInSpain")
@@ -397,8 +396,7 @@ Partial Public Class Fiskaly
             Dim corrInvoiceNumber = correctiveElem.Element(correctiveElem.Name.Namespace + "InvoiceNumber")?.Value
             Dim corrSeriesCode = correctiveElem.Element(correctiveElem.Name.Namespace + "InvoiceSeriesCode")?.Value
             Dim corrReason = correctiveElem.Element(correctiveElem.Name.Namespace + "ReasonDescription")?.Value
-            Dim textReason = $"Rectif. factura {corrSeriesCode}-{corrInvoiceNumber}. Motivo: {corrReason}"
-            dataDict("text") = textReason
+            dataDict("text") = $"Rectif. factura {corrSeriesCode}-{corrInvoiceNumber}. Motivo: {corrReason}"
         End If
 
         Dim contentDict As New Dictionary(Of String, Object) From {

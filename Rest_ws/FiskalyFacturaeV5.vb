@@ -408,10 +408,8 @@ Partial Public Class Fiskaly
             Dim correctionReason = corrective.Element(corrective.Name.Namespace + "ReasonDescription")?.Value
 
             ' El descriptor de corrección sustituye al "text" existente
-            Dim correctionText As String = _
+            data("text") = _
                 $"Rectif. factura {invoiceSeriesToCorrect}-{invoiceNumberToCorrect}. Motivo: {correctionReason}"
-
-            data("text") = correctionText
         End If
 
         '— “content”
