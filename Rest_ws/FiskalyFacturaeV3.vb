@@ -309,7 +309,7 @@ Partial Public Class Fiskaly
                     {"unit_amount", (-totalGd).ToString("F2", CultureInfo.InvariantCulture)},
                     {"discount", "0.00"},
                     {"full_amount", (-totalGd).ToString("F2", CultureInfo.InvariantCulture)},
-                    {"system", CType(items(0)("system"), Dictionary(Of String, Object))}   ' reutilizamos el IVA de la primera línea
+                    {"system", items(0)("system")}   ' reutilizamos el IVA de la primera línea
                 })
             End If
         End If
