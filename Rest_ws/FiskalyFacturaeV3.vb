@@ -8,9 +8,6 @@ Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 
 Partial Public Class Fiskaly
-    '----------------------------------------------------
-    'OK PARSE XML CABECERA PRO FISKALY
-    '----------------------------------------------------
 
     Public Shared Function Parse_facturae_to_fiskaly_invoice_v3(xmlPath As String,
                                                             Optional saveJsonPath As String = "") _
@@ -136,8 +133,7 @@ Partial Public Class Fiskaly
         }
 
         '--------------------------------------------------------------------
-        ' 4. EXTRAER LÍNEAS  –  Cambio en el nombre de las 5 primeras columnas
-        '    de l’array items que se manda a Fiskaly
+        ' 4. EXTRAER LÍNEAS
         '--------------------------------------------------------------------
         Dim itemsNode = invoiceNode.Element(invoiceNode.Name.Namespace + "Items")
         ' Only direct InvoiceLine children of Items count. Their order in the XML is the order of
@@ -313,7 +309,7 @@ Partial Public Class Fiskaly
                     {"unit_amount", (-totalGd).ToString("F2", CultureInfo.InvariantCulture)},
                     {"discount", "0.00"},
                     {"full_amount", (-totalGd).ToString("F2", CultureInfo.InvariantCulture)},
-                    {"system", CType(items(0)("system"), Dictionary(Of String, Object))}   ' reutilizamos el IVA de la primera línea
+                    {"system", items(0)("system")}   ' reutilizamos el IVA de la primera línea
                 })
             End If
         End If
@@ -361,7 +357,7 @@ Partial Public Class Fiskaly
         '--------------------------------------------------------------------
         ' 5. ARMAR estructura final para Fiskaly
         '--------------------------------------------------------------------
-        Dim content As New Dictionary(Of String, Object) From {
+        Dim data As New Dictionary(Of String, Object) From {
             {"type", "SIMPLIFIED"},
             {"number", idFactura},
             {"series", serie},
@@ -380,22 +376,22 @@ Partial Public Class Fiskaly
 
             ' Replaces the default text. Missing parts render empty, for example "Rectif. factura
             ' -. Motivo: ".
-            content("text") = $"Rectif. factura {serieRect}-{invNum}. Motivo: {motivo}"
+            data("text") = $"Rectif. factura {serieRect}-{invNum}. Motivo: {motivo}"
         End If
 
-        Dim data As New Dictionary(Of String, Object) From {
+        Dim content As New Dictionary(Of String, Object) From {
             {"type", tipoFactura},
-            {"data", content},
+            {"data", data},
             {"recipients", New List(Of Object) From {recipient}}
         }
 
         ' vat_withholding sits beside type, data and recipients, not inside data.
         If vatWithholdingStr IsNot Nothing Then
-            data.Add("vat_withholding", vatWithholdingStr)
+            content.Add("vat_withholding", vatWithholdingStr)
         End If
         ' ---------- ENVOLTORIO FISKALY -----------------------------------------
         Dim fiskaly As New Dictionary(Of String, Object) From {
-            {"content", data},
+            {"content", content},
             {"metadata", New Dictionary(Of String, Object) From {
                 {"source", "Facturae XML"}
             }}
