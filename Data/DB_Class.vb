@@ -11,11 +11,6 @@ Public Class Db_Class
         Dim dscount As DataSet
         Dim dta As OleDbDataAdapter
         Dim dtt As DataTable
-        Dim dr As DataRow
-        Dim sFchMov As String
-        Dim sT1 As String
-        Dim sT2 As String
-        Dim sValue As String
         dbCn = dbConection()
         get_NumOrden = 1
         Try
@@ -186,11 +181,6 @@ Public Class Db_Class
         Dim dscount As DataSet
         Dim dta As OleDbDataAdapter
         Dim dtt As DataTable
-        Dim dr As DataRow
-        Dim sFchMov As String
-        Dim sT1 As String
-        Dim sT2 As String
-        Dim sValue As String
         dbCn = dbConection()
         get_Db_Clientes_Cabecera = False
         Try
@@ -264,11 +254,6 @@ Public Class Db_Class
         Dim dscount As DataSet
         Dim dta As OleDbDataAdapter
         Dim dtt As DataTable
-        Dim dr As DataRow
-        Dim sFchMov As String
-        Dim sT1 As String
-        Dim sT2 As String
-        Dim sValue As String
         dbCn = dbConection()
         get_Db_Clientes_Direccion = False
         Try
@@ -325,11 +310,6 @@ Public Class Db_Class
         Dim dscount As DataSet
         Dim dta As OleDbDataAdapter
         Dim dtt As DataTable
-        Dim dr As DataRow
-        Dim sFchMov As String
-        Dim sT1 As String
-        Dim sT2 As String
-        Dim sValue As String
         dbCn = dbConection()
         get_Db_Clientes_DatosConta = False
         Try
@@ -422,11 +402,6 @@ Public Class Db_Class
         Dim dscount As DataSet
         Dim dta As OleDbDataAdapter
         Dim dtt As DataTable
-        Dim dr As DataRow
-        Dim sFchMov As String
-        Dim sT1 As String
-        Dim sT2 As String
-        Dim sValue As String
         dbCn = dbConection()
         get_Db_GetAlb_ws = False
         Try
@@ -816,11 +791,6 @@ Public Class Db_Class
         Dim dscount As DataSet
         Dim dta As OleDbDataAdapter
         Dim dtt As DataTable
-        Dim dr As DataRow
-        Dim sFchMov As String
-        Dim sT1 As String
-        Dim sT2 As String
-        Dim sValue As String
         dbCn = dbConection()
         get_Db_GetOrden_ws = False
         Try
@@ -1081,11 +1051,6 @@ Public Class Db_Class
         Dim dscount As DataSet
         Dim dta As OleDbDataAdapter
         Dim dtt As DataTable
-        Dim dr As DataRow
-        Dim sFchMov As String
-        Dim sT1 As String
-        Dim sT2 As String
-        Dim sValue As String
         Dim Result As DataTable
         Result = Nothing
         dbCn = dbConection()
@@ -1108,11 +1073,6 @@ Public Class Db_Class
         Dim dbCn As OleDbConnection
         Dim dscount As DataSet
         Dim dta As OleDbDataAdapter
-        Dim dr As DataRow
-        Dim sFchMov As String
-        Dim sT1 As String
-        Dim sT2 As String
-        Dim sValue As String
         Dim Result As DataSet
 
         Result = Nothing
@@ -1134,12 +1094,6 @@ Public Class Db_Class
         Dim dbCn As OleDbConnection
         Dim dscount As DataSet
         Dim dta As OleDbDataAdapter
-        Dim dr As DataRow
-        Dim sFchMov As String
-        Dim sT1 As String
-        Dim sT2 As String
-        Dim sValue As String
-        Dim Result As DataSet
 
         dbCn = dbConection()
         Try
@@ -1203,11 +1157,6 @@ Public Class Db_Class
         Dim dscount As DataSet
         Dim dta As OleDbDataAdapter
         Dim dtt As DataTable
-        Dim dr As DataRow
-        Dim sFchMov As String
-        Dim sT1 As String
-        Dim sT2 As String
-        Dim sValue As String
         dbCn = dbConection()
         get_Db_StrField_0 = "0"
         Try
@@ -1233,11 +1182,6 @@ Public Class Db_Class
         Dim dscount As DataSet
         Dim dta As OleDbDataAdapter
         Dim dtt As DataTable
-        Dim dr As DataRow
-        Dim sFchMov As String
-        Dim sT1 As String
-        Dim sT2 As String
-        Dim sValue As String
         dbCn = dbConection()
         get_Db_StrField_Exist = False
         Try
