@@ -1109,7 +1109,7 @@ Public Class Db_Class
 
     End Sub
     Private Function dbConection() As OleDbConnection
-        Dim sFilePathIn As String = CType(New ConfigXml("auxiliary.config").GetValue("Laboratorio", "File"), String)
+        Dim sFilePathIn As String = New ConfigXml("auxiliary.config").GetValue("Laboratorio", "File")
         Dim appPath = My.Application.Info.DirectoryPath
         Dim sFilePathLogFile As String
         Dim sFilePath As String = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)

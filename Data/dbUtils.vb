@@ -92,7 +92,7 @@ Err_Handler:
                 If n_decimales = 0 Then
                     r = Mid(r, 1, i)
                 Else
-                    For i = CInt(Len(r) - i + 1) To n_decimales
+                    For i = Len(r) - i + 1 To n_decimales
                         r = r & "0"
                     Next i
                 End If
