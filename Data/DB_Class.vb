@@ -584,9 +584,7 @@ Public Class Db_Class
         End Try
     End Function
     Public Function get_Db_Ordenes_Paciente(ByVal sId As String) As String
-        Dim spac As String
-        spac = get_Db_StrField_0(objsql.GetSql_Orden_Paciente(sId))
-        get_Db_Ordenes_Paciente = spac
+        get_Db_Ordenes_Paciente = get_Db_StrField_0(objsql.GetSql_Orden_Paciente(sId))
     End Function
     Public Function get_Db_Ordenes_ws() As List(Of Orden)
         Dim dt As DataTable
@@ -1112,12 +1110,10 @@ Public Class Db_Class
         Dim sFilePathIn As String = New ConfigXml("auxiliary.config").GetValue("Laboratorio", "File")
         Dim appPath = My.Application.Info.DirectoryPath
         Dim sFilePathLogFile As String
-        Dim sFilePath As String = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)
         sFilePathLogFile = appPath + "\Log\"
-        sFilePath = sFilePathIn
         dbConection = Nothing
         Try
-            dbConection = New OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" + sFilePath)
+            dbConection = New OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" + sFilePathIn)
         Catch
             Using w As StreamWriter = File.AppendText(sFilePathLogFile & DateTime.Now.Day & "_" & DateTime.Now.Month & "_" & DateTime.Now.Year & ".txt")
                 Log("Data error open con : " + sFilePathIn, w)
@@ -1128,12 +1124,10 @@ Public Class Db_Class
     Private Shared Function dbConection_Ini(ByVal sDbfile As String) As OleDbConnection
         Dim appPath = My.Application.Info.DirectoryPath
         Dim sFilePathLogFile As String
-        Dim sFilePath As String = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)
         sFilePathLogFile = appPath + "\Log\"
-        sFilePath = sDbfile
         dbConection_Ini = Nothing
         Try
-            dbConection_Ini = New OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" + sFilePath)
+            dbConection_Ini = New OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" + sDbfile)
         Catch
             Using w As StreamWriter = File.AppendText(sFilePathLogFile & DateTime.Now.Day & "_" & DateTime.Now.Month & "_" & DateTime.Now.Year & ".txt")
             End Using
