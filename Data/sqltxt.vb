@@ -786,16 +786,16 @@ Public Class sqltxt
        Public Function GetSql_Piezas_Insert(sId As String, cColPzas As Collection, ipres_yesos_sup As Integer, ipres_yesos_inf As Integer, ipres_alginato_sup As Integer, ipres_alginato_inf As Integer, ipres_silicona_sup As Integer, ipres_silicona_inf As Integer, ipres_ceras_sup As Integer, ipres_ceras_inf As Integer, ipres_cubetas_sup As Integer, ipres_cubetas_inf As Integer, spres_otros As String, iArticulador As Integer) As String
            Dim sSql As String
            Dim vTabla As String = "Ordenes_Odontograma"
-           Dim p12 As Object
+           Dim pza As Object
 
            sSql = "INSERT INTO " & vTabla & " ("
            sSql = sSql & " Id"
            sSql = sSql & " , Codigo, Yeso_sup, Yeso_Inf, Silicona_Sup, Silicona_Inf"
            sSql = sSql & " , Alginato_Sup, Alginato_Inf, Ceras_Sup, Ceras_Inf, Cubetas_Sup"
            sSql = sSql & " , Cubetas_Inf, Otros, Articulador"
-           For Each p12 In cColPzas
-               If Not p12 = 0 Then
-                   sSql = sSql & " , P" & p12
+           For Each pza In cColPzas
+               If Not pza = 0 Then
+                   sSql = sSql & " , P" & pza
                End If
            Next
            sSql = sSql & " ) Values ( "
@@ -813,8 +813,8 @@ Public Class sqltxt
            sSql = sSql & ", '" & spres_otros & "'"
            sSql = sSql & ", '" & iArticulador & "'"
 
-           For Each p12 In cColPzas
-               If Not p12 = 0 Then
+           For Each pza In cColPzas
+               If Not pza = 0 Then
                    sSql = sSql & " , True"
                End If
            Next
