@@ -706,14 +706,14 @@ Public Class sqltxt
            GetSql_Orden_Insert_Direccion = sSql
 
        End Function
-       Public Function GetSql_Orden_Cabecera_Insert(sId As String, sComentario As String, sComnetarioLab As String) As String
+       Public Function GetSql_Orden_Cabecera_Insert(sId As String, sComentario As String, sComentarioLab As String) As String
            Dim sSql As String
            Dim vTabla As String = "Ordenes_Comentarios"
 
            sSql = "INSERT INTO " & vTabla & " ("
            sSql = sSql & " Id, Codigo, Comentarios, Descripcion)"
            sSql = sSql & " Values ( " & 1 & " , '" & sId & "', '" & Replace(sComentario, "'", "''") & "',"
-           sSql = sSql & " '" & Replace(sComnetarioLab, "'", "''") & "' "
+           sSql = sSql & " '" & Replace(sComentarioLab, "'", "''") & "' "
            sSql = sSql & " )"
 
            GetSql_Orden_Cabecera_Insert = sSql
