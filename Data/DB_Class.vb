@@ -11,11 +11,6 @@ Public Class Db_Class
         Dim dscount As DataSet
         Dim dta As OleDbDataAdapter
         Dim dtt As DataTable
-        Dim dr As DataRow
-        Dim sFchMov As String
-        Dim sT1 As String
-        Dim sT2 As String
-        Dim sValue As String
         dbCn = dbConection()
         get_NumOrden = 1
         Try
@@ -186,11 +181,6 @@ Public Class Db_Class
         Dim dscount As DataSet
         Dim dta As OleDbDataAdapter
         Dim dtt As DataTable
-        Dim dr As DataRow
-        Dim sFchMov As String
-        Dim sT1 As String
-        Dim sT2 As String
-        Dim sValue As String
         dbCn = dbConection()
         get_Db_Clientes_Cabecera = False
         Try
@@ -264,11 +254,6 @@ Public Class Db_Class
         Dim dscount As DataSet
         Dim dta As OleDbDataAdapter
         Dim dtt As DataTable
-        Dim dr As DataRow
-        Dim sFchMov As String
-        Dim sT1 As String
-        Dim sT2 As String
-        Dim sValue As String
         dbCn = dbConection()
         get_Db_Clientes_Direccion = False
         Try
@@ -325,11 +310,6 @@ Public Class Db_Class
         Dim dscount As DataSet
         Dim dta As OleDbDataAdapter
         Dim dtt As DataTable
-        Dim dr As DataRow
-        Dim sFchMov As String
-        Dim sT1 As String
-        Dim sT2 As String
-        Dim sValue As String
         dbCn = dbConection()
         get_Db_Clientes_DatosConta = False
         Try
@@ -422,11 +402,6 @@ Public Class Db_Class
         Dim dscount As DataSet
         Dim dta As OleDbDataAdapter
         Dim dtt As DataTable
-        Dim dr As DataRow
-        Dim sFchMov As String
-        Dim sT1 As String
-        Dim sT2 As String
-        Dim sValue As String
         dbCn = dbConection()
         get_Db_GetAlb_ws = False
         Try
@@ -609,9 +584,7 @@ Public Class Db_Class
         End Try
     End Function
     Public Function get_Db_Ordenes_Paciente(ByVal sId As String) As String
-        Dim spac As String
-        spac = get_Db_StrField_0(objsql.GetSql_Orden_Paciente(sId))
-        get_Db_Ordenes_Paciente = spac
+        get_Db_Ordenes_Paciente = get_Db_StrField_0(objsql.GetSql_Orden_Paciente(sId))
     End Function
     Public Function get_Db_Ordenes_ws() As List(Of Orden)
         Dim dt As DataTable
@@ -816,11 +789,6 @@ Public Class Db_Class
         Dim dscount As DataSet
         Dim dta As OleDbDataAdapter
         Dim dtt As DataTable
-        Dim dr As DataRow
-        Dim sFchMov As String
-        Dim sT1 As String
-        Dim sT2 As String
-        Dim sValue As String
         dbCn = dbConection()
         get_Db_GetOrden_ws = False
         Try
@@ -1081,11 +1049,6 @@ Public Class Db_Class
         Dim dscount As DataSet
         Dim dta As OleDbDataAdapter
         Dim dtt As DataTable
-        Dim dr As DataRow
-        Dim sFchMov As String
-        Dim sT1 As String
-        Dim sT2 As String
-        Dim sValue As String
         Dim Result As DataTable
         Result = Nothing
         dbCn = dbConection()
@@ -1108,11 +1071,6 @@ Public Class Db_Class
         Dim dbCn As OleDbConnection
         Dim dscount As DataSet
         Dim dta As OleDbDataAdapter
-        Dim dr As DataRow
-        Dim sFchMov As String
-        Dim sT1 As String
-        Dim sT2 As String
-        Dim sValue As String
         Dim Result As DataSet
 
         Result = Nothing
@@ -1134,12 +1092,6 @@ Public Class Db_Class
         Dim dbCn As OleDbConnection
         Dim dscount As DataSet
         Dim dta As OleDbDataAdapter
-        Dim dr As DataRow
-        Dim sFchMov As String
-        Dim sT1 As String
-        Dim sT2 As String
-        Dim sValue As String
-        Dim Result As DataSet
 
         dbCn = dbConection()
         Try
@@ -1155,15 +1107,13 @@ Public Class Db_Class
 
     End Sub
     Private Function dbConection() As OleDbConnection
-        Dim sFilePathIn As String = CType(New ConfigXml("auxiliary.config").GetValue("Laboratorio", "File"), String)
+        Dim sFilePathIn As String = New ConfigXml("auxiliary.config").GetValue("Laboratorio", "File")
         Dim appPath = My.Application.Info.DirectoryPath
         Dim sFilePathLogFile As String
-        Dim sFilePath As String = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)
         sFilePathLogFile = appPath + "\Log\"
-        sFilePath = sFilePathIn
         dbConection = Nothing
         Try
-            dbConection = New OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" + sFilePath)
+            dbConection = New OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" + sFilePathIn)
         Catch
             Using w As StreamWriter = File.AppendText(sFilePathLogFile & DateTime.Now.Day & "_" & DateTime.Now.Month & "_" & DateTime.Now.Year & ".txt")
                 Log("Data error open con : " + sFilePathIn, w)
@@ -1174,12 +1124,10 @@ Public Class Db_Class
     Private Shared Function dbConection_Ini(ByVal sDbfile As String) As OleDbConnection
         Dim appPath = My.Application.Info.DirectoryPath
         Dim sFilePathLogFile As String
-        Dim sFilePath As String = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)
         sFilePathLogFile = appPath + "\Log\"
-        sFilePath = sDbfile
         dbConection_Ini = Nothing
         Try
-            dbConection_Ini = New OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" + sFilePath)
+            dbConection_Ini = New OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" + sDbfile)
         Catch
             Using w As StreamWriter = File.AppendText(sFilePathLogFile & DateTime.Now.Day & "_" & DateTime.Now.Month & "_" & DateTime.Now.Year & ".txt")
             End Using
@@ -1203,11 +1151,6 @@ Public Class Db_Class
         Dim dscount As DataSet
         Dim dta As OleDbDataAdapter
         Dim dtt As DataTable
-        Dim dr As DataRow
-        Dim sFchMov As String
-        Dim sT1 As String
-        Dim sT2 As String
-        Dim sValue As String
         dbCn = dbConection()
         get_Db_StrField_0 = "0"
         Try
@@ -1233,11 +1176,6 @@ Public Class Db_Class
         Dim dscount As DataSet
         Dim dta As OleDbDataAdapter
         Dim dtt As DataTable
-        Dim dr As DataRow
-        Dim sFchMov As String
-        Dim sT1 As String
-        Dim sT2 As String
-        Dim sValue As String
         dbCn = dbConection()
         get_Db_StrField_Exist = False
         Try
