@@ -15,7 +15,6 @@ Public Module MainModule
     Dim objsql As New Data.sqltxt
     Private ObjUtil As New Utils_vb.Utiles.Utils
     Private objws As New Rest_ws.Rest_ws.RestClient
-    Private objfis As New Rest_ws.Rest_ws.Fiskaly
     Private sRegbaseDatos As String = "SOFTWARE\Bralario Software\PS Acceso a datos\1.0\Configuracion\Datos"
     Private sRegbaseWs As String = "SOFTWARE\Bralario Software\Global\Configuracion\Sesion\Ws"
     Private sRegbaseExport As String = "SOFTWARE\Bralario Software\Global\Configuracion\Sesion\eFac"
