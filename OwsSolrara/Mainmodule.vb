@@ -14,7 +14,6 @@ Public Module MainModule
     Dim objdata As New Data.Db_Class
     Dim objsql As New Data.sqltxt
     Private ObjUtil As New Utils_vb.Utiles.Utils
-    Private objws As New Rest_ws.Rest_ws.RestClient
     Private sRegbaseDatos As String = "SOFTWARE\Bralario Software\PS Acceso a datos\1.0\Configuracion\Datos"
     Private sRegbaseWs As String = "SOFTWARE\Bralario Software\Global\Configuracion\Sesion\Ws"
     Private sRegbaseExport As String = "SOFTWARE\Bralario Software\Global\Configuracion\Sesion\eFac"
@@ -232,92 +231,92 @@ Public Module MainModule
                 Select Case sTipo
                     Case "get_todos"
                         If daltarel Then
-                            dbConnection = ImportJson_daltarel(objws.GetResponse_GET(sRutaWS_lg_upd, dic), sDir) 'mlab_lg
+                            dbConnection = ImportJson_daltarel(RestClient.GetResponse_GET(sRutaWS_lg_upd, dic), sDir) 'mlab_lg
 
                             If boolLog And dbConnection = Nothing Then Log("Json con errorres", w)
                             If boolLog And dbConnection = "[]" Then Log("Json sin prescripciones", w)
 
-                            dbConnection = objws.GetResponse_POST_String(sRutaWS_lg_upd, dbConnection)
+                            dbConnection = RestClient.GetResponse_POST_String(sRutaWS_lg_upd, dbConnection)
                         Else
-                            dbConnection = ImportJson(objws.GetResponse_GET(uristringWS, dic), sDir)
+                            dbConnection = ImportJson(RestClient.GetResponse_GET(uristringWS, dic), sDir)
 
                             If boolLog And dbConnection = Nothing Then Log("Json con errorres", w)
                             If boolLog And dbConnection = "[]" Then Log("Json sin prescripciones", w)
 
-                            dbConnection = objws.GetResponse_POST_String(uristringWS, dbConnection)
+                            dbConnection = RestClient.GetResponse_POST_String(uristringWS, dbConnection)
 
-                            dbConnection = ImportJson_Comentarios(objws.GetResponse_GET(sRutaWS_coment, dic), sDir)
+                            dbConnection = ImportJson_Comentarios(RestClient.GetResponse_GET(sRutaWS_coment, dic), sDir)
                             If boolLog And dbConnection = Nothing Then Log("Json con errorres", w)
                             If boolLog And dbConnection = "[]" Then Log("Json sin comentarios", w)
 
-                            dbConnection = objws.GetResponse_POST_String(sRutaWS_coment, dbConnection)
+                            dbConnection = RestClient.GetResponse_POST_String(sRutaWS_coment, dbConnection)
 
-                            dbConnection = ImportJson_Nuevos_Clientes(objws.GetResponse_GET(sRutaWS_client_new, dic), sDir) ' Contactos Aceptados
+                            dbConnection = ImportJson_Nuevos_Clientes(RestClient.GetResponse_GET(sRutaWS_client_new, dic), sDir) ' Contactos Aceptados
                             If boolLog And dbConnection = Nothing Then Log("Json con errorres", w)
                             If boolLog And dbConnection = "[]" Then Log("Json sin Contactos", w)
 
-                            dbConnection = objws.GetResponse_POST_String(sRutaWS_client_accept, dbConnection)
+                            dbConnection = RestClient.GetResponse_POST_String(sRutaWS_client_accept, dbConnection)
 
                         End If
 
                     Case "get_prescripciones" 'Vita
-                        dbConnection = ImportJson(objws.GetResponse_GET(uristringWS, dic), sDir)
+                        dbConnection = ImportJson(RestClient.GetResponse_GET(uristringWS, dic), sDir)
 
                         If boolLog And dbConnection = Nothing Then Log("Json con errorres", w)
                         If boolLog And dbConnection = "[]" Then Log("Json sin comentarios", w)
 
-                        dbConnection = objws.GetResponse_POST_String(uristringWS, dbConnection)
+                        dbConnection = RestClient.GetResponse_POST_String(uristringWS, dbConnection)
                     Case "get_comentariostest" 'Vita
-                        dbConnection = ImportJson_Comentarios(objws.GetResponse_GET(sRutaWS_coment, dic), sDir)
+                        dbConnection = ImportJson_Comentarios(RestClient.GetResponse_GET(sRutaWS_coment, dic), sDir)
 
                         If boolLog And dbConnection = Nothing Then Log("Json con errorres", w)
                         If boolLog And dbConnection = "[]" Then Log("Json sin comentarios", w)
                     Case "get_comentarios"
-                        dbConnection = ImportJson_Comentarios(objws.GetResponse_GET(sRutaWS_coment, dic), sDir)
+                        dbConnection = ImportJson_Comentarios(RestClient.GetResponse_GET(sRutaWS_coment, dic), sDir)
 
                         If boolLog And dbConnection = Nothing Then Log("Json con errorres", w)
                         If boolLog And dbConnection = "[]" Then Log("Json sin comentarios", w)
 
-                        dbConnection = objws.GetResponse_POST_String(sRutaWS_coment, dbConnection)
+                        dbConnection = RestClient.GetResponse_POST_String(sRutaWS_coment, dbConnection)
                     Case "send_transportistas"
                         dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Transportistas())
-                        dbConnection = objws.GetResponse_POST_String(sRutaWS_transportistas, dbConnection)
+                        dbConnection = RestClient.GetResponse_POST_String(sRutaWS_transportistas, dbConnection)
                     Case "get_nuevos_clientes" 'Acepta bien
-                        dbConnection = ImportJson_Nuevos_Clientes(objws.GetResponse_GET(sRutaWS_client_new, dic), sDir)
+                        dbConnection = ImportJson_Nuevos_Clientes(RestClient.GetResponse_GET(sRutaWS_client_new, dic), sDir)
 
                         If boolLog And dbConnection = Nothing Then Log("Json con errorres", w)
 
-                        dbConnection = objws.GetResponse_POST_String(sRutaWS_client_accept, dbConnection)
+                        dbConnection = RestClient.GetResponse_POST_String(sRutaWS_client_accept, dbConnection)
                     Case "send_clientes"
                         dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Clientes())
-                        dbConnection = objws.GetResponse_POST_String(sRutaWS_clientes, dbConnection)
+                        dbConnection = RestClient.GetResponse_POST_String(sRutaWS_clientes, dbConnection)
                     Case "send_cliente"
                         dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Cliente(sId))
-                        dbConnection = objws.GetResponse_POST_String(sRutaWS_clientes, dbConnection)
+                        dbConnection = RestClient.GetResponse_POST_String(sRutaWS_clientes, dbConnection)
                     Case "send_clientes_colaboradores"
                         dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Clientes_Colaboradores())
-                        dbConnection = objws.GetResponse_POST_String(sRutaWS_client_dir, dbConnection)
+                        dbConnection = RestClient.GetResponse_POST_String(sRutaWS_client_dir, dbConnection)
                     Case "send_direcciones"
                         dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Clientes_direcciones())
-                        dbConnection = objws.GetResponse_POST_String(sRutaWS_clientes, dbConnection)
+                        dbConnection = RestClient.GetResponse_POST_String(sRutaWS_clientes, dbConnection)
                     Case "send_ordenes"
                         dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Ordenes_ws())
-                        dbConnection = objws.GetResponse_POST_String(sRutaWS_orden_new, dbConnection)
+                        dbConnection = RestClient.GetResponse_POST_String(sRutaWS_orden_new, dbConnection)
                     Case "send_ordenes_estado" 'Desarrollada apde envio Ordenes
                         dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Estado_Ordenes())
-                        dbConnection = objws.GetResponse_POST_String(sRutaWS_ord_estados, dbConnection)
+                        dbConnection = RestClient.GetResponse_POST_String(sRutaWS_ord_estados, dbConnection)
                     Case "albarandaltarel"
                         dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Alb_lag_ws(sId, sExport))
-                        dbConnection = objws.GetResponse_POST_String(sRutaWS_lg_imp, dbConnection)
+                        dbConnection = RestClient.GetResponse_POST_String(sRutaWS_lg_imp, dbConnection)
                     Case "albarandocumentos"
 
                         If daltarel Then
                             If boolLog Then Log("Ruta : " & uristringWS & "magicimportarpedido", w)
                             dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Alb_doc_ws("dia", sExport))
-                            dbConnection = objws.GetResponse_POST_String(sRutaWS_lg_doc, dbConnection)
+                            dbConnection = RestClient.GetResponse_POST_String(sRutaWS_lg_doc, dbConnection)
                         Else
                             dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Alb_doc_ws("dia", sExport))
-                            dbConnection = objws.GetResponse_POST_String(sRutaWS_albaranes, dbConnection)
+                            dbConnection = RestClient.GetResponse_POST_String(sRutaWS_albaranes, dbConnection)
                         End If
                         If boolLog Then Log("json : [" & sRespuesta & "]", w)
 
@@ -327,20 +326,20 @@ Public Module MainModule
                         If daltarel Then
                             dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Alb_lag_ws(sId, sExport))
                             If boolLog Then Log("Json " & dbConnection, w)
-                            dbConnection = objws.GetResponse_POST_String(sRutaWS_lg_imp, dbConnection)
+                            dbConnection = RestClient.GetResponse_POST_String(sRutaWS_lg_imp, dbConnection)
                         Else
-                            dbConnection = objws.GetResponse_POST_String(sRutaWS_albaranes, "[" & sRespuesta & "]")
+                            dbConnection = RestClient.GetResponse_POST_String(sRutaWS_albaranes, "[" & sRespuesta & "]")
                         End If
                     Case "entrega", "acepta_new_alb" 'Nuevo albarán
                         If boolLog Then Log("Ruta : " & sRutaWS_albaranes, w)
                         If boolLog Then Log("json[" & sRespuesta & "]", w)
-                        dbConnection = objws.GetResponse_POST_String(sRutaWS_albaranes, "[" & sRespuesta & "]")
+                        dbConnection = RestClient.GetResponse_POST_String(sRutaWS_albaranes, "[" & sRespuesta & "]")
                     Case "aceptar", "acepta_new"
                         If boolLog Then Log("json[" & sRespuesta & "]", w)
-                        dbConnection = objws.GetResponse_POST_String(uristringWS, "[" & sRespuesta & "]")
+                        dbConnection = RestClient.GetResponse_POST_String(uristringWS, "[" & sRespuesta & "]")
                     Case "new_ord"
                         If boolLog Then Log("json[" & sRespuesta & "]", w)
-                        dbConnection = objws.GetResponse_POST_String(sRutaWS_orden_new, "[" & sRespuesta & "]")
+                        dbConnection = RestClient.GetResponse_POST_String(sRutaWS_orden_new, "[" & sRespuesta & "]")
                         If IsNumeric(dbConnection) Then
                             UpdateJson_NumPres(dbConnection, sId)
                         End If
