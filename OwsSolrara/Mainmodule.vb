@@ -169,7 +169,7 @@ Public Module MainModule
         Dim sRutaWS_lg_imp As String = Nothing
         Dim sRutaWS_lg_doc As String = Nothing
 
-        Dim dbConnection As String
+        Dim sJson As String
         Dim sPath As String = My.Application.Info.DirectoryPath
         sFileDb = CStr(conf.GetValue("Laboratorio", "File"))
         If sFileDb = "0" Then sFileDb = sPath & "\Datos\Psdb.mdb"
@@ -231,92 +231,92 @@ Public Module MainModule
                 Select Case sTipo
                     Case "get_todos"
                         If daltarel Then
-                            dbConnection = ImportJson_daltarel(RestClient.GetResponse_GET(sRutaWS_lg_upd, dic), sDir) 'mlab_lg
+                            sJson = ImportJson_daltarel(RestClient.GetResponse_GET(sRutaWS_lg_upd, dic), sDir) 'mlab_lg
 
-                            If boolLog And dbConnection = Nothing Then Log("Json con errorres", w)
-                            If boolLog And dbConnection = "[]" Then Log("Json sin prescripciones", w)
+                            If boolLog And sJson = Nothing Then Log("Json con errorres", w)
+                            If boolLog And sJson = "[]" Then Log("Json sin prescripciones", w)
 
-                            dbConnection = RestClient.GetResponse_POST_String(sRutaWS_lg_upd, dbConnection)
+                            sJson = RestClient.GetResponse_POST_String(sRutaWS_lg_upd, sJson)
                         Else
-                            dbConnection = ImportJson(RestClient.GetResponse_GET(uristringWS, dic), sDir)
+                            sJson = ImportJson(RestClient.GetResponse_GET(uristringWS, dic), sDir)
 
-                            If boolLog And dbConnection = Nothing Then Log("Json con errorres", w)
-                            If boolLog And dbConnection = "[]" Then Log("Json sin prescripciones", w)
+                            If boolLog And sJson = Nothing Then Log("Json con errorres", w)
+                            If boolLog And sJson = "[]" Then Log("Json sin prescripciones", w)
 
-                            dbConnection = RestClient.GetResponse_POST_String(uristringWS, dbConnection)
+                            sJson = RestClient.GetResponse_POST_String(uristringWS, sJson)
 
-                            dbConnection = ImportJson_Comentarios(RestClient.GetResponse_GET(sRutaWS_coment, dic), sDir)
-                            If boolLog And dbConnection = Nothing Then Log("Json con errorres", w)
-                            If boolLog And dbConnection = "[]" Then Log("Json sin comentarios", w)
+                            sJson = ImportJson_Comentarios(RestClient.GetResponse_GET(sRutaWS_coment, dic), sDir)
+                            If boolLog And sJson = Nothing Then Log("Json con errorres", w)
+                            If boolLog And sJson = "[]" Then Log("Json sin comentarios", w)
 
-                            dbConnection = RestClient.GetResponse_POST_String(sRutaWS_coment, dbConnection)
+                            sJson = RestClient.GetResponse_POST_String(sRutaWS_coment, sJson)
 
-                            dbConnection = ImportJson_Nuevos_Clientes(RestClient.GetResponse_GET(sRutaWS_client_new, dic), sDir) ' Contactos Aceptados
-                            If boolLog And dbConnection = Nothing Then Log("Json con errorres", w)
-                            If boolLog And dbConnection = "[]" Then Log("Json sin Contactos", w)
+                            sJson = ImportJson_Nuevos_Clientes(RestClient.GetResponse_GET(sRutaWS_client_new, dic), sDir) ' Contactos Aceptados
+                            If boolLog And sJson = Nothing Then Log("Json con errorres", w)
+                            If boolLog And sJson = "[]" Then Log("Json sin Contactos", w)
 
-                            dbConnection = RestClient.GetResponse_POST_String(sRutaWS_client_accept, dbConnection)
+                            sJson = RestClient.GetResponse_POST_String(sRutaWS_client_accept, sJson)
 
                         End If
 
                     Case "get_prescripciones" 'Vita
-                        dbConnection = ImportJson(RestClient.GetResponse_GET(uristringWS, dic), sDir)
+                        sJson = ImportJson(RestClient.GetResponse_GET(uristringWS, dic), sDir)
 
-                        If boolLog And dbConnection = Nothing Then Log("Json con errorres", w)
-                        If boolLog And dbConnection = "[]" Then Log("Json sin comentarios", w)
+                        If boolLog And sJson = Nothing Then Log("Json con errorres", w)
+                        If boolLog And sJson = "[]" Then Log("Json sin comentarios", w)
 
-                        dbConnection = RestClient.GetResponse_POST_String(uristringWS, dbConnection)
+                        sJson = RestClient.GetResponse_POST_String(uristringWS, sJson)
                     Case "get_comentariostest" 'Vita
-                        dbConnection = ImportJson_Comentarios(RestClient.GetResponse_GET(sRutaWS_coment, dic), sDir)
+                        sJson = ImportJson_Comentarios(RestClient.GetResponse_GET(sRutaWS_coment, dic), sDir)
 
-                        If boolLog And dbConnection = Nothing Then Log("Json con errorres", w)
-                        If boolLog And dbConnection = "[]" Then Log("Json sin comentarios", w)
+                        If boolLog And sJson = Nothing Then Log("Json con errorres", w)
+                        If boolLog And sJson = "[]" Then Log("Json sin comentarios", w)
                     Case "get_comentarios"
-                        dbConnection = ImportJson_Comentarios(RestClient.GetResponse_GET(sRutaWS_coment, dic), sDir)
+                        sJson = ImportJson_Comentarios(RestClient.GetResponse_GET(sRutaWS_coment, dic), sDir)
 
-                        If boolLog And dbConnection = Nothing Then Log("Json con errorres", w)
-                        If boolLog And dbConnection = "[]" Then Log("Json sin comentarios", w)
+                        If boolLog And sJson = Nothing Then Log("Json con errorres", w)
+                        If boolLog And sJson = "[]" Then Log("Json sin comentarios", w)
 
-                        dbConnection = RestClient.GetResponse_POST_String(sRutaWS_coment, dbConnection)
+                        sJson = RestClient.GetResponse_POST_String(sRutaWS_coment, sJson)
                     Case "send_transportistas"
-                        dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Transportistas())
-                        dbConnection = RestClient.GetResponse_POST_String(sRutaWS_transportistas, dbConnection)
+                        sJson = JsonConvert.SerializeObject(objdata.get_Db_Transportistas())
+                        sJson = RestClient.GetResponse_POST_String(sRutaWS_transportistas, sJson)
                     Case "get_nuevos_clientes" 'Acepta bien
-                        dbConnection = ImportJson_Nuevos_Clientes(RestClient.GetResponse_GET(sRutaWS_client_new, dic), sDir)
+                        sJson = ImportJson_Nuevos_Clientes(RestClient.GetResponse_GET(sRutaWS_client_new, dic), sDir)
 
-                        If boolLog And dbConnection = Nothing Then Log("Json con errorres", w)
+                        If boolLog And sJson = Nothing Then Log("Json con errorres", w)
 
-                        dbConnection = RestClient.GetResponse_POST_String(sRutaWS_client_accept, dbConnection)
+                        sJson = RestClient.GetResponse_POST_String(sRutaWS_client_accept, sJson)
                     Case "send_clientes"
-                        dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Clientes())
-                        dbConnection = RestClient.GetResponse_POST_String(sRutaWS_clientes, dbConnection)
+                        sJson = JsonConvert.SerializeObject(objdata.get_Db_Clientes())
+                        sJson = RestClient.GetResponse_POST_String(sRutaWS_clientes, sJson)
                     Case "send_cliente"
-                        dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Cliente(sId))
-                        dbConnection = RestClient.GetResponse_POST_String(sRutaWS_clientes, dbConnection)
+                        sJson = JsonConvert.SerializeObject(objdata.get_Db_Cliente(sId))
+                        sJson = RestClient.GetResponse_POST_String(sRutaWS_clientes, sJson)
                     Case "send_clientes_colaboradores"
-                        dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Clientes_Colaboradores())
-                        dbConnection = RestClient.GetResponse_POST_String(sRutaWS_client_dir, dbConnection)
+                        sJson = JsonConvert.SerializeObject(objdata.get_Db_Clientes_Colaboradores())
+                        sJson = RestClient.GetResponse_POST_String(sRutaWS_client_dir, sJson)
                     Case "send_direcciones"
-                        dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Clientes_direcciones())
-                        dbConnection = RestClient.GetResponse_POST_String(sRutaWS_clientes, dbConnection)
+                        sJson = JsonConvert.SerializeObject(objdata.get_Db_Clientes_direcciones())
+                        sJson = RestClient.GetResponse_POST_String(sRutaWS_clientes, sJson)
                     Case "send_ordenes"
-                        dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Ordenes_ws())
-                        dbConnection = RestClient.GetResponse_POST_String(sRutaWS_orden_new, dbConnection)
+                        sJson = JsonConvert.SerializeObject(objdata.get_Db_Ordenes_ws())
+                        sJson = RestClient.GetResponse_POST_String(sRutaWS_orden_new, sJson)
                     Case "send_ordenes_estado" 'Desarrollada apde envio Ordenes
-                        dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Estado_Ordenes())
-                        dbConnection = RestClient.GetResponse_POST_String(sRutaWS_ord_estados, dbConnection)
+                        sJson = JsonConvert.SerializeObject(objdata.get_Db_Estado_Ordenes())
+                        sJson = RestClient.GetResponse_POST_String(sRutaWS_ord_estados, sJson)
                     Case "albarandaltarel"
-                        dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Alb_lag_ws(sId, sExport))
-                        dbConnection = RestClient.GetResponse_POST_String(sRutaWS_lg_imp, dbConnection)
+                        sJson = JsonConvert.SerializeObject(objdata.get_Db_Alb_lag_ws(sId, sExport))
+                        sJson = RestClient.GetResponse_POST_String(sRutaWS_lg_imp, sJson)
                     Case "albarandocumentos"
 
                         If daltarel Then
                             If boolLog Then Log("Ruta : " & uristringWS & "magicimportarpedido", w)
-                            dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Alb_doc_ws("dia", sExport))
-                            dbConnection = RestClient.GetResponse_POST_String(sRutaWS_lg_doc, dbConnection)
+                            sJson = JsonConvert.SerializeObject(objdata.get_Db_Alb_doc_ws("dia", sExport))
+                            sJson = RestClient.GetResponse_POST_String(sRutaWS_lg_doc, sJson)
                         Else
-                            dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Alb_doc_ws("dia", sExport))
-                            dbConnection = RestClient.GetResponse_POST_String(sRutaWS_albaranes, dbConnection)
+                            sJson = JsonConvert.SerializeObject(objdata.get_Db_Alb_doc_ws("dia", sExport))
+                            sJson = RestClient.GetResponse_POST_String(sRutaWS_albaranes, sJson)
                         End If
                         If boolLog Then Log("json : [" & sRespuesta & "]", w)
 
@@ -324,29 +324,29 @@ Public Module MainModule
                         If boolLog Then Log("Ruta : " & sRutaWS_albaranes, w)
                         If boolLog Then Log("json : [" & sRespuesta & "]", w)
                         If daltarel Then
-                            dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Alb_lag_ws(sId, sExport))
-                            If boolLog Then Log("Json " & dbConnection, w)
-                            dbConnection = RestClient.GetResponse_POST_String(sRutaWS_lg_imp, dbConnection)
+                            sJson = JsonConvert.SerializeObject(objdata.get_Db_Alb_lag_ws(sId, sExport))
+                            If boolLog Then Log("Json " & sJson, w)
+                            sJson = RestClient.GetResponse_POST_String(sRutaWS_lg_imp, sJson)
                         Else
-                            dbConnection = RestClient.GetResponse_POST_String(sRutaWS_albaranes, "[" & sRespuesta & "]")
+                            sJson = RestClient.GetResponse_POST_String(sRutaWS_albaranes, "[" & sRespuesta & "]")
                         End If
                     Case "entrega", "acepta_new_alb" 'Nuevo albarán
                         If boolLog Then Log("Ruta : " & sRutaWS_albaranes, w)
                         If boolLog Then Log("json[" & sRespuesta & "]", w)
-                        dbConnection = RestClient.GetResponse_POST_String(sRutaWS_albaranes, "[" & sRespuesta & "]")
+                        sJson = RestClient.GetResponse_POST_String(sRutaWS_albaranes, "[" & sRespuesta & "]")
                     Case "aceptar", "acepta_new"
                         If boolLog Then Log("json[" & sRespuesta & "]", w)
-                        dbConnection = RestClient.GetResponse_POST_String(uristringWS, "[" & sRespuesta & "]")
+                        sJson = RestClient.GetResponse_POST_String(uristringWS, "[" & sRespuesta & "]")
                     Case "new_ord"
                         If boolLog Then Log("json[" & sRespuesta & "]", w)
-                        dbConnection = RestClient.GetResponse_POST_String(sRutaWS_orden_new, "[" & sRespuesta & "]")
-                        If IsNumeric(dbConnection) Then
-                            UpdateJson_NumPres(dbConnection, sId)
+                        sJson = RestClient.GetResponse_POST_String(sRutaWS_orden_new, "[" & sRespuesta & "]")
+                        If IsNumeric(sJson) Then
+                            UpdateJson_NumPres(sJson, sId)
                         End If
                     Case Else
                         If boolLog Then Log("No Param . " & sTipo, w)
                 End Select
-                If boolLog Then Log("Ok " & dbConnection, w)
+                If boolLog Then Log("Ok " & sJson, w)
             End Using
 
         Else
