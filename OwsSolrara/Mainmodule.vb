@@ -75,9 +75,7 @@ Public Module MainModule
         Dim conf As New Xml_File.info.Util.ConfigXml("auxiliary.config")
         Dim slogfile As String
         Dim sDir As String = My.Application.Info.DirectoryPath & "\Log\"
-        If ObjUtil.Carpeta_existe(sDir) Then
-            slogfile = sDir
-        End If
+        ObjUtil.Carpeta_existe(sDir)
 
         slogfile = sDir & CStr(DateTime.Now.Day) & "_" & DateTime.Now.Month & "_" & DateTime.Now.Year & ".txt"
         Dim daltarel As Boolean = CBool(conf.GetValue("Laboratorio", "Daltarel"))
@@ -389,7 +387,6 @@ Public Module MainModule
         Dim boolLog As Boolean = False
 
         Using keyApp As RegistryKey = Registry.CurrentUser.OpenSubKey(sRegbaseWs)
-            Dim sCodigo As String = Convert.ToString(keyApp.GetValue("codigo", String.Empty))
             Dim boolLogObj = keyApp.GetValue("Log", 0)
             If boolLogObj IsNot Nothing Then
                 boolLog = Convert.ToInt32(boolLogObj) <> 0
@@ -438,8 +435,6 @@ Public Module MainModule
             End If
         End If
 
-
-        Dim dic As New Dictionary(Of String, String)
 
         Select Case sTipo
 
@@ -1072,7 +1067,6 @@ Public Module MainModule
 
                     ' --- 2. GET al contrato firmado
                     Dim sRuta As String = sTaxpayer
-                    Dim output_file_path As String = Path.Combine(sconfiDir, "fiskaly_agreement.json")
 
                     ' Llamada a la función (esto es asíncrono, hay que esperar el resultado)
                     Dim agreementTask As Task(Of String) = Get_signed_agreement(access_token, sRuta)
@@ -1639,11 +1633,8 @@ Public Module MainModule
     Private Function ImportJson(sJson As String, slogfile As String) As String
         Dim json_convertido As String
 
-        Dim slog As String
         Dim sDir As String = My.Application.Info.DirectoryPath & "\Log\"
-        If ObjUtil.Carpeta_existe(sDir) Then
-            slog = sDir
-        End If
+        ObjUtil.Carpeta_existe(sDir)
 
         Dim conf As New Xml_File.info.Util.ConfigXml("auxiliary.config")
         Dim sCod_clre = conf.GetValue("Laboratorio", "Cod_Cli")
@@ -1655,7 +1646,7 @@ Public Module MainModule
 
 
         Dim sCod_cliente As String = "no"
-        Dim sRazon_social, sColaborador, sPaciente As String
+        Dim sColaborador, sPaciente As String
         Dim snumero_historial, sNumPres As String
         Dim stipo_Guia, sGuia As String
 
@@ -1665,7 +1656,6 @@ Public Module MainModule
         Dim sColor_base As String
         Dim sColor_technique As String
         ''Datos albarán
-        Dim sFecha_Alta As String
         Dim sFecha_entrega As String
         Dim sHora_entrega As String
         Dim sCategoria As String = "A"
@@ -1737,11 +1727,9 @@ Public Module MainModule
                     sCod_clre = "no"
                 End If
 
-                sRazon_social = Item.razon_social
                 sColaborador = Item.colaborador
 
                 sPaciente = Item.paciente.Replace("'", "´")
-                sFecha_Alta = Item.fecha_Alta
                 sFecha_entrega = Item.fecha_Entrega.ToShortDateString
                 sHora_entrega = Item.fecha_Entrega.ToLongTimeString
                 stipo_Guia = Item.Prueba 'guia mod
@@ -1971,11 +1959,8 @@ Public Module MainModule
     Private Function ImportJson_daltarel(sJson As String, slogfile As String) As String
         Dim json_convertido As String
 
-        Dim slog As String
         Dim sDir As String = My.Application.Info.DirectoryPath & "\Log\"
-        If ObjUtil.Carpeta_existe(sDir) Then
-            slog = sDir
-        End If
+        ObjUtil.Carpeta_existe(sDir)
 
         Dim conf As New Xml_File.info.Util.ConfigXml("auxiliary.config")
         Dim sCod_clre = conf.GetValue("Laboratorio", "Cod_Cli")
@@ -1987,7 +1972,7 @@ Public Module MainModule
 
 
         Dim sCod_cliente As String = "no"
-        Dim sRazon_social, sColaborador, sPaciente As String
+        Dim sColaborador, sPaciente As String
         Dim snumero_historial, sNumPres As String
         Dim stipo_Guia As String
 
@@ -1997,7 +1982,6 @@ Public Module MainModule
         Dim sColor_base As String
         Dim sColor_technique As String
         ''Datos albarán
-        Dim sFecha_Alta As String
         Dim sFecha_entrega As String
         Dim sestado As String
         Dim sCategoria As String = "A"
@@ -2074,11 +2058,9 @@ Public Module MainModule
                     sCod_clre = "no"
                 End If
 
-                sRazon_social = Item.Razon_Social
                 sColaborador = Item.Doctor
 
                 sPaciente = Item.numero_historial.Replace("'", "´")
-                sFecha_Alta = Item.fecha_creacion_pedido
                 sestado = Item.estado
 
                 observ_tot = "" & vbCrLf & " -.-.- Comentarios - " & DateTime.Today.Day.ToString & " / " & DateTime.Today.Month.ToString & " / " & DateTime.Now.Year.ToString & " - " & DateTime.Now.Hour.ToString & " : " & DateTime.Now.Minute.ToString & " -.-.- "
@@ -2342,9 +2324,6 @@ Public Module MainModule
 
         Try
 
-            Dim conf As New Xml_File.info.Util.ConfigXml("auxiliary.config")
-            Dim sCod_clre = conf.GetValue("Laboratorio", "Cod_Cli")
-
             If objdata.get_Db_StrField_Exist(objsql.GetSql_Existe_Prescripcion(sNumPres)) = False Then
                 sql_Insert = objsql.GetSql_Orden_Update_NumPres(sNumOrd, sNumPres)
                 objdata.DoInsert(sql_Insert)
@@ -2359,9 +2338,6 @@ Public Module MainModule
         Dim ldBejson As List(Of Prescripcion_Comentario)
         Dim json_convertido As String
 
-        Dim conf As New Xml_File.info.Util.ConfigXml("auxiliary.config")
-        Dim sCod_clre = conf.GetValue("Laboratorio", "Cod_Cli")
-
         Dim bokinsert As Boolean = True
 
 
@@ -2374,17 +2350,13 @@ Public Module MainModule
                 sNumOrden = Item.codigo
                 sNumPedido = Item.pedido.ToString
                 sfecha_alta = Item.fecha
-                Dim sEmisor As String = Item.emisor
                 Dim sComent As String = Item.Comentario
-                Dim bAuto As String = Item.Auto
 
                 If bokinsert Then
                     '   Comentario en cabecera ........
                     Dim observ_tot As String
                     Dim sCaja, snumpres, sNum_control As String
 
-
-                    Dim sFecha_actu As Date = Now.Date
 
                     If objdata.get_Db_StrField_Exist(objsql.GetSql_Existe_Prescripcion(sNumOrden)) Then
 
@@ -2435,9 +2407,6 @@ Public Module MainModule
         Dim ldBejson As List(Of cliente)
         Dim json_convertido As String
 
-
-        Dim conf As New Xml_File.info.Util.ConfigXml("auxiliary.config")
-        Dim sCod_clre = conf.GetValue("Laboratorio", "Cod_Cli")
 
         Dim scliente As New cliente
         Dim newcliente As Boolean
