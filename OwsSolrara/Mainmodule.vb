@@ -1712,7 +1712,6 @@ Public Module MainModule
 
                 snumero_historial = Item.ExternalID
                 Aux_caja = Item.id
-                Aux_caja = Item.id
                 sNumPres = Item.id
                 sCod_cliente = Item.cod_Cliente
 
@@ -2042,7 +2041,6 @@ Public Module MainModule
                 sDir_Aux2_ent = Nothing
 
                 snumero_historial = Item.id
-                Aux_caja = Item.id
                 Aux_caja = Item.id
                 sNumPres = Item.id
                 sCod_cliente = Item.cod_cliente_magiclab
@@ -2433,7 +2431,6 @@ Public Module MainModule
                 scliente.Razon_Social = Item.Razon_Social
                 scliente.Telefono = Item.Telefono
                 scliente.Transportista = Item.Transportista
-                scliente.ExternalID = Item.ExternalID
                 If newcliente Then
                     If Not objdata.get_Db_StrField_Exist(objsql.GetSql_Contactos_Existe(scliente.ExternalID)) Then
                         sCodigo = objdata.get_Db_StrField_0(objsql.GetSQL_Contactos_MaxId)
