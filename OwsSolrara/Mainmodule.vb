@@ -169,7 +169,7 @@ Public Module MainModule
 
         Dim sJson As String
         Dim sPath As String = My.Application.Info.DirectoryPath
-        sFileDb = CStr(conf.GetValue("Laboratorio", "File"))
+        sFileDb = conf.GetValue("Laboratorio", "File")
         If sFileDb = "0" Then sFileDb = sPath & "\Datos\Psdb.mdb"
 
         Dim sCodigo As String = conf.GetValue("Laboratorio", "Cod")
@@ -1066,10 +1066,9 @@ Public Module MainModule
                     Dim access_token As String = JObject.Parse(tokenTask.Result)("content")("access_token")("bearer").ToString()
 
                     ' --- 2. GET al contrato firmado
-                    Dim sRuta As String = sTaxpayer
 
                     ' Llamada a la función (esto es asíncrono, hay que esperar el resultado)
-                    Dim agreementTask As Task(Of String) = Get_signed_agreement(access_token, sRuta)
+                    Dim agreementTask As Task(Of String) = Get_signed_agreement(access_token, sTaxpayer)
                     agreementTask.Wait()
                     Dim sFile_result As String = agreementTask.Result
 
