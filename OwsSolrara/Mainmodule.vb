@@ -622,9 +622,9 @@ Public Module MainModule
                             Log("Facturas pendientes encontradas: " & facturasPendientes.Count, w)
                         End Using
                     End If
-                    For Each foft In facturasPendientes
-                        Dim sIdFiskaly As String = foft.IdFiskaly
-                        Dim sCodigoFact As Double = foft.Codigo
+                    For Each factura In facturasPendientes
+                        Dim sIdFiskaly As String = factura.IdFiskaly
+                        Dim sCodigoFact As Double = factura.Codigo
 
                         Dim sRutaInvoices As String = sClient & sApi_Cli & "/invoices/" & sIdFiskaly
                         If boolLog Then
