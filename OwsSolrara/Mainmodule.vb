@@ -2009,7 +2009,7 @@ Public Module MainModule
 
         Try
             Dim Aux_caja As String
-            Dim maxserv As String = Nothing
+            Dim sAnotacion As String = Nothing
             Dim pieza_det As String = Nothing
 
             Dim ldBejson = JsonConvert.DeserializeObject(Of List(Of Ord_daltarel))(sJson)
@@ -2077,22 +2077,22 @@ Public Module MainModule
 
 
                         pieza_det &= vbCrLf & " " & Itlin.piezas_detalle
-                        maxserv = Nothing
+                        sAnotacion = Nothing
 
                         If Itlin.anotaciones.Length > 0 Then
-                            maxserv = " - " & Itlin.anotaciones.First.fase & " - Fecha Entrega : " & Itlin.anotaciones.First.fecha_entrega
-                            maxserv &= vbCrLf
-                            maxserv &= Itlin.anotaciones.First.mensaje
-                            maxserv &= "   "
+                            sAnotacion = " - " & Itlin.anotaciones.First.fase & " - Fecha Entrega : " & Itlin.anotaciones.First.fecha_entrega
+                            sAnotacion &= vbCrLf
+                            sAnotacion &= Itlin.anotaciones.First.mensaje
+                            sAnotacion &= "   "
                             sFecha_entrega = Itlin.anotaciones.First.fecha_entrega
-                            maxserv &= vbCrLf
-                            maxserv = maxserv.ToUpper
+                            sAnotacion &= vbCrLf
+                            sAnotacion = sAnotacion.ToUpper
                         End If
                     Next
 
                     observ_tot = " * " & sTipos_prod & " -    " & pieza_det & "   " & observ_tot
                     observ_tot &= vbCrLf
-                    observ_tot &= maxserv
+                    observ_tot &= sAnotacion
                     observ_tot = observ_tot.ToUpper.Trim
                 Else
                     sTipos_prod &= "No seleccionado"
@@ -2286,7 +2286,7 @@ Public Module MainModule
                             sql_update = objsql.GetSql_Orden_Update_estado(Aux_Caja_num, "0", sTipos_prod.Replace("/", ""), sColaborador, sFecha_actual, sFecha_entrega, Aux_num_control, Aux_caja)
                         End If
 
-                        observ_tot = maxserv & vbCrLf
+                        observ_tot = sAnotacion & vbCrLf
 
                         If sOrden_Upd_Basic = 0 Then 'fecha modif
                             sql_update_cab = objsql.GetSql_Orden_Cabecera_Update(Aux_Caja_num, observ_tot, sql_Insert_cab_coment_add)
