@@ -801,7 +801,7 @@ Public Module MainModule
                     End If
 
                     ' Rutas locales
-                    Dim sPdf_path As String = Path.Combine(sExport, sCodigoFact & "_eFactura.xml")
+                    Dim sXml_path As String = Path.Combine(sExport, sCodigoFact & "_eFactura.xml")
                     Dim invoiceFile As String = Path.Combine(sconfiDir, "fiskaly_invoice_retrieve_" & sIdFiskaly & ".json")
                     Dim debugFile As String = Path.Combine(sconfiDir, "fiskaly_invoice_correcting_debug.json")
 
@@ -813,7 +813,7 @@ Public Module MainModule
                     ' Build JSON de corrección
                     Dim correctingJson As String = JsonConvert.SerializeObject(
                     Rest_ws.Rest_ws.Fiskaly.Build_correcting_invoice_from_xml(
-                        sPdf_path, invoiceFile, rectSeries, rectNumber, issueDate, debugFile))
+                        sXml_path, invoiceFile, rectSeries, rectNumber, issueDate, debugFile))
 
                     ' client id de fiskaly_api_keys
                     Dim sApi_Cli As String
@@ -875,13 +875,13 @@ Public Module MainModule
                     Dim sCodigoFact As String = extracted.Item2
 
                     'Rutas locales
-                    Dim sPdf_path As String = Path.Combine(sExport, sCodigoFact & "_eFactura.xml")
+                    Dim sXml_path As String = Path.Combine(sExport, sCodigoFact & "_eFactura.xml")
                     Dim invoiceFile As String = Path.Combine(sconfiDir, "fiskaly_invoice_retrieve_" & sIdFiskaly & ".json")
 
                     'Construir JSON de remedy a partir del XML + invoice original
                     Dim remedyJson As String = JsonConvert.SerializeObject(
                     Rest_ws.Rest_ws.Fiskaly.Build_remedy_invoice_from_xml_and_retrieve(
-                        sPdf_path, invoiceFile, sconfiDir & "fiskaly_invoice_remedy_debug.json"))
+                        sXml_path, invoiceFile, sconfiDir & "fiskaly_invoice_remedy_debug.json"))
 
                     ' client id de fiskaly_api_keys  
                     Dim sApi_Cli As String
@@ -1006,10 +1006,10 @@ Public Module MainModule
                     Dim access_token As String = JObject.Parse(tokenTask.Result)("content")("access_token")("bearer").ToString()
 
                     'Generar el JSON de la factura a partir del XML de Facturae
-                    Dim sPdf_path As String = Path.Combine(sExport, sId & "_eFactura.xml")
+                    Dim sXml_path As String = Path.Combine(sExport, sId & "_eFactura.xml")
                     Dim invoiceJson As String = JsonConvert.SerializeObject(
                     Rest_ws.Rest_ws.Fiskaly.Parse_facturae_to_fiskaly_invoice(
-                        sPdf_path, sconfiDir & "fiskaly_invoice_debug.json"))
+                        sXml_path, sconfiDir & "fiskaly_invoice_debug.json"))
 
                     ' Obtener client id de fiskaly_api_keys
                     Dim sApi_Cli As String
