@@ -1228,7 +1228,6 @@ Public Module MainModule
                     Using keyApp_fis As RegistryKey = Registry.CurrentUser.CreateSubKey(sRegbaseFiskaly)
                         tax_number = keyApp_fis.GetValue("Doc_Cif", String.Empty).ToString
                         legal_name = keyApp_fis.GetValue("Doc_LegalName", String.Empty).ToString
-                        Dim Doc_Territory As String = keyApp_fis.GetValue("Doc_Territory", String.Empty).ToString
                         state = keyApp_fis.GetValue("Doc_Prov", String.Empty).ToString
                         city = keyApp_fis.GetValue("Doc_pob", String.Empty).ToString
                         street = keyApp_fis.GetValue("Doc_Dir", String.Empty).ToString()
@@ -1264,9 +1263,6 @@ Public Module MainModule
                     tokenTask.Wait()
                     Dim authData = JObject.Parse(tokenTask.Result)
                     Dim access_token As String = authData("content")("access_token")("bearer").ToString()
-                    Dim tax_number As String = ""
-                    Dim legal_name As String
-                    Dim Doc_Territory As String = ""
                     Dim Doc_Prov As String = ""
                     Dim Doc_pob As String = ""
                     Dim Doc_Dir As String = ""
@@ -1276,9 +1272,6 @@ Public Module MainModule
 
                     Dim updateTaxpayerJson As Net.Http.StringContent
                     Using keyApp_fis As RegistryKey = Registry.CurrentUser.CreateSubKey(sRegbaseFiskaly)
-                        tax_number = keyApp_fis.GetValue("Doc_Cif", String.Empty).ToString
-                        legal_name = keyApp_fis.GetValue("Doc_LegalName", String.Empty).ToString
-                        Doc_Territory = keyApp_fis.GetValue("Doc_Territory", String.Empty).ToString
                         Doc_Prov = keyApp_fis.GetValue("Doc_Prov", String.Empty).ToString
                         Doc_pob = keyApp_fis.GetValue("Doc_pob", String.Empty).ToString
                         Doc_Dir = keyApp_fis.GetValue("Doc_Dir", String.Empty).ToString()
