@@ -14,8 +14,6 @@ Public Module MainModule
     Dim objdata As New Data.Db_Class
     Dim objsql As New Data.sqltxt
     Private ObjUtil As New Utils_vb.Utiles.Utils
-    Private objws As New Rest_ws.Rest_ws.RestClient
-    Private objfis As New Rest_ws.Rest_ws.Fiskaly
     Private sRegbaseDatos As String = "SOFTWARE\Bralario Software\PS Acceso a datos\1.0\Configuracion\Datos"
     Private sRegbaseWs As String = "SOFTWARE\Bralario Software\Global\Configuracion\Sesion\Ws"
     Private sRegbaseExport As String = "SOFTWARE\Bralario Software\Global\Configuracion\Sesion\eFac"
@@ -77,9 +75,7 @@ Public Module MainModule
         Dim conf As New Xml_File.info.Util.ConfigXml("auxiliary.config")
         Dim slogfile As String
         Dim sDir As String = My.Application.Info.DirectoryPath & "\Log\"
-        If ObjUtil.Carpeta_existe(sDir) Then
-            slogfile = sDir
-        End If
+        ObjUtil.Carpeta_existe(sDir)
 
         slogfile = sDir & CStr(DateTime.Now.Day) & "_" & DateTime.Now.Month & "_" & DateTime.Now.Year & ".txt"
         Dim daltarel As Boolean = CBool(conf.GetValue("Laboratorio", "Daltarel"))
@@ -171,9 +167,9 @@ Public Module MainModule
         Dim sRutaWS_lg_imp As String = Nothing
         Dim sRutaWS_lg_doc As String = Nothing
 
-        Dim dbConnection As String
+        Dim sJson As String
         Dim sPath As String = My.Application.Info.DirectoryPath
-        sFileDb = CStr(conf.GetValue("Laboratorio", "File"))
+        sFileDb = conf.GetValue("Laboratorio", "File")
         If sFileDb = "0" Then sFileDb = sPath & "\Datos\Psdb.mdb"
 
         Dim sCodigo As String = conf.GetValue("Laboratorio", "Cod")
@@ -233,92 +229,92 @@ Public Module MainModule
                 Select Case sTipo
                     Case "get_todos"
                         If daltarel Then
-                            dbConnection = ImportJson_daltarel(objws.GetResponse_GET(sRutaWS_lg_upd, dic), sDir) 'mlab_lg
+                            sJson = ImportJson_daltarel(RestClient.GetResponse_GET(sRutaWS_lg_upd, dic), sDir) 'mlab_lg
 
-                            If boolLog And dbConnection = Nothing Then Log("Json con errorres", w)
-                            If boolLog And dbConnection = "[]" Then Log("Json sin prescripciones", w)
+                            If boolLog And sJson = Nothing Then Log("Json con errorres", w)
+                            If boolLog And sJson = "[]" Then Log("Json sin prescripciones", w)
 
-                            dbConnection = objws.GetResponse_POST_String(sRutaWS_lg_upd, dbConnection)
+                            sJson = RestClient.GetResponse_POST_String(sRutaWS_lg_upd, sJson)
                         Else
-                            dbConnection = ImportJson(objws.GetResponse_GET(uristringWS, dic), sDir)
+                            sJson = ImportJson(RestClient.GetResponse_GET(uristringWS, dic), sDir)
 
-                            If boolLog And dbConnection = Nothing Then Log("Json con errorres", w)
-                            If boolLog And dbConnection = "[]" Then Log("Json sin prescripciones", w)
+                            If boolLog And sJson = Nothing Then Log("Json con errorres", w)
+                            If boolLog And sJson = "[]" Then Log("Json sin prescripciones", w)
 
-                            dbConnection = objws.GetResponse_POST_String(uristringWS, dbConnection)
+                            sJson = RestClient.GetResponse_POST_String(uristringWS, sJson)
 
-                            dbConnection = ImportJson_Comentarios(objws.GetResponse_GET(sRutaWS_coment, dic), sDir)
-                            If boolLog And dbConnection = Nothing Then Log("Json con errorres", w)
-                            If boolLog And dbConnection = "[]" Then Log("Json sin comentarios", w)
+                            sJson = ImportJson_Comentarios(RestClient.GetResponse_GET(sRutaWS_coment, dic), sDir)
+                            If boolLog And sJson = Nothing Then Log("Json con errorres", w)
+                            If boolLog And sJson = "[]" Then Log("Json sin comentarios", w)
 
-                            dbConnection = objws.GetResponse_POST_String(sRutaWS_coment, dbConnection)
+                            sJson = RestClient.GetResponse_POST_String(sRutaWS_coment, sJson)
 
-                            dbConnection = ImportJson_Nuevos_Clientes(objws.GetResponse_GET(sRutaWS_client_new, dic), sDir) ' Contactos Aceptados
-                            If boolLog And dbConnection = Nothing Then Log("Json con errorres", w)
-                            If boolLog And dbConnection = "[]" Then Log("Json sin Contactos", w)
+                            sJson = ImportJson_Nuevos_Clientes(RestClient.GetResponse_GET(sRutaWS_client_new, dic), sDir) ' Contactos Aceptados
+                            If boolLog And sJson = Nothing Then Log("Json con errorres", w)
+                            If boolLog And sJson = "[]" Then Log("Json sin Contactos", w)
 
-                            dbConnection = objws.GetResponse_POST_String(sRutaWS_client_accept, dbConnection)
+                            sJson = RestClient.GetResponse_POST_String(sRutaWS_client_accept, sJson)
 
                         End If
 
                     Case "get_prescripciones" 'Vita
-                        dbConnection = ImportJson(objws.GetResponse_GET(uristringWS, dic), sDir)
+                        sJson = ImportJson(RestClient.GetResponse_GET(uristringWS, dic), sDir)
 
-                        If boolLog And dbConnection = Nothing Then Log("Json con errorres", w)
-                        If boolLog And dbConnection = "[]" Then Log("Json sin comentarios", w)
+                        If boolLog And sJson = Nothing Then Log("Json con errorres", w)
+                        If boolLog And sJson = "[]" Then Log("Json sin comentarios", w)
 
-                        dbConnection = objws.GetResponse_POST_String(uristringWS, dbConnection)
+                        sJson = RestClient.GetResponse_POST_String(uristringWS, sJson)
                     Case "get_comentariostest" 'Vita
-                        dbConnection = ImportJson_Comentarios(objws.GetResponse_GET(sRutaWS_coment, dic), sDir)
+                        sJson = ImportJson_Comentarios(RestClient.GetResponse_GET(sRutaWS_coment, dic), sDir)
 
-                        If boolLog And dbConnection = Nothing Then Log("Json con errorres", w)
-                        If boolLog And dbConnection = "[]" Then Log("Json sin comentarios", w)
+                        If boolLog And sJson = Nothing Then Log("Json con errorres", w)
+                        If boolLog And sJson = "[]" Then Log("Json sin comentarios", w)
                     Case "get_comentarios"
-                        dbConnection = ImportJson_Comentarios(objws.GetResponse_GET(sRutaWS_coment, dic), sDir)
+                        sJson = ImportJson_Comentarios(RestClient.GetResponse_GET(sRutaWS_coment, dic), sDir)
 
-                        If boolLog And dbConnection = Nothing Then Log("Json con errorres", w)
-                        If boolLog And dbConnection = "[]" Then Log("Json sin comentarios", w)
+                        If boolLog And sJson = Nothing Then Log("Json con errorres", w)
+                        If boolLog And sJson = "[]" Then Log("Json sin comentarios", w)
 
-                        dbConnection = objws.GetResponse_POST_String(sRutaWS_coment, dbConnection)
+                        sJson = RestClient.GetResponse_POST_String(sRutaWS_coment, sJson)
                     Case "send_transportistas"
-                        dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Transportistas())
-                        dbConnection = objws.GetResponse_POST_String(sRutaWS_transportistas, dbConnection)
+                        sJson = JsonConvert.SerializeObject(objdata.get_Db_Transportistas())
+                        sJson = RestClient.GetResponse_POST_String(sRutaWS_transportistas, sJson)
                     Case "get_nuevos_clientes" 'Acepta bien
-                        dbConnection = ImportJson_Nuevos_Clientes(objws.GetResponse_GET(sRutaWS_client_new, dic), sDir)
+                        sJson = ImportJson_Nuevos_Clientes(RestClient.GetResponse_GET(sRutaWS_client_new, dic), sDir)
 
-                        If boolLog And dbConnection = Nothing Then Log("Json con errorres", w)
+                        If boolLog And sJson = Nothing Then Log("Json con errorres", w)
 
-                        dbConnection = objws.GetResponse_POST_String(sRutaWS_client_accept, dbConnection)
+                        sJson = RestClient.GetResponse_POST_String(sRutaWS_client_accept, sJson)
                     Case "send_clientes"
-                        dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Clientes())
-                        dbConnection = objws.GetResponse_POST_String(sRutaWS_clientes, dbConnection)
+                        sJson = JsonConvert.SerializeObject(objdata.get_Db_Clientes())
+                        sJson = RestClient.GetResponse_POST_String(sRutaWS_clientes, sJson)
                     Case "send_cliente"
-                        dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Cliente(sId))
-                        dbConnection = objws.GetResponse_POST_String(sRutaWS_clientes, dbConnection)
+                        sJson = JsonConvert.SerializeObject(objdata.get_Db_Cliente(sId))
+                        sJson = RestClient.GetResponse_POST_String(sRutaWS_clientes, sJson)
                     Case "send_clientes_colaboradores"
-                        dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Clientes_Colaboradores())
-                        dbConnection = objws.GetResponse_POST_String(sRutaWS_client_dir, dbConnection)
+                        sJson = JsonConvert.SerializeObject(objdata.get_Db_Clientes_Colaboradores())
+                        sJson = RestClient.GetResponse_POST_String(sRutaWS_client_dir, sJson)
                     Case "send_direcciones"
-                        dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Clientes_direcciones())
-                        dbConnection = objws.GetResponse_POST_String(sRutaWS_clientes, dbConnection)
+                        sJson = JsonConvert.SerializeObject(objdata.get_Db_Clientes_direcciones())
+                        sJson = RestClient.GetResponse_POST_String(sRutaWS_clientes, sJson)
                     Case "send_ordenes"
-                        dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Ordenes_ws())
-                        dbConnection = objws.GetResponse_POST_String(sRutaWS_orden_new, dbConnection)
+                        sJson = JsonConvert.SerializeObject(objdata.get_Db_Ordenes_ws())
+                        sJson = RestClient.GetResponse_POST_String(sRutaWS_orden_new, sJson)
                     Case "send_ordenes_estado" 'Desarrollada apde envio Ordenes
-                        dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Estado_Ordenes())
-                        dbConnection = objws.GetResponse_POST_String(sRutaWS_ord_estados, dbConnection)
+                        sJson = JsonConvert.SerializeObject(objdata.get_Db_Estado_Ordenes())
+                        sJson = RestClient.GetResponse_POST_String(sRutaWS_ord_estados, sJson)
                     Case "albarandaltarel"
-                        dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Alb_lag_ws(sId, sExport))
-                        dbConnection = objws.GetResponse_POST_String(sRutaWS_lg_imp, dbConnection)
+                        sJson = JsonConvert.SerializeObject(objdata.get_Db_Alb_lag_ws(sId, sExport))
+                        sJson = RestClient.GetResponse_POST_String(sRutaWS_lg_imp, sJson)
                     Case "albarandocumentos"
 
                         If daltarel Then
                             If boolLog Then Log("Ruta : " & uristringWS & "magicimportarpedido", w)
-                            dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Alb_doc_ws("dia", sExport))
-                            dbConnection = objws.GetResponse_POST_String(sRutaWS_lg_doc, dbConnection)
+                            sJson = JsonConvert.SerializeObject(objdata.get_Db_Alb_doc_ws("dia", sExport))
+                            sJson = RestClient.GetResponse_POST_String(sRutaWS_lg_doc, sJson)
                         Else
-                            dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Alb_doc_ws("dia", sExport))
-                            dbConnection = objws.GetResponse_POST_String(sRutaWS_albaranes, dbConnection)
+                            sJson = JsonConvert.SerializeObject(objdata.get_Db_Alb_doc_ws("dia", sExport))
+                            sJson = RestClient.GetResponse_POST_String(sRutaWS_albaranes, sJson)
                         End If
                         If boolLog Then Log("json : [" & sRespuesta & "]", w)
 
@@ -326,29 +322,29 @@ Public Module MainModule
                         If boolLog Then Log("Ruta : " & sRutaWS_albaranes, w)
                         If boolLog Then Log("json : [" & sRespuesta & "]", w)
                         If daltarel Then
-                            dbConnection = JsonConvert.SerializeObject(objdata.get_Db_Alb_lag_ws(sId, sExport))
-                            If boolLog Then Log("Json " & dbConnection, w)
-                            dbConnection = objws.GetResponse_POST_String(sRutaWS_lg_imp, dbConnection)
+                            sJson = JsonConvert.SerializeObject(objdata.get_Db_Alb_lag_ws(sId, sExport))
+                            If boolLog Then Log("Json " & sJson, w)
+                            sJson = RestClient.GetResponse_POST_String(sRutaWS_lg_imp, sJson)
                         Else
-                            dbConnection = objws.GetResponse_POST_String(sRutaWS_albaranes, "[" & sRespuesta & "]")
+                            sJson = RestClient.GetResponse_POST_String(sRutaWS_albaranes, "[" & sRespuesta & "]")
                         End If
                     Case "entrega", "acepta_new_alb" 'Nuevo albarán
                         If boolLog Then Log("Ruta : " & sRutaWS_albaranes, w)
                         If boolLog Then Log("json[" & sRespuesta & "]", w)
-                        dbConnection = objws.GetResponse_POST_String(sRutaWS_albaranes, "[" & sRespuesta & "]")
+                        sJson = RestClient.GetResponse_POST_String(sRutaWS_albaranes, "[" & sRespuesta & "]")
                     Case "aceptar", "acepta_new"
                         If boolLog Then Log("json[" & sRespuesta & "]", w)
-                        dbConnection = objws.GetResponse_POST_String(uristringWS, "[" & sRespuesta & "]")
+                        sJson = RestClient.GetResponse_POST_String(uristringWS, "[" & sRespuesta & "]")
                     Case "new_ord"
                         If boolLog Then Log("json[" & sRespuesta & "]", w)
-                        dbConnection = objws.GetResponse_POST_String(sRutaWS_orden_new, "[" & sRespuesta & "]")
-                        If IsNumeric(dbConnection) Then
-                            UpdateJson_NumPres(dbConnection, sId)
+                        sJson = RestClient.GetResponse_POST_String(sRutaWS_orden_new, "[" & sRespuesta & "]")
+                        If IsNumeric(sJson) Then
+                            UpdateJson_NumPres(sJson, sId)
                         End If
                     Case Else
                         If boolLog Then Log("No Param . " & sTipo, w)
                 End Select
-                If boolLog Then Log("Ok " & dbConnection, w)
+                If boolLog Then Log("Ok " & sJson, w)
             End Using
 
         Else
@@ -391,7 +387,6 @@ Public Module MainModule
         Dim boolLog As Boolean = False
 
         Using keyApp As RegistryKey = Registry.CurrentUser.OpenSubKey(sRegbaseWs)
-            Dim sCodigo As String = Convert.ToString(keyApp.GetValue("codigo", String.Empty))
             Dim boolLogObj = keyApp.GetValue("Log", 0)
             If boolLogObj IsNot Nothing Then
                 boolLog = Convert.ToInt32(boolLogObj) <> 0
@@ -440,8 +435,6 @@ Public Module MainModule
             End If
         End If
 
-
-        Dim dic As New Dictionary(Of String, String)
 
         Select Case sTipo
 
@@ -629,9 +622,9 @@ Public Module MainModule
                             Log("Facturas pendientes encontradas: " & facturasPendientes.Count, w)
                         End Using
                     End If
-                    For Each foft In facturasPendientes
-                        Dim sIdFiskaly As String = foft.IdFiskaly
-                        Dim sCodigoFact As Double = foft.Codigo
+                    For Each factura In facturasPendientes
+                        Dim sIdFiskaly As String = factura.IdFiskaly
+                        Dim sCodigoFact As Double = factura.Codigo
 
                         Dim sRutaInvoices As String = sClient & sApi_Cli & "/invoices/" & sIdFiskaly
                         If boolLog Then
@@ -808,7 +801,7 @@ Public Module MainModule
                     End If
 
                     ' Rutas locales
-                    Dim sPdf_path As String = Path.Combine(sExport, sCodigoFact & "_eFactura.xml")
+                    Dim sXml_path As String = Path.Combine(sExport, sCodigoFact & "_eFactura.xml")
                     Dim invoiceFile As String = Path.Combine(sconfiDir, "fiskaly_invoice_retrieve_" & sIdFiskaly & ".json")
                     Dim debugFile As String = Path.Combine(sconfiDir, "fiskaly_invoice_correcting_debug.json")
 
@@ -820,7 +813,7 @@ Public Module MainModule
                     ' Build JSON de corrección
                     Dim correctingJson As String = JsonConvert.SerializeObject(
                     Rest_ws.Rest_ws.Fiskaly.Build_correcting_invoice_from_xml(
-                        sPdf_path, invoiceFile, rectSeries, rectNumber, issueDate, debugFile))
+                        sXml_path, invoiceFile, rectSeries, rectNumber, issueDate, debugFile))
 
                     ' client id de fiskaly_api_keys
                     Dim sApi_Cli As String
@@ -882,13 +875,13 @@ Public Module MainModule
                     Dim sCodigoFact As String = extracted.Item2
 
                     'Rutas locales
-                    Dim sPdf_path As String = Path.Combine(sExport, sCodigoFact & "_eFactura.xml")
+                    Dim sXml_path As String = Path.Combine(sExport, sCodigoFact & "_eFactura.xml")
                     Dim invoiceFile As String = Path.Combine(sconfiDir, "fiskaly_invoice_retrieve_" & sIdFiskaly & ".json")
 
                     'Construir JSON de remedy a partir del XML + invoice original
                     Dim remedyJson As String = JsonConvert.SerializeObject(
                     Rest_ws.Rest_ws.Fiskaly.Build_remedy_invoice_from_xml_and_retrieve(
-                        sPdf_path, invoiceFile, sconfiDir & "fiskaly_invoice_remedy_debug.json"))
+                        sXml_path, invoiceFile, sconfiDir & "fiskaly_invoice_remedy_debug.json"))
 
                     ' client id de fiskaly_api_keys  
                     Dim sApi_Cli As String
@@ -1013,10 +1006,10 @@ Public Module MainModule
                     Dim access_token As String = JObject.Parse(tokenTask.Result)("content")("access_token")("bearer").ToString()
 
                     'Generar el JSON de la factura a partir del XML de Facturae
-                    Dim sPdf_path As String = Path.Combine(sExport, sId & "_eFactura.xml")
+                    Dim sXml_path As String = Path.Combine(sExport, sId & "_eFactura.xml")
                     Dim invoiceJson As String = JsonConvert.SerializeObject(
                     Rest_ws.Rest_ws.Fiskaly.Parse_facturae_to_fiskaly_invoice(
-                        sPdf_path, sconfiDir & "fiskaly_invoice_debug.json"))
+                        sXml_path, sconfiDir & "fiskaly_invoice_debug.json"))
 
                     ' Obtener client id de fiskaly_api_keys
                     Dim sApi_Cli As String
@@ -1073,11 +1066,9 @@ Public Module MainModule
                     Dim access_token As String = JObject.Parse(tokenTask.Result)("content")("access_token")("bearer").ToString()
 
                     ' --- 2. GET al contrato firmado
-                    Dim sRuta As String = sTaxpayer
-                    Dim output_file_path As String = Path.Combine(sconfiDir, "fiskaly_agreement.json")
 
                     ' Llamada a la función (esto es asíncrono, hay que esperar el resultado)
-                    Dim agreementTask As Task(Of String) = Get_signed_agreement(access_token, sRuta)
+                    Dim agreementTask As Task(Of String) = Get_signed_agreement(access_token, sTaxpayer)
                     agreementTask.Wait()
                     Dim sFile_result As String = agreementTask.Result
 
@@ -1237,7 +1228,6 @@ Public Module MainModule
                     Using keyApp_fis As RegistryKey = Registry.CurrentUser.CreateSubKey(sRegbaseFiskaly)
                         tax_number = keyApp_fis.GetValue("Doc_Cif", String.Empty).ToString
                         legal_name = keyApp_fis.GetValue("Doc_LegalName", String.Empty).ToString
-                        Dim Doc_Territory As String = keyApp_fis.GetValue("Doc_Territory", String.Empty).ToString
                         state = keyApp_fis.GetValue("Doc_Prov", String.Empty).ToString
                         city = keyApp_fis.GetValue("Doc_pob", String.Empty).ToString
                         street = keyApp_fis.GetValue("Doc_Dir", String.Empty).ToString()
@@ -1273,9 +1263,6 @@ Public Module MainModule
                     tokenTask.Wait()
                     Dim authData = JObject.Parse(tokenTask.Result)
                     Dim access_token As String = authData("content")("access_token")("bearer").ToString()
-                    Dim tax_number As String = ""
-                    Dim legal_name As String
-                    Dim Doc_Territory As String = ""
                     Dim Doc_Prov As String = ""
                     Dim Doc_pob As String = ""
                     Dim Doc_Dir As String = ""
@@ -1285,9 +1272,6 @@ Public Module MainModule
 
                     Dim updateTaxpayerJson As Net.Http.StringContent
                     Using keyApp_fis As RegistryKey = Registry.CurrentUser.CreateSubKey(sRegbaseFiskaly)
-                        tax_number = keyApp_fis.GetValue("Doc_Cif", String.Empty).ToString
-                        legal_name = keyApp_fis.GetValue("Doc_LegalName", String.Empty).ToString
-                        Doc_Territory = keyApp_fis.GetValue("Doc_Territory", String.Empty).ToString
                         Doc_Prov = keyApp_fis.GetValue("Doc_Prov", String.Empty).ToString
                         Doc_pob = keyApp_fis.GetValue("Doc_pob", String.Empty).ToString
                         Doc_Dir = keyApp_fis.GetValue("Doc_Dir", String.Empty).ToString()
@@ -1641,11 +1625,8 @@ Public Module MainModule
     Private Function ImportJson(sJson As String, slogfile As String) As String
         Dim json_convertido As String
 
-        Dim slog As String
         Dim sDir As String = My.Application.Info.DirectoryPath & "\Log\"
-        If ObjUtil.Carpeta_existe(sDir) Then
-            slog = sDir
-        End If
+        ObjUtil.Carpeta_existe(sDir)
 
         Dim conf As New Xml_File.info.Util.ConfigXml("auxiliary.config")
         Dim sCod_clre = conf.GetValue("Laboratorio", "Cod_Cli")
@@ -1657,7 +1638,7 @@ Public Module MainModule
 
 
         Dim sCod_cliente As String = "no"
-        Dim sRazon_social, sColaborador, sPaciente As String
+        Dim sColaborador, sPaciente As String
         Dim snumero_historial, sNumPres As String
         Dim stipo_Guia, sGuia As String
 
@@ -1667,7 +1648,6 @@ Public Module MainModule
         Dim sColor_base As String
         Dim sColor_technique As String
         ''Datos albarán
-        Dim sFecha_Alta As String
         Dim sFecha_entrega As String
         Dim sHora_entrega As String
         Dim sCategoria As String = "A"
@@ -1724,7 +1704,6 @@ Public Module MainModule
 
                 snumero_historial = Item.ExternalID
                 Aux_caja = Item.id
-                Aux_caja = Item.id
                 sNumPres = Item.id
                 sCod_cliente = Item.cod_Cliente
 
@@ -1739,11 +1718,9 @@ Public Module MainModule
                     sCod_clre = "no"
                 End If
 
-                sRazon_social = Item.razon_social
                 sColaborador = Item.colaborador
 
                 sPaciente = Item.paciente.Replace("'", "´")
-                sFecha_Alta = Item.fecha_Alta
                 sFecha_entrega = Item.fecha_Entrega.ToShortDateString
                 sHora_entrega = Item.fecha_Entrega.ToLongTimeString
                 stipo_Guia = Item.Prueba 'guia mod
@@ -1973,11 +1950,8 @@ Public Module MainModule
     Private Function ImportJson_daltarel(sJson As String, slogfile As String) As String
         Dim json_convertido As String
 
-        Dim slog As String
         Dim sDir As String = My.Application.Info.DirectoryPath & "\Log\"
-        If ObjUtil.Carpeta_existe(sDir) Then
-            slog = sDir
-        End If
+        ObjUtil.Carpeta_existe(sDir)
 
         Dim conf As New Xml_File.info.Util.ConfigXml("auxiliary.config")
         Dim sCod_clre = conf.GetValue("Laboratorio", "Cod_Cli")
@@ -1989,7 +1963,7 @@ Public Module MainModule
 
 
         Dim sCod_cliente As String = "no"
-        Dim sRazon_social, sColaborador, sPaciente As String
+        Dim sColaborador, sPaciente As String
         Dim snumero_historial, sNumPres As String
         Dim stipo_Guia As String
 
@@ -1999,7 +1973,6 @@ Public Module MainModule
         Dim sColor_base As String
         Dim sColor_technique As String
         ''Datos albarán
-        Dim sFecha_Alta As String
         Dim sFecha_entrega As String
         Dim sestado As String
         Dim sCategoria As String = "A"
@@ -2029,7 +2002,7 @@ Public Module MainModule
 
         Try
             Dim Aux_caja As String
-            Dim maxserv As String = Nothing
+            Dim sAnotacion As String = Nothing
             Dim pieza_det As String = Nothing
 
             Dim ldBejson = JsonConvert.DeserializeObject(Of List(Of Ord_daltarel))(sJson)
@@ -2061,7 +2034,6 @@ Public Module MainModule
 
                 snumero_historial = Item.id
                 Aux_caja = Item.id
-                Aux_caja = Item.id
                 sNumPres = Item.id
                 sCod_cliente = Item.cod_cliente_magiclab
 
@@ -2076,11 +2048,9 @@ Public Module MainModule
                     sCod_clre = "no"
                 End If
 
-                sRazon_social = Item.Razon_Social
                 sColaborador = Item.Doctor
 
                 sPaciente = Item.numero_historial.Replace("'", "´")
-                sFecha_Alta = Item.fecha_creacion_pedido
                 sestado = Item.estado
 
                 observ_tot = "" & vbCrLf & " -.-.- Comentarios - " & DateTime.Today.Day.ToString & " / " & DateTime.Today.Month.ToString & " / " & DateTime.Now.Year.ToString & " - " & DateTime.Now.Hour.ToString & " : " & DateTime.Now.Minute.ToString & " -.-.- "
@@ -2100,22 +2070,22 @@ Public Module MainModule
 
 
                         pieza_det &= vbCrLf & " " & Itlin.piezas_detalle
-                        maxserv = Nothing
+                        sAnotacion = Nothing
 
                         If Itlin.anotaciones.Length > 0 Then
-                            maxserv = " - " & Itlin.anotaciones.First.fase & " - Fecha Entrega : " & Itlin.anotaciones.First.fecha_entrega
-                            maxserv &= vbCrLf
-                            maxserv &= Itlin.anotaciones.First.mensaje
-                            maxserv &= "   "
+                            sAnotacion = " - " & Itlin.anotaciones.First.fase & " - Fecha Entrega : " & Itlin.anotaciones.First.fecha_entrega
+                            sAnotacion &= vbCrLf
+                            sAnotacion &= Itlin.anotaciones.First.mensaje
+                            sAnotacion &= "   "
                             sFecha_entrega = Itlin.anotaciones.First.fecha_entrega
-                            maxserv &= vbCrLf
-                            maxserv = maxserv.ToUpper
+                            sAnotacion &= vbCrLf
+                            sAnotacion = sAnotacion.ToUpper
                         End If
                     Next
 
                     observ_tot = " * " & sTipos_prod & " -    " & pieza_det & "   " & observ_tot
                     observ_tot &= vbCrLf
-                    observ_tot &= maxserv
+                    observ_tot &= sAnotacion
                     observ_tot = observ_tot.ToUpper.Trim
                 Else
                     sTipos_prod &= "No seleccionado"
@@ -2309,7 +2279,7 @@ Public Module MainModule
                             sql_update = objsql.GetSql_Orden_Update_estado(Aux_Caja_num, "0", sTipos_prod.Replace("/", ""), sColaborador, sFecha_actual, sFecha_entrega, Aux_num_control, Aux_caja)
                         End If
 
-                        observ_tot = maxserv & vbCrLf
+                        observ_tot = sAnotacion & vbCrLf
 
                         If sOrden_Upd_Basic = 0 Then 'fecha modif
                             sql_update_cab = objsql.GetSql_Orden_Cabecera_Update(Aux_Caja_num, observ_tot, sql_Insert_cab_coment_add)
@@ -2344,9 +2314,6 @@ Public Module MainModule
 
         Try
 
-            Dim conf As New Xml_File.info.Util.ConfigXml("auxiliary.config")
-            Dim sCod_clre = conf.GetValue("Laboratorio", "Cod_Cli")
-
             If objdata.get_Db_StrField_Exist(objsql.GetSql_Existe_Prescripcion(sNumPres)) = False Then
                 sql_Insert = objsql.GetSql_Orden_Update_NumPres(sNumOrd, sNumPres)
                 objdata.DoInsert(sql_Insert)
@@ -2361,9 +2328,6 @@ Public Module MainModule
         Dim ldBejson As List(Of Prescripcion_Comentario)
         Dim json_convertido As String
 
-        Dim conf As New Xml_File.info.Util.ConfigXml("auxiliary.config")
-        Dim sCod_clre = conf.GetValue("Laboratorio", "Cod_Cli")
-
         Dim bokinsert As Boolean = True
 
 
@@ -2376,17 +2340,13 @@ Public Module MainModule
                 sNumOrden = Item.codigo
                 sNumPedido = Item.pedido.ToString
                 sfecha_alta = Item.fecha
-                Dim sEmisor As String = Item.emisor
                 Dim sComent As String = Item.Comentario
-                Dim bAuto As String = Item.Auto
 
                 If bokinsert Then
                     '   Comentario en cabecera ........
                     Dim observ_tot As String
                     Dim sCaja, snumpres, sNum_control As String
 
-
-                    Dim sFecha_actu As Date = Now.Date
 
                     If objdata.get_Db_StrField_Exist(objsql.GetSql_Existe_Prescripcion(sNumOrden)) Then
 
@@ -2438,9 +2398,6 @@ Public Module MainModule
         Dim json_convertido As String
 
 
-        Dim conf As New Xml_File.info.Util.ConfigXml("auxiliary.config")
-        Dim sCod_clre = conf.GetValue("Laboratorio", "Cod_Cli")
-
         Dim scliente As New cliente
         Dim newcliente As Boolean
         Dim sCodigo, sql_ins_cli As String
@@ -2466,7 +2423,6 @@ Public Module MainModule
                 scliente.Razon_Social = Item.Razon_Social
                 scliente.Telefono = Item.Telefono
                 scliente.Transportista = Item.Transportista
-                scliente.ExternalID = Item.ExternalID
                 If newcliente Then
                     If Not objdata.get_Db_StrField_Exist(objsql.GetSql_Contactos_Existe(scliente.ExternalID)) Then
                         sCodigo = objdata.get_Db_StrField_0(objsql.GetSQL_Contactos_MaxId)
